@@ -1057,7 +1057,7 @@ Public Class InsertarDatos
         Dim flog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\sp_getDatosVTIME.txt", True)
         ' Timestamp parts are not zero-padded, so a minute or second below ten shows as one
         ' digit.
-        flog.WriteLine(String.Concat(Day(Now).ToString, "/", Month(Now).ToString, "/", Year(Now).ToString, " ", Hour(Now).ToString, ":", Minute(Now).ToString, ":", Second(Now).ToString))
+        flog.WriteLine(String.Concat(Microsoft.VisualBasic.Day(Now).ToString, "/", Month(Now).ToString, "/", Year(Now).ToString, " ", Hour(Now).ToString, ":", Minute(Now).ToString, ":", Second(Now).ToString))
 
         Try
             Dim cmd As OracleClient.OracleCommand = db3.GetStoredProcCommand("sp_getDatosVTIME")
@@ -1112,7 +1112,7 @@ Public Class InsertarDatos
         Dim lote_tedef As String
 
         Dim flog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\sp_tedef_stro.txt", True)
-        flog.WriteLine(String.Concat(Day(Now).ToString, "/", Month(Now).ToString, "/", Year(Now).ToString, " ", Hour(Now).ToString, ":", Minute(Now).ToString, ":", Second(Now).ToString))
+        flog.WriteLine(String.Concat(Microsoft.VisualBasic.Day(Now).ToString, "/", Month(Now).ToString, "/", Year(Now).ToString, " ", Hour(Now).ToString, ":", Minute(Now).ToString, ":", Second(Now).ToString))
 
         Dim Configuracion As Configuration = Nothing
         Try

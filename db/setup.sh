@@ -1,0 +1,35 @@
+#!/usr/bin/env bash
+# Brings up the databases the program's connection strings name, on this machine's PostgreSQL:
+# tedef (the program's own schema, db/tedef.sql), insunix and vtime (stand-ins, stubs/*.sql),
+# and the seed that stands in for the Liquidaciones program (stubs/seed.sql). Installs
+# PostgreSQL when missing. Every run starts the databases afresh.
+# TEDEF_RUTA: folder of the lotes (Por_Procesar, Comprimidos, Descomprimidos, Errores inside).
+set -euo pipefail
+here=$(cd "$(dirname "$0")/.." && pwd)
+ruta=${TEDEF_RUTA:-$here/lotes}
+
+if ! command -v pg_ctlcluster >/dev/null; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq postgresql >/dev/null
+fi
+ver=$(ls /etc/postgresql | sort -n | tail -1)
+pg_lsclusters | grep -q "^$ver  *main" || pg_createcluster "$ver" main >/dev/null
+pg_ctlcluster "$ver" main start >/dev/null 2>&1 || true
+until pg_isready -q -h localhost; do sleep 0.5; done
+
+psql_() { su postgres -c "PGOPTIONS='-c client_min_messages=warning' psql -v ON_ERROR_STOP=1 -q $*"; }
+for db in tedef insunix vtime; do
+  psql_ "-c \"DROP DATABASE IF EXISTS $db\""
+done
+psql_ "-c \"DROP ROLE IF EXISTS tedef\""
+psql_ "-c \"CREATE ROLE tedef LOGIN PASSWORD 'tedef'\""
+for db in tedef insunix vtime; do
+  psql_ "-c \"CREATE DATABASE $db OWNER tedef\""
+  psql_ "-c \"ALTER DATABASE $db SET datestyle TO 'ISO, DMY'\""
+done
+load() { PGPASSWORD=tedef PGOPTIONS='-c client_min_messages=warning' psql -v ON_ERROR_STOP=1 -q -h localhost -U tedef -d "$1" "${@:3}" -f "$2"; }
+[ -f "$here/db/tedef.sql" ] && load tedef "$here/db/tedef.sql"
+[ -f "$here/stubs/insunix.sql" ] && load insunix "$here/stubs/insunix.sql"
+[ -f "$here/stubs/vtime.sql" ] && load vtime "$here/stubs/vtime.sql"
+mkdir -p "$ruta"/{Por_Procesar,Comprimidos,Descomprimidos,Errores}
+[ -f "$here/stubs/seed.sql" ] && load tedef "$here/stubs/seed.sql" -v ruta="$ruta"
+echo "PostgreSQL ready: tedef, insunix, vtime; lotes in $ruta"
