@@ -20,8 +20,12 @@ psql_() { su postgres -c "PGOPTIONS='-c client_min_messages=warning' psql -v ON_
 for db in tedef insunix vtime; do
   psql_ "-c \"DROP DATABASE IF EXISTS $db\""
 done
-psql_ "-c \"DROP ROLE IF EXISTS tedef\""
-psql_ "-c \"CREATE ROLE tedef LOGIN PASSWORD 'tedef'\""
+# The role is kept when it exists: other databases of the cluster may belong to it.
+if [ "$(psql_ "-Atc \"SELECT 1 FROM pg_roles WHERE rolname = 'tedef'\"")" = 1 ]; then
+  psql_ "-c \"ALTER ROLE tedef LOGIN PASSWORD 'tedef'\""
+else
+  psql_ "-c \"CREATE ROLE tedef LOGIN PASSWORD 'tedef'\""
+fi
 for db in tedef insunix vtime; do
   psql_ "-c \"CREATE DATABASE $db OWNER tedef\""
   psql_ "-c \"ALTER DATABASE $db SET datestyle TO 'ISO, DMY'\""
