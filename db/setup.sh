@@ -2,7 +2,8 @@
 # Brings up the databases the program's connection strings name, on this machine's PostgreSQL:
 # tedef (the program's own schema, db/tedef.sql), insunix and vtime (stand-ins, stubs/*.sql),
 # and the seed that stands in for the Liquidaciones program (stubs/seed.sql). Installs
-# PostgreSQL when missing. Every run starts the databases afresh.
+# PostgreSQL when missing. The databases are created and loaded when they do not exist yet;
+# with --reset they are dropped and started afresh.
 # TEDEF_RUTA: folder of the lotes (Por_Procesar, Comprimidos, Descomprimidos, Errores inside).
 set -euo pipefail
 here=$(cd "$(dirname "$0")/.." && pwd)
@@ -17,8 +18,13 @@ pg_ctlcluster "$ver" main start >/dev/null 2>&1 || true
 until pg_isready -q -h localhost; do sleep 0.5; done
 
 psql_() { su postgres -c "PGOPTIONS='-c client_min_messages=warning' psql -v ON_ERROR_STOP=1 -q $*"; }
+mkdir -p "$ruta"/{Por_Procesar,Comprimidos,Descomprimidos,Errores}
+if [ "${1:-}" != --reset ] && [ "$(psql_ "-Atc \"SELECT 1 FROM pg_database WHERE datname = 'tedef'\"")" = 1 ]; then
+  echo "PostgreSQL ready: tedef, insunix, vtime"
+  exit 0
+fi
 for db in tedef insunix vtime; do
-  psql_ "-c \"DROP DATABASE IF EXISTS $db\""
+  psql_ "-c \"DROP DATABASE IF EXISTS $db WITH (FORCE)\""
 done
 # The role is kept when it exists: other databases of the cluster may belong to it.
 if [ "$(psql_ "-Atc \"SELECT 1 FROM pg_roles WHERE rolname = 'tedef'\"")" = 1 ]; then
@@ -31,9 +37,8 @@ for db in tedef insunix vtime; do
   psql_ "-c \"ALTER DATABASE $db SET datestyle TO 'ISO, DMY'\""
 done
 load() { PGPASSWORD=tedef PGOPTIONS='-c client_min_messages=warning' psql -v ON_ERROR_STOP=1 -q -h localhost -U tedef -d "$1" "${@:3}" -f "$2"; }
-[ -f "$here/db/tedef.sql" ] && load tedef "$here/db/tedef.sql"
-[ -f "$here/stubs/insunix.sql" ] && load insunix "$here/stubs/insunix.sql"
-[ -f "$here/stubs/vtime.sql" ] && load vtime "$here/stubs/vtime.sql"
-mkdir -p "$ruta"/{Por_Procesar,Comprimidos,Descomprimidos,Errores}
-[ -f "$here/stubs/seed.sql" ] && load tedef "$here/stubs/seed.sql" -v ruta="$ruta"
-echo "PostgreSQL ready: tedef, insunix, vtime; lotes in $ruta"
+load tedef "$here/db/tedef.sql"
+load insunix "$here/stubs/insunix.sql"
+load vtime "$here/stubs/vtime.sql"
+load tedef "$here/stubs/seed.sql" -v ruta="$ruta"
+echo "PostgreSQL ready: tedef, insunix, vtime (fresh); lotes in $ruta"
