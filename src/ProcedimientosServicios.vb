@@ -2465,14 +2465,16 @@ finiy:
         End Try
     End Function
     Public Function bExisteClinica(ByVal cRuc As String, ByVal cSede As String) As Boolean
-        ' This delegates to Liquidaciones. On a miss it sets both texts and queues the message in
-        ' ArrErr only, with no entry in ArrErrCampo or ArrErrDato.
+        ' This delegates to Liquidaciones. On a miss it sets both texts and queues the message,
+        ' under field 1 with the RUC as its data.
         Dim bOK As Boolean
         bOK = oLiq.bExisteClinica(cRuc, cSede)
         If bOK = False Then
             Me.pDESCRIPCION = "La Clínica no esta registrada en la Base de Datos. RUC=|" + cRuc + "|, Sede=|" + cSede + "|"
             Me.pOBSERVACIONES = "La Clínica no esta registrada en la Base de Datos. RUC=|" + cRuc + "|, Sede=|" + cSede + "|"
             ArrErr.Add("DSER  La Clínica no esta registrada en la Base de Datos. RUC=|" + cRuc + "|, Sede=|" + cSede + "|")
+            ArrErrCampo.Add(1)
+            ArrErrDato.Add(cRuc)
         End If
         Return bOK
     End Function

@@ -695,7 +695,7 @@ Public Class ValidarFactura
                 ' idFactura is RUC, site, payment document type and the normalized document number
                 ' joined with no separator. For example, "12345678901" & "00001" & "01" & "1-123"
                 ' gives "1234567890100001011-123".
-                EstructuraTabla(Pd_fec_envio, Pd_hora_envio, Pc_nro_tipo_lote, Pc_nro_lote, Pc_nro_entidad_financia, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Pc_tip_entida_factura, Pc_fec_emision, Pc_nro_mecapago, Pi_cant_servi_presta, Pc_fec_ini_peri_pacta, Pf_monto_prepactado, Pc_nro_tipomoneda, Pf_monto_neto, Pf_igv_monto, Pf_monto_total, Pc_nro_tipdoc_ref, Pc_nro_docref, Pc_ind_glob_docfac, Pc_fec_recep_transa, Pd_fec_recep_doc, Pc_nro_recep_eps.ToString(), Pc_cod_seps_enti_prestaservi.ToString(), Pc_nro_ruc_presta_servi & Pc_nro_sede_presta_servi & Pc_nro_tip_docpago & Pc_nro_doc_pago)
+                EstructuraTabla(Pd_fec_envio, Pd_hora_envio, Pc_nro_tipo_lote, Pc_nro_lote, Pc_nro_entidad_financia, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Pc_tip_entida_factura, Pc_fec_emision, Pc_nro_mecapago, Pi_cant_servi_presta, Pc_fec_ini_peri_pacta, Pf_monto_prepactado, Pc_nro_tipomoneda, Pf_monto_neto, Pf_igv_monto, Pf_monto_total, Pc_nro_tipdoc_ref, Pc_nro_docref, Pc_ind_glob_docfac, Pc_fec_recep_transa, Pd_fec_recep_doc, Pc_cod_seps_enti_prestaservi.ToString(), Pc_nro_recep_eps.ToString(), Pc_nro_ruc_presta_servi & Pc_nro_sede_presta_servi & Pc_nro_tip_docpago & Pc_nro_doc_pago)
                 PValidaFactura = 1
             Else 'Hay Error
                 For i = 0 To ArrErr.Count - 1
@@ -1843,6 +1843,8 @@ Public Class ValidarFactura
             pDESCRIPCION = "La Clínica no esta registrada en la Base de Datos. RUC=|" & cRuc & "|, Sede=|" & cSede & "|"
             pOBSERVACIONES = "La Clínica no esta registrada en la Base de Datos. RUC=|" & cRuc & "|, Sede=|" & cSede & "|"
             ArrErr.Add("DFAC  La Clínica no esta registrada en la Base de Datos. RUC=|" & cRuc & "|, Sede=|" & cSede & "|")
+            ArrErrCampo.Add(6)
+            ArrErrDato.Add(cRuc)
         End If
     End Function
 End Class
