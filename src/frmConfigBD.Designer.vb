@@ -113,7 +113,7 @@ Partial Class frmConfigBD
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(684, 165)
+        Me.ClientSize = New System.Drawing.Size(684, 190)
         Me.ControlBox = False
         Me.Controls.Add(Me.btnCancelar)
         Me.Controls.Add(Me.btnGuardar)

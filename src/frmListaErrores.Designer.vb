@@ -75,7 +75,7 @@ Partial Class frmListaErrores
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(788, 471)
+        Me.ClientSize = New System.Drawing.Size(788, 500)
         Me.ControlBox = False
         Me.Controls.Add(Me.btnCancelar)
         Me.Controls.Add(Me.btnAceptar)

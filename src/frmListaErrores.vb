@@ -15,7 +15,9 @@ Public Class frmListaErrores
     End Sub
 
     Private Sub btnAceptar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAceptar.Click
+        ' The edited row is committed to the table before it is copied.
         DataGridView1.EndEdit()
+        Me.BindingContext(DataGridView1.DataSource).EndCurrentEdit()
         dtDatosCorregidos = CType(DataGridView1.DataSource, DataTable).Copy()
         bCorrigioErrores = True
         bCancelarCorreccion = False
