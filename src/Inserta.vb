@@ -93,6 +93,13 @@ Public Class Inserta
                     num_doc = ""
                     tipo_Doc = ""
 
+                    ' Option 3 chosen for every comprobante rejects the lote here too.
+                    If b_accion_todos And i_opcion = 3 Then
+                        oInsertarDatos.bProcesTEDEFOK = False
+                        InsertarDetalleFactura = ""
+                        Exit Function
+                    End If
+
                 Else
 
                     ' The authorization number is looked up first. A "1|" prefix on the answer

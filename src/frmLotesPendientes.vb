@@ -219,6 +219,8 @@ Public Class frmLotesPendientes
                         If oItem.Checked = True Then
 
                             bMovio_archivo = False : bBorro_archivo = False
+                            ' Corrections belong to the lote they were made for.
+                            frmListaErrores.dtDatosCorregidos = Nothing
 
                             ' SubItems(0) is the item text, so SubItems(1) is the second column.
                             ' These names follow the variables, not the column headers.
