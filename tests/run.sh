@@ -17,5 +17,8 @@ fi
 rm -rf "$TEDEF_CORREOS"
 mono stubs/SmtpStandIn/bin/Debug/net48/SmtpStandIn.exe 2525 "$TEDEF_CORREOS" >/dev/null &
 pids="$pids $!"
-sleep 1
+for i in $(seq 50); do
+  [ -e "/tmp/.X11-unix/X${DISPLAY#*:}" ] && (echo > /dev/tcp/127.0.0.1/2525) 2>/dev/null && break
+  sleep 0.2
+done
 mono tests/bin/Debug/net48/Tests.exe

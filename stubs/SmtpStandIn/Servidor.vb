@@ -18,7 +18,11 @@ Module Servidor
         Dim n As Integer = 0
         Do
             Using cliente As TcpClient = oyente.AcceptTcpClient()
-                n = Atender(cliente.GetStream(), carpeta, n)
+                Try
+                    n = Atender(cliente.GetStream(), carpeta, n)
+                Catch ex As IOException
+                    ' A client that went away ends only its own session.
+                End Try
             End Using
         Loop
     End Sub
