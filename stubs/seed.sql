@@ -1,6 +1,6 @@
 -- Stand-in for the data the Liquidaciones program keeps in TEDEF (routes, clinics, the
--- ramo -> sección table and the catalogues the validators consult), plus a couple of claims in
--- the VTIME stand-in. Loaded by db/setup.sh into tedef after db/tedef.sql, with the lotes
+-- ramo -> sección table and the catalogues the validators consult), plus a few claims in the
+-- Informix (stro) and VTIME stand-ins. Loaded by db/setup.sh into tedef after db/tedef.sql, with the lotes
 -- folder as the psql variable ruta (psql -v ruta=/path/to/lotes).
 
 -- The active route: the folder holding Por_Procesar, Comprimidos, Descomprimidos and Errores.
@@ -48,3 +48,10 @@ INSERT INTO concepto_pago_lp (cod_rubro_tedef, cod_concepto_pago_lp) VALUES
 INSERT INTO claims (nclaim, branch, policy, certif) VALUES
     (5000001, 61, 2001234, 1),
     (5000002, 66, 3004567, 2);
+
+-- Claims in Informix (stro), asked first: 4000001 has ramo 61 (sección 10), 4000002 ramo 66
+-- (sección 14). A claim it does not hold, such as 5000001 or 5000002, is asked to VTIME.
+\connect stro
+INSERT INTO claims (nclaim, branch, certif, policy) VALUES
+    (4000001, 61, 3, 1001234),
+    (4000002, 66, 4, 1004567);
