@@ -890,7 +890,7 @@ Public Class InsertarDatos
 
     ''' <summary>
     ''' Sends the same accounting entry to procedure POS5I900 on db2 and returns "flag-message".
-    ''' It runs outside trINSUNIX, even when that transaction is open. Unlike the interface
+    ''' It runs inside trINSUNIX when that transaction is open. Unlike the interface
     ''' insert, it takes no FLAG_CRGA or creation and end dates, because the load flag comes
     ''' back as an output.
     ''' </summary>
@@ -968,7 +968,11 @@ Public Class InsertarDatos
 
             db2.AddInParameter(cmd, "pProveedor", DbType.Int64, cod_proveedor)
 
-            db2.ExecuteNonQuery(cmd)
+            If bIniTrINSUNIX Then
+                db2.ExecuteNonQuery(cmd, trINSUNIX)
+            Else
+                db2.ExecuteNonQuery(cmd)
+            End If
             Dim respuesta As String = db2.GetParameterValue(cmd, "pFlag_crga").ToString
             respuesta = Trim(respuesta) + "-" + db2.GetParameterValue(cmd, "pMNSJE_ERROR").ToString
             ' This keeps at most 257 characters: a one-digit flag, the hyphen and up to 255
