@@ -27,17 +27,19 @@ Public Module Lotes
     ''' <summary>
     ''' Puts the lote into Por_Procesar and returns the zip's name. factura replaces the invoice
     ''' number in every line; cambiar(trama, líneas) may change the lines of a trama ("dfac",
-    ''' "date", ...); a trama left out of tramas is not in the zip; nombre renames a trama's file.
+    ''' "date", ...); a trama left out of tramas is not in the zip; nombre renames a trama's file;
+    ''' datos names the folder of data/ the tramas come from.
     ''' </summary>
     Public Function Crear(ByVal lote As String, ByVal factura As String, Optional ByVal cambiar As Action(Of String, List(Of String)) = Nothing,
-                          Optional ByVal tramas As String() = Nothing, Optional ByVal nombre As Func(Of String, String) = Nothing) As String
+                          Optional ByVal tramas As String() = Nothing, Optional ByVal nombre As Func(Of String, String) = Nothing,
+                          Optional ByVal datos As String = "lote_ok") As String
         Dim fecha As String = "20261201"
         Dim zip As String = "ABC_" & RUC & "_00001_" & lote & "_" & fecha & ".zip"
         Dim temporal As String = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(zip))
         If Directory.Exists(temporal) Then Directory.Delete(temporal, True)
         Directory.CreateDirectory(temporal)
         For Each trama As String In If(tramas, {"dfac", "date", "dfar", "ddia", "dser"})
-            Dim lineas As New List(Of String)(File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "lote_ok", trama & "_" & RUC & "_00001_0000045_" & fecha & ".txt")))
+            Dim lineas As New List(Of String)(File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", datos, trama & "_" & RUC & "_00001_0000045_" & fecha & ".txt")))
             For i As Integer = 0 To lineas.Count - 1
                 lineas(i) = lineas(i).Replace(FACTURA_DE_DATOS, factura)
                 If trama = "dfac" Then lineas(i) = lineas(i).Substring(0, 16) & lote & lineas(i).Substring(23)
