@@ -1,9 +1,9 @@
 #!/usr/bin/env bash
 # Brings up the databases the program's connection strings name, on this machine's PostgreSQL:
-# tedef (the program's own schema, db/tedef.sql), insunix, vtime and stro (stand-ins, stubs/*.sql),
-# and the seed that stands in for the Liquidaciones program (stubs/seed.sql). Installs
-# PostgreSQL when missing. The databases are created and loaded when they do not exist yet;
-# with --reset they are dropped and started afresh.
+# tedef (the program's own schema, db/tedef.sql), insunix, vtime and stro (stand-ins,
+# stubs/*.sql), and the seed that stands in for the Liquidaciones program (stubs/seed.sql).
+# Installs PostgreSQL when missing. The databases are created and loaded when they do not all
+# exist yet; with --reset they are dropped and started afresh.
 # TEDEF_RUTA: folder of the lotes (Por_Procesar, Comprimidos, Descomprimidos, Errores inside).
 set -euo pipefail
 here=$(cd "$(dirname "$0")/.." && pwd)

@@ -1,7 +1,7 @@
 -- Stand-in for the data the Liquidaciones program keeps in TEDEF (routes, clinics, the
 -- ramo -> sección table and the catalogues the validators consult), plus a few claims in the
--- Informix (stro) and VTIME stand-ins. Loaded by db/setup.sh into tedef after db/tedef.sql, with the lotes
--- folder as the psql variable ruta (psql -v ruta=/path/to/lotes).
+-- Informix (stro) and VTIME stand-ins. Loaded by db/setup.sh into tedef after db/tedef.sql,
+-- with the lotes folder as the psql variable ruta (psql -v ruta=/path/to/lotes).
 
 -- The active route: the folder holding Por_Procesar, Comprimidos, Descomprimidos and Errores.
 INSERT INTO ruta_archivos (descripcion, carpeta, iestado) VALUES (:'ruta', 'Por_Procesar', 1);

@@ -17,12 +17,12 @@ Public Class PruebasProcesar
                End Sub
     End Function
 
-    Private Shared Function Estado(ByVal zip As String) As String
+    Friend Shared Function Estado(ByVal zip As String) As String
         Dim dt As DataTable = Filas("Oracle", "select vc_estado from archivosprocesados where nombrefile = :p0", zip)
         Return If(dt.Rows.Count = 0, "", dt.Rows(0)(0).ToString)
     End Function
 
-    Private Shared Function Cuenta(ByVal base As String, ByVal tabla As String, ByVal factura As String) As Integer
+    Friend Shared Function Cuenta(ByVal base As String, ByVal tabla As String, ByVal factura As String) As Integer
         Return CInt(Filas(base, "select count(*) from " & tabla & " where " & If(base = "Oracle_2", "nmro_dcmnto = :p0", "c_nro_doc_pago = :p0"), factura).Rows(0)(0))
     End Function
 

@@ -38,7 +38,7 @@ Public Class PruebasSiniestros
         g.Procesar("61")
 
         Assert.Equal({"1-124|66|14|1004567|4|61", "1-124|66|14|1004567|4|61", "1-125|66|14|3004567|2|61", "1-125|66|14|3004567|2|61"}, pendientes)
-        Assert.Equal("1", Filas("Oracle", "select vc_estado from archivosprocesados where nombrefile = :p0", zip).Rows(0)(0))
+        Assert.Equal("1", PruebasProcesar.Estado(zip))
         Assert.Equal("10|1001234|3", Detalle("1-123", 1))
         Assert.Equal("10||", Detalle("1-124", 1))
         Assert.Equal("14|1004567|4", Detalle("1-124", 2))
@@ -74,9 +74,9 @@ Public Class PruebasSiniestros
         g.Procesar("61")
 
         Assert.DoesNotContain(g.Mensajes, Function(m) m.StartsWith("Problemas al cargar el lote"))
-        Assert.Equal(0, CInt(Filas("Oracle", "select count(*) from factura where c_nro_doc_pago in ('1-203', '1-204')").Rows(0)(0)))
-        Assert.Equal(0, CInt(Filas("Oracle_2", "select count(*) from intrfaz_coa where nmro_dcmnto in ('203', '204')").Rows(0)(0)))
-        Assert.Equal("2", Filas("Oracle", "select vc_estado from archivosprocesados where nombrefile = :p0", zip).Rows(0)(0))
+        Assert.Equal(0, PruebasProcesar.Cuenta("Oracle", "factura", "1-203"))
+        Assert.Equal(0, PruebasProcesar.Cuenta("Oracle_2", "intrfaz_coa", "203"))
+        Assert.Equal("2", PruebasProcesar.Estado(zip))
         Assert.True(File.Exists(Path.Combine(Ruta(), "Por_Procesar", zip)))
     End Sub
 
