@@ -367,6 +367,29 @@ RETURNS void LANGUAGE sql AS $$
         ic_nro_recep_eps);
 $$;
 
+CREATE TABLE servicios_odontologicos (
+    c_nro_ruc_presta_servi     text NOT NULL,
+    c_nro_sede_presta_servi    text NOT NULL,
+    c_nro_tip_docpago          text NOT NULL,
+    c_nro_doc_pago             text NOT NULL,
+    c_nro_correla_aten         smallint,
+    c_nro_correla_serproc_aten text,
+    c_cod_pieza_dent           text,
+    c_cod_super_denta          text,
+    c_nro_recep_eps            text
+);
+
+CREATE FUNCTION InsertaServicioOdontologico(c_nro_ruc_presta_servi text, c_nro_sede_presta_servi text,
+    c_nro_tip_docpago text, c_nro_doc_pago text, c_nro_correla_aten smallint,
+    c_nro_correla_serproc_aten text, c_cod_pieza_dent text, c_cod_super_denta text,
+    c_nro_recep_eps text)
+RETURNS void LANGUAGE sql AS $$
+    INSERT INTO servicios_odontologicos VALUES (
+        c_nro_ruc_presta_servi, c_nro_sede_presta_servi, c_nro_tip_docpago, c_nro_doc_pago,
+        c_nro_correla_aten, c_nro_correla_serproc_aten, c_cod_pieza_dent, c_cod_super_denta,
+        c_nro_recep_eps);
+$$;
+
 -- Validation errors of a lote. The caller writes them outside the batch transaction, so they
 -- stay whether the lote is committed or rolled back.
 CREATE TABLE errores (

@@ -155,7 +155,7 @@ Public Class Diagnosticos
 #End Region
     ''' <summary>
     ''' The 11 characters are checked one by one with Char.IsNumber; any character that fails counts
-    ''' as an error.
+    ''' as an error, and so does a value of any other length.
     ''' </summary>
     Public Function RucEntidadFactura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim j As Integer = 0
@@ -176,6 +176,7 @@ Public Class Diagnosticos
                     Next
                 End If
             End If
+            If Len(Valor) <> 11 Then j += 1
 
             If j = 0 Then
                 RucEntidadFactura = True
@@ -194,7 +195,7 @@ Public Class Diagnosticos
         End Try
     End Function
     ''' <summary>
-    ''' Characters are tested only when the value is exactly 5 long.
+    ''' Characters are tested only when the value is exactly 5 long; any other length fails.
     ''' </summary>
     Public Function SedeFActura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         SedeFActura = False
@@ -211,6 +212,7 @@ Public Class Diagnosticos
                 End If
             Next
         End If
+        If Len(Valor) <> 5 Then j += 1
 
         If j > 0 Then
             SedeFActura = False
@@ -264,8 +266,11 @@ Public Class Diagnosticos
                 End If
             Next
         End If
-        ' A missing hyphen counts as an error whatever the length.
-        If InStr(Valor, "-") = 0 Then j += 1
+        ' A missing or leading hyphen counts as an error whatever the length, and so do a serie that
+        ' does not fit a Short and a number that does not fit an Integer (a second hyphen included),
+        ' as they are parsed below.
+        Posicion = InStr(Valor, "-")
+        If Posicion < 2 OrElse Not Short.TryParse(Mid(Valor, 1, Posicion - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Integer.TryParse(Mid(Valor, Posicion + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then j += 1
 
         If j > 0 Then
             ValNumeroDocPago = False
@@ -302,9 +307,8 @@ Public Class Diagnosticos
         Next
 
 
-        ' A value is rejected only when it has no digit at all. An empty value, or one with at
-        ' least one digit among other characters, is accepted.
-        If j > 0 And Not SoloNumeros Then
+        ' Any character other than a digit rejects the value. An empty value is accepted.
+        If j > 0 Then
             CorrelativoAtencion = False
             Me.pCorreAtencion = Valor
             Me.pDESCRIPCION = "Diagnosticos = Número Correlativo de Atención no Valido"
@@ -428,10 +432,9 @@ Public Class Diagnosticos
                 ContErrores += 1
             End If
 
-            ' The clinic lookup uses the raw columns 1-11 and 12-16 saved in cValor1 and cValor2,
-            ' not any corrected RUC or sede, so a correction to field 1 or 2 does not change this
-            ' result.
-            If Not bExisteClinica(cValor1, cValor2) Then 'Nueva Validación- Consulta BD
+            ' The clinic lookup uses the RUC and sede as checked above, after their corrections, so
+            ' a correction to field 1 or 2 can clear this error.
+            If Not bExisteClinica(Me.pRucFactura, Me.pSedeFactura) Then 'Nueva Validación- Consulta BD
                 ContErrores += 1
             End If
 

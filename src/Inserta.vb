@@ -797,7 +797,7 @@ Public Class Inserta
                         ' reception number goes through LlenaCeros, and the result is what the
                         ' text-file names are matched against and what is sent to INSUNIX.
                         If Len(v_num_recepcion) < 7 Then
-                            v_num_recepcion = oInsertarDatos.LlenaCeros(v_num_recepcion.Length, 7)
+                            v_num_recepcion = oInsertarDatos.LlenaCeros(Val(v_num_recepcion), 7)
                         End If
 
                         ' The sede is parsed as Long before it is concatenated, so "00012" matches
@@ -848,8 +848,10 @@ Public Class Inserta
 
                         ' DFAC, DATE, DFAR, DDIA and DSER are required. A missing one records
                         ' error 01, which setErrores writes, mails and registers, and the user is
-                        ' warned. Both upper- and lower-case patterns are tried, and a match in
-                        ' any subfolder of the zip also counts.
+                        ' warned; the zip is then left, its Admin copy deleted, and the
+                        ' transactions still open after the loop are rolled back. A misnamed
+                        ' trama is handled the same way. Both upper- and lower-case patterns are
+                        ' tried, and a match in any subfolder of the zip also counts.
                         If existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DFAC_*.txt") Or _
                            existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "dfac_*.txt") Then
                             f_existe_DFAC = True
@@ -859,6 +861,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DATE_*.txt") Or _
@@ -870,6 +873,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DFAR_*.txt") Or _
@@ -881,6 +885,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DDIA_*.txt") Or _
@@ -892,6 +897,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DSER_*.txt") Or _
@@ -903,6 +909,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         ' DDEN is optional: its absence raises no error, and its name is checked
@@ -925,6 +932,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If f_existe_DATE And existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DATE_" & v_nro_ruc & "_" & v_nro_sed & "_" & v_num_recepcion & "_" & v_corre_rece_eps & ".txt") Or _
@@ -936,6 +944,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If f_existe_DFAR And existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DFAR_" & v_nro_ruc & "_" & v_nro_sed & "_" & v_num_recepcion & "_" & v_corre_rece_eps & ".txt") Or _
@@ -947,6 +956,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If f_existe_DDIA And existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DDIA_" & v_nro_ruc & "_" & v_nro_sed & "_" & v_num_recepcion & "_" & v_corre_rece_eps & ".txt") Or _
@@ -958,6 +968,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If f_existe_DSER And existeArchivo(rutaDescarga & "\Admin\" & zippedCarpetaFile, "DSER_" & v_nro_ruc & "_" & v_nro_sed & "_" & v_num_recepcion & "_" & v_corre_rece_eps & ".txt") Or _
@@ -969,6 +980,7 @@ Public Class Inserta
                             tErrEstructura = f_novedad.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If f_existe_DDEN Then
@@ -983,6 +995,7 @@ Public Class Inserta
                                 tErrEstructura = f_novedad.ListaErrores()
                                 setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                                 MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                                Continue For
                             End If
                         End If
 
@@ -1035,7 +1048,7 @@ Public Class Inserta
                             iErr = iErrAct
                             ofile.WriteLine(" Hubo Errores al Validar DETALLE FACTURA")
                         Else
-                            TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
+                            Dim filasOrdenadas As DataRow() = TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
 
                             Dim svType_ant As String = ""
                             Dim sfactura_ant As String = ""
@@ -1055,10 +1068,9 @@ Public Class Inserta
                             ' Within one document (same type and number), every row must carry the
                             ' authorization number of the document's first row. The exception is
                             ' when either that first row or the current row has authorization type
-                            ' "99". Rows of one document must be contiguous: a document that
-                            ' reappears after another one starts a new group with a new reference
-                            ' number.
-                            For Each rdnTDet In TDet.Rows
+                            ' "99". The rows are walked sorted by document and correlative, so the
+                            ' rows of one document form one group wherever they stand in the file.
+                            For Each rdnTDet In filasOrdenadas
                                 cod_tip_prov = Trim(rdnTDet("C_NRO_RUC_PRESTA_SERVI"))
                                 sSede = Trim(rdnTDet("C_NRO_SEDE_PRESTA_SERVI"))
                                 svType = Trim(rdnTDet("C_NRO_TIP_DOCPAGO"))
@@ -1175,12 +1187,12 @@ Public Class Inserta
 
                         For Each rdn In TFac.Rows
 
-                            ' Inserts happen only when all five validators report 1. A single
-                            ' failing trama rejects every invoice of the lote, and both
-                            ' transactions are rolled back at the first invoice. These flags are
-                            ' the same for every invoice of the lote, so the result never changes
-                            ' between iterations.
-                            If ObjFac.PValidaFactura = 1 And ObjDetFac.PValidaDetalleFactura = 1 And ObjProd.PValidaProductos = 1 And ObjDiag.pValidaDiagnostico = 1 And ObjProc.PValidaProcedimientos = 1 Then
+                            ' Inserts happen only when all five validators report 1, and the dental
+                            ' one too when the lote has a DDEN trama. A single failing trama rejects
+                            ' every invoice of the lote, and both transactions are rolled back at
+                            ' the first invoice. These flags are the same for every invoice of the
+                            ' lote, so the result never changes between iterations.
+                            If ObjFac.PValidaFactura = 1 And ObjDetFac.PValidaDetalleFactura = 1 And ObjProd.PValidaProductos = 1 And ObjDiag.pValidaDiagnostico = 1 And ObjProc.PValidaProcedimientos = 1 And (Not f_existe_DDEN Or ObjOdo.PValidaOdontologia = 1) Then
                                 ''''''''''''''''''''''''''''''''
                                 '' VALIDAR EL NUMERO DE COMPROBANTE
                                 ''''''''''''''''''''''''''''''''''
@@ -1416,6 +1428,8 @@ Public Class Inserta
                                     End If
 
                                     InsertaProcedimientosServicios(TProc, rdn("idfactura"), oInsertarDatos)
+                                    ' The dental rows; TOdo is empty when the lote has no DDEN trama.
+                                    IngresaServiciosOdontologicos(TOdo, rdn("idfactura"), oInsertarDatos)
                                     ' verificando si se inicio la transaccion para cargar procedimientos relacionados a la factura 
                                     ' con exito, de lo contrario se abandona la carga atómica 
                                     ' del lote y se inicia la carga del siguiente lote
@@ -1513,7 +1527,7 @@ Public Class Inserta
                                 ' Only the file line pads the correlative to 5 characters; the
                                 ' database row gets the raw value.
                                 If sCorrelativo.Length < 5 Then
-                                    sCorrelativo = oInsertarDatos.LlenaCeros(sCorrelativo.Length, 5)
+                                    sCorrelativo = oInsertarDatos.LlenaCeros(Val(sCorrelativo), 5)
                                 End If
                                 oInsertaError = New InsertarDatos
                                 oInsertaError.InsertaErrores(rdnError("c_nro_ruc_presta_servi"), _
@@ -1673,17 +1687,18 @@ Public Class Inserta
                 Next
                 ' si hubo problemas al iniciar la creación de transações de cada conjunto de validación
                 '  se deshacen los cambios en la base de datos
-                If Not (oInsertarDatos.bProcesTEDEFOK) Then
+                If Not (oInsertarDatos.bProcesTEDEFOK) Or oInsertarDatos.bIniTrTEDEF Then
                     ' reiniciando la creacion de las transacciones
                     If oInsertarDatos.bIniTrTEDEF Then
                         ' Transactions still open are rolled back here when the loop was left
-                        ' early, for example when the user chose to stop after a failed start.
+                        ' early, for example when the user chose to stop after a failed start or
+                        ' a zip failed the structure checks.
                         Call rollbackTr(1, oInsertarDatos)
                     End If
                     vEstadoProc = 2
                 End If
 
-                If Not (oInsertarDatos.bProcesINSUNIXOK) Then
+                If Not (oInsertarDatos.bProcesINSUNIXOK) Or oInsertarDatos.bIniTrINSUNIX Then
                     ' reiniciando la creacion de las transacciones
                     If oInsertarDatos.bIniTrINSUNIX Then
                         Call rollbackTr(2, oInsertarDatos)
@@ -1722,7 +1737,8 @@ Public Class Inserta
             ' Any exception aborts the current zip. Both transactions are rolled back if started,
             ' and sLote is registered with state 2 and moved to Por_Procesar. The user sees the
             ' message, and the call returns False.
-            ofile.WriteLine("Insert - Error: " & ex.Message)
+            ' The log is already closed when the failure came after the end of the process.
+            If ofile.BaseStream IsNot Nothing Then ofile.WriteLine("Insert - Error: " & ex.Message)
             ofile.Close()
 
             If Not (oInsertarDatos Is Nothing) Then
@@ -1744,7 +1760,11 @@ Public Class Inserta
                 ' si se procesa con errores, se devuelve al punto de partida para ser revisado con la nueva estructura
 
                 Dim zippedFile As New FileInfo(sCarpeta & "\Comprimidos\" & sLote)
-                zippedFile.CopyTo(sCarpeta & "\Por_Procesar\" & sLote)
+                ' The zip may already be back in Por_Procesar, copied there for a state 2 before
+                ' the failure.
+                If Not File.Exists(sCarpeta & "\Por_Procesar\" & sLote) Then
+                    zippedFile.CopyTo(sCarpeta & "\Por_Procesar\" & sLote)
+                End If
                 zippedFile.Delete()
                 zippedFile = Nothing
 
@@ -1847,8 +1867,12 @@ Public Class Inserta
             cliente.Host = ServerSMTP
             ' The port arrives as text and is converted implicitly, so a non-numeric value throws.
             cliente.Port = strPuerto
-            cliente.EnableSsl = False
+            ' The connection turns into TLS (STARTTLS) before the credentials go out.
+            cliente.EnableSsl = True
             cliente.Send(mandarMail)
+            ' Disposing the message and its attachment releases the attached error file.
+            mandarMail.Attachments.Dispose()
+            mandarMail.Dispose()
 
             ofile.WriteLine("Estado de envio  : OK")
             ofile.WriteLine("Errores al enviar: Ninguno.")

@@ -92,9 +92,9 @@ Public Class InsertarDatos
             bProcesTEDEFOK = True
         Catch ex As Exception
             ' The exception is rethrown, and bProcesTEDEFOK is left False so code checking it
-            ' can see the start failed.
+            ' can see the start failed; no transaction is open.
             bProcesTEDEFOK = False
-            bIniTrTEDEF = True
+            bIniTrTEDEF = False
             Throw ex
         End Try
     End Sub
@@ -128,7 +128,7 @@ Public Class InsertarDatos
             bProcesINSUNIXOK = True
         Catch ex As Exception
             bProcesINSUNIXOK = False
-            bIniTrINSUNIX = True
+            bIniTrINSUNIX = False
             Throw ex
         End Try
     End Sub
@@ -752,7 +752,7 @@ Public Class InsertarDatos
 
     ''' <summary>
     ''' Left-pads iNum with zeros to iLimit characters. For example, (42, 5) gives "00042". A
-    ''' minus sign counts toward the length.
+    ''' minus sign counts toward the length, and a number already as long is returned as it is.
     ''' </summary>
     Public Function LlenaCeros(ByVal iNum As Integer, ByVal iLimit As Integer) As String
         Dim sCeros As String
@@ -769,9 +769,7 @@ Public Class InsertarDatos
                 Next
                 sCeros = sCeros & iNum.ToString
             Else
-                ' A value whose text already has iLimit or more characters returns "0", not
-                ' the number. For example, (12345, 5) gives "0".
-                sCeros = "0"
+                sCeros = iNum.ToString
             End If
 
             LlenaCeros = sCeros

@@ -121,10 +121,11 @@ Public Class Liquidaciones
 
             db.AddInParameter(Comando, "v_descripcion", DbType.String, v_descripcion)
             db.AddInParameter(Comando, "v_carpeta", DbType.String, v_carpeta)
-            ' The third argument is the output size, not the value passed in.
-            db.AddOutParameter(Comando, "v_salida", DbType.Int32, v_salida)
+            ' The third argument is the output size; the procedure's v_salida is returned.
+            db.AddOutParameter(Comando, "v_salida", DbType.Int32, 4)
 
             Dim iFilasAfectadas As Integer = db.ExecuteNonQuery(Comando)
+            Return CInt(db.GetParameterValue(Comando, "v_salida"))
         Catch ex As Exception
             Throw ex
         End Try
@@ -135,9 +136,11 @@ Public Class Liquidaciones
             Comando = db.GetStoredProcCommand("VExisteClinica")
 
             db.AddInParameter(Comando, "pRUC", DbType.String, cRUC)
-            ' The sede must be an integer string. Empty, non-numeric or out-of-range text throws
-            ' before the procedure runs, and the exception reaches the caller.
-            db.AddInParameter(Comando, "pID", DbType.Int64, Int64.Parse(cSede))
+            ' The sede is an integer string. Empty, non-numeric or out-of-range text matches no
+            ' clinic.
+            Dim lSede As Long
+            If Not Int64.TryParse(cSede, lSede) Then Return False
+            db.AddInParameter(Comando, "pID", DbType.Int64, lSede)
             ' The last argument is the size of the output parameter, not an initial value.
             db.AddOutParameter(Comando, "pResultado", DbType.Int16, 1)
 

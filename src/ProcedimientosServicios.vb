@@ -443,6 +443,8 @@ Public Class ProcedimientosServicios
                     End While
                 End If
             End If
+            '-Un RUC en blanco o de otra longitud tampoco es valido
+            If Len(Valor) <> 11 Then i += 1
             '-Valida que los caracteres evaluados sean solo Numéricos
             If i = 0 Then
                 b = True
@@ -466,7 +468,8 @@ Public Class ProcedimientosServicios
         End Try
     End Function
     ''' <summary>
-    ''' The sede must be 5 characters, and only then is each character checked for being numeric.
+    ''' The sede must be 5 characters, and only then is each character checked for being numeric;
+    ''' any other length fails.
     ''' </summary>
     Public Function SedeFActura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim letra As String
@@ -483,6 +486,7 @@ Public Class ProcedimientosServicios
                 End If
             End While
         End If
+        If Len(Valor) <> 5 Then i += 1
 
         If i > 0 Then
             b = False
@@ -547,6 +551,9 @@ Public Class ProcedimientosServicios
                 End If
             End While
         End If
+        '-Verifica que haya un '-' despues de la serie, que la serie quepa en Int16 y el numero en Int32
+        p = InStr(Valor, "-")
+        If p < 2 OrElse Not Int16.TryParse(Mid(Valor, 1, p - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Int32.TryParse(Mid(Valor, p + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then i += 1
         '-Valida que los caracteres evaluados sean solo Numéricos
         If i > 0 Then
             b = False
@@ -562,10 +569,6 @@ Public Class ProcedimientosServicios
             ' For example, "0001-000123" (11 characters) becomes "1-123". This normalized form is
             ' what goes into c_nro_doc_pago and into idFactura.
             p = InStr(Valor, "-") 'busca [-] en la cadena
-            ' The value must contain a "-". With none, p is 0 and Mid is called with length -1,
-            ' which throws. The series must fit Int16 (up to 32767) and the number must fit Int32,
-            ' or Parse throws. Either exception reaches ValidarProcedimientosServicios, which logs
-            ' it and rethrows.
             serie = CInt(Int16.Parse(Mid(Valor, 1, p - 1)))
             numero = CInt(Int32.Parse(Mid(Valor, p + 1)))
             Me.Pc_nro_doc_pago = serie + "-" + numero
@@ -591,7 +594,7 @@ Public Class ProcedimientosServicios
             End If
         End While
 
-        If p > 0 And i = False Then
+        If p > 0 Then
             b = False
             Me.Pc_nro_correla_presta = Valor
             Me.pDESCRIPCION = "Procedimientos y Servicios = Número Correlativo de Prestacion no Valido"
@@ -798,8 +801,8 @@ Public Class ProcedimientosServicios
     End Function
     ''' <summary>
     ''' The input is expected as an 8-character yyyyMMdd value. The slices (0,4), (4,2) and (6,2)
-    ''' hold only when Length is 8. A value shorter than 6 characters makes Substring throw. If a
-    ''' slice is not numeric, the function returns False without queuing a message.
+    ''' hold only when Length is 8. A value shorter than 6 characters makes Substring throw. Any
+    ''' failure, a slice that is not numeric included, queues the message for the field.
     ''' </summary>
     Public Function FechaProeceServiComplementario(ByVal FechaInicioAtencion As String, ByVal Fecha As String, ByVal iCampo As Integer) As Boolean
         Dim b As Boolean = False
@@ -821,26 +824,18 @@ Public Class ProcedimientosServicios
                             If Fecha >= FechaInicioAtencion Then
                                 b = True
                                 Me.Pc_fec_proce_comple = Fecha
-                            Else
-                                b = False
-                                Me.Pc_fec_proce_comple = Fecha
-                                Me.pDESCRIPCION = "Procedimientos y Servicios = Fecha no Valida"
-                                Me.pOBSERVACIONES = "Procedimientos y Servicios = Fecha del procedimiento es Menor a la Fecha Inicio Atención"
-                                ArrErr.Add("DSER  Fecha del procedimiento es Menor a la Fecha Inicio Atención")
-                                ArrErrCampo.Add(iCampo)
-                                ArrErrDato.Add(Fecha)
                             End If
-                        Else
-                            b = False
-                            Me.Pc_fec_proce_comple = Fecha
-                            Me.pDESCRIPCION = "Procedimientos y Servicios = Fecha no Valida"
-                            Me.pOBSERVACIONES = "Procedimientos y Servicios = Fecha del procedimiento es Menor a la Fecha Inicio Atención"
-                            ArrErr.Add("DSER  Fecha del procedimiento es Menor a la Fecha Inicio Atención")
-                            ArrErrCampo.Add(iCampo)
-                            ArrErrDato.Add(Fecha)
                         End If
                     End If
                 End If
+            End If
+            If Not b Then
+                Me.Pc_fec_proce_comple = Fecha
+                Me.pDESCRIPCION = "Procedimientos y Servicios = Fecha no Valida"
+                Me.pOBSERVACIONES = "Procedimientos y Servicios = Fecha del procedimiento es Menor a la Fecha Inicio Atención"
+                ArrErr.Add("DSER  Fecha del procedimiento es Menor a la Fecha Inicio Atención")
+                ArrErrCampo.Add(iCampo)
+                ArrErrDato.Add(Fecha)
             End If
             Return CBool(b)
         Catch ex As Exception
@@ -993,6 +988,7 @@ Public Class ProcedimientosServicios
                 End If
             Next
         End If
+        If Len(Valor) <> 14 Then i += 1
 
         '-Valida que los caracteres evaluados sean solo Numéricos
         If i > 0 Then
@@ -1052,6 +1048,7 @@ Public Class ProcedimientosServicios
                 End If
             Next
         End If
+        If Len(Valor) <> 14 Then i += 1
 
         '-Valida que los caracteres evaluados sean solo Numéricos
         If i > 0 Then
@@ -1112,6 +1109,7 @@ Public Class ProcedimientosServicios
                 End If
             Next
         End If
+        If Len(Valor) <> 14 Then i += 1
 
         '-Valida que los caracteres evaluados sean solo Numéricos
         If i > 0 Then
@@ -1173,6 +1171,7 @@ Public Class ProcedimientosServicios
                 End If
             Next
         End If
+        If Len(Valor) <> 14 Then i += 1
 
         '-Valida que los caracteres evaluados sean solo Numéricos
         If i > 0 Then
@@ -1330,6 +1329,7 @@ Public Class ProcedimientosServicios
                             End While
                         End If
                     End If
+                    If Len(Valor) <> 11 Then i += 1
 
                     If i = 0 Then
                         b = True
@@ -1670,8 +1670,8 @@ Public Class ProcedimientosServicios
 
             sDato = Mid(linea, 1, 11) ' ruc de entidad responsable de la factura
             ' sRUC and sSede keep the values read from the line. A correction for field 1 or 2
-            ' changes only sDato. So the clinic lookup, the classification lookup and the rubro
-            ' messages all use the values from the line.
+            ' changes only sDato, so the classification lookup and the rubro messages use the
+            ' values from the line; the clinic lookup uses the RUC and sede as checked.
             sRUC = sDato  'Para la impresión del reporte
             '===== E. Responsable de la Factura =========================================================
             If dRows IsNot Nothing Then
@@ -1703,7 +1703,7 @@ Public Class ProcedimientosServicios
             If Not SedeFActura(sDato, 2) Then xTErr += 1
 
             'Validar si existe Coincidencia de la Clinica en la DB
-            If Not bExisteClinica(sRUC, sSede) Then xTErr += 1
+            If Not bExisteClinica(Me.Pc_nro_ruc_presta_servi, Me.Pc_nro_sede_presta_servi) Then xTErr += 1
 
             sDato = Mid(linea, 17, 2)
             '===== Tipo de documento de pago ========================================================
@@ -2122,10 +2122,10 @@ Public Class ProcedimientosServicios
                     ' Each queued message becomes one TError row, and IDERROR is its 1-based
                     ' position within this line. DESCRIPCION takes pDESCRIPCION, which holds the
                     ' text of the last failure on the line, so every row of the line shares it.
-                    ' The text of each individual error goes to OBSERVACIONES. Both correlatives
-                    ' go through CInt here, so they must be numeric even on a failing line. j is
-                    ' stored as n9Digitos.
-                    EstructuraError((i + 1).ToString, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago.ToString, Format(Now, "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION, ArrErr(i).ToString, CInt(Me.Pc_nro_correla_presta), CInt(Me.Pc_nro_correla_serviproc), linea, j, iFila, CInt(ArrErrCampo(i)), ArrErrDato(i))
+                    ' The text of each individual error goes to OBSERVACIONES. A correlative that
+                    ' is blank or not numeric, which may be the very error being reported, goes in
+                    ' as 0. j is stored as n9Digitos.
+                    EstructuraError((i + 1).ToString, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago.ToString, Format(Now, "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION, ArrErr(i).ToString, If(IsNumeric(Me.Pc_nro_correla_presta), CInt(Me.Pc_nro_correla_presta), 0), If(IsNumeric(Me.Pc_nro_correla_serviproc), CInt(Me.Pc_nro_correla_serviproc), 0), linea, j, iFila, CInt(ArrErrCampo(i)), ArrErrDato(i))
                 Next
 
                 PValidaProcedimientos = 0

@@ -271,9 +271,7 @@ Public Class ProductosFarmacia
             '------------------------------------------
             If Valor = Nothing Or Valor = "" Then
             Else
-                ' Only an 11-character value is checked for digits. Nothing, empty or any other
-                ' length leaves iLongitud at 0 and is accepted. A space inside an 11-character
-                ' value fails.
+                ' Only an 11-character value is checked for digits. A space inside it fails.
                 If Len(Valor) = 11 Then
                     For Each cCaracter In Valor.ToCharArray
                         ' Char.IsNumber accepts any Unicode numeric character, not only 0-9; this
@@ -284,6 +282,8 @@ Public Class ProductosFarmacia
                     Next
                 End If
             End If
+            ' Nothing, empty or any other length fails as well.
+            If Len(Valor) <> 11 Then iLongitud += 1
             '------------------------------------------
             If iLongitud = 0 Then
                 RucEntidadFactura = True
@@ -310,7 +310,7 @@ Public Class ProductosFarmacia
         Dim iError As Integer = 0
         '-----------------------------------------------------------
         SedeFActura = False
-        ' Only a 5-character site is scanned; other lengths, empty or Nothing included, pass.
+        ' Only a 5-character site is scanned; other lengths, empty or Nothing included, fail.
         If Len(Valor) = 5 Then
             For Each cCaracter In Valor.ToCharArray
                 If Char.IsNumber(cCaracter) = False Then
@@ -318,6 +318,7 @@ Public Class ProductosFarmacia
                 End If
             Next
         End If
+        If Len(Valor) <> 5 Then iError = iError + 1
         '-----------------------------------------------------------
         If iError > 0 Then
             SedeFActura = False
@@ -364,8 +365,7 @@ Public Class ProductosFarmacia
         '-----------------------------------------------------------
         NumeroDocPago = False
         iLongitud = 0
-        ' Only an 11-character value is scanned, and hyphens may sit anywhere in it. Any other
-        ' length, empty included, leaves iLongitud at 0 and takes the success branch.
+        ' Only an 11-character value is scanned, and hyphens may sit anywhere in it.
         If Len(Valor) = 11 Then
             For Each cCaracter In Valor.ToCharArray
                 If cCaracter <> "-" Then
@@ -375,6 +375,10 @@ Public Class ProductosFarmacia
                 End If
             Next
         End If
+        ' Whatever the length, the value must hold a hyphen after the serie, the serie must fit a
+        ' Short and the number after the hyphen an Integer, as they are parsed below.
+        iPosGuion = InStr(Valor, "-")
+        If iPosGuion < 2 OrElse Not Short.TryParse(Mid(Valor, 1, iPosGuion - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Integer.TryParse(Mid(Valor, iPosGuion + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then iLongitud += 1
         '-----------------------------------------------------------
         If iLongitud > 0 Then
             NumeroDocPago = False
@@ -414,7 +418,7 @@ Public Class ProductosFarmacia
             End If
         Next
         '-----------------------------------------------
-        If iError > 0 And enc = False Then
+        If iError > 0 Then
             CorrelativoPrestacion = False
             '-- Variables de Error -----------------------------------------------------------------
             Pc_nro_correla_presta = Valor
@@ -716,7 +720,7 @@ Public Class ProductosFarmacia
             cCaracter = ""
             n = Len(Valor.LastIndexOf(".")) - 1
 
-            If Not Trim(Valor) Is Nothing Or Not Trim(Valor) = " " Then
+            If Trim(Valor) <> "" Then
                 For Each cCaracter In Valor.ToCharArray
                     If cCaracter <> "." Then
                         If cCaracter <> " " Then
@@ -729,8 +733,7 @@ Public Class ProductosFarmacia
                 Next
 
                 ' Unlike the other amounts, a space is accepted in the point position and in the
-                ' last two positions, so a field of 14 spaces passes. An empty value still throws
-                ' at Substring.
+                ' last two positions. A blank or empty value skips the whole check and passes.
                 If (Valor.Substring(Len(Valor) - 3, 1)) <> "." Then
                     If (Valor.Substring(Len(Valor) - 3, 1)) <> " " Then
                         iLongitud += 1
@@ -922,9 +925,8 @@ Public Class ProductosFarmacia
         Try
             '-------------------------------------
             Valor = Mid(Linea, 1, 11)
-            ' xdato and cCadena keep the RUC and site exactly as read from the line, taken before
-            ' the correction override, so the clinic lookup below always uses the line values and
-            ' a corrected RUC or site does not change its result.
+            ' xdato and cCadena keep the RUC and site exactly as read from the line; the clinic
+            ' lookup below uses them as checked, after any correction.
             xdato = Valor
             '-------- RUC DE LA CLINICA
             If Not dRows Is Nothing Then
@@ -956,7 +958,7 @@ Public Class ProductosFarmacia
 
             ' A missing clinic is recorded against field 2 with the site as datum, so field 2 can
             ' carry two errors for one line (bad site and unknown clinic).
-            If bExisteClinica(xdato, cCadena) = False Then iError = iError + 1
+            If bExisteClinica(Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi) = False Then iError = iError + 1
 
 
 
@@ -1188,13 +1190,12 @@ Public Class ProductosFarmacia
                     ' DESCRIPCION is pDESCRIPCION, which holds only the last failing check's text,
                     ' so every row of the line shares it; the per-error text is in OBSERVACIONES.
                     ' IDFACTURA receives only the payment document number. Both correlatives go
-                    ' into Integer parameters, so they must be numeric text here; a blank or
-                    ' non-numeric value throws InvalidCastException, which the catch below logs
-                    ' and rethrows. The "/" and ":" in the date format take the current culture's
-                    ' separators.
+                    ' into Integer parameters: a blank or non-numeric one, which may be the very
+                    ' error being reported, goes in as 0. The "/" and ":" in the date format take
+                    ' the current culture's separators.
                     EstructuraError(a + 1, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, _
                     Pc_nro_doc_pago.ToString(), Format(Now(), "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION, ArrErr.Item(a).ToString(), _
-                    Pc_nro_correla_presta, Pc_cod_correla_produc, Linea, 0, iFila, ArrErrCampo(a), ArrErrDato(a))
+                    If(IsNumeric(Pc_nro_correla_presta), CInt(Pc_nro_correla_presta), 0), If(IsNumeric(Pc_cod_correla_produc), CInt(Pc_cod_correla_produc), 0), Linea, 0, iFila, ArrErrCampo(a), ArrErrDato(a))
                 Next
                 PValidaProductos = 0
                 ' Clearing after the rows are written keeps the three lists in step and starts the

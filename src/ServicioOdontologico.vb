@@ -185,6 +185,8 @@ Public Class ServicioOdontologico
                     Next
                 End If
             End If
+            ' A blank value or one of any other length is rejected too.
+            If Len(Valor) <> 11 Then n9 += 1
 
             If n9 = 0 Then
                 RucEntidadFactura = True
@@ -210,7 +212,8 @@ Public Class ServicioOdontologico
 
         SedeFActura = False
         n9 = 0
-        ' The characters are inspected only when the value is exactly five characters long.
+        ' The characters are inspected only when the value is exactly five characters long; a blank
+        ' value or one of any other length is rejected.
         If Len(Valor) = 5 Then
             For Each ncar In Valor.ToCharArray
                 If Char.IsNumber(CChar(ncar)) = False Then
@@ -218,6 +221,7 @@ Public Class ServicioOdontologico
                 End If
             Next
         End If
+        If Len(Valor) <> 5 Then n9 += 1
         If n9 > 0 Then
             SedeFActura = False
             Pc_nro_sede_presta_servi = Valor
@@ -268,6 +272,10 @@ Public Class ServicioOdontologico
 
             Next
         End If
+        ' Whatever the length, a dash must follow the part before it, which must fit Int16, and
+        ' the part after it must fit Int32, as they are parsed below.
+        posCaracter = InStr(Valor, "-")
+        If posCaracter < 2 OrElse Not Int16.TryParse(Mid(Valor, 1, posCaracter - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Int32.TryParse(Mid(Valor, posCaracter + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then n9 += 1
         If n9 > 0 Then
             NumeroDocPago = False
             Pc_nro_doc_pago = Valor
@@ -279,9 +287,7 @@ Public Class ServicioOdontologico
         Else
             NumeroDocPago = True
             posCaracter = InStr(Valor, "-")
-            ' The part before the dash goes through Int16, so more than 32767 raises
-            ' OverflowException, which ValidarOdontologia logs and rethrows. Parsing drops leading
-            ' zeros: "0001-000123" becomes "1-123".
+            ' Parsing drops leading zeros: "0001-000123" becomes "1-123".
             sNuminicial = Int16.Parse(Mid(Valor, 1, posCaracter - 1))
             sNumfinal = Int32.Parse(Mid(Valor, posCaracter + 1))
             Pc_nro_doc_pago = sNuminicial + "-" + sNumfinal
@@ -433,10 +439,9 @@ Public Class ServicioOdontologico
             If SedeFActura(sTmpValidaDato, 2) = False Then
                 x9 += 1
             End If
-            ' The clinic lookup gets sCampo1 and sCampo2, the values read from the line, not a
-            ' corrected RUC or branch from dRows. It runs even when the RUC or branch check has
-            ' just failed.
-            If bExisteClinica(sCampo1, sCampo2) = False Then
+            ' The clinic lookup gets the RUC and branch as checked above, after any correction from
+            ' dRows. It runs even when the RUC or branch check has just failed.
+            If bExisteClinica(Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi) = False Then
                 x9 += 1
             End If
 

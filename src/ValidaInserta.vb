@@ -359,7 +359,7 @@ Public Class ValidaInserta
                         Dim lote As String = Mid(f.Name, 23, 7)
                         Dim fecha As String = Mid(f.Name, 31, 8)
 
-                        If Len(lote) < 7 Then lote = oInsertarDatos.LlenaCeros(lote.Length, 7)
+                        If Len(lote) < 7 Then lote = oInsertarDatos.LlenaCeros(Val(lote), 7)
 
                         ' Long.Parse drops leading zeros, so "00012" matches idclinica 12. A
                         ' non-numeric institution part throws and ends in the Catch block.
@@ -404,12 +404,16 @@ Public Class ValidaInserta
                             bFAC = True
                         Else
                             ' A missing required file is recorded, mailed to the clinic and shown
-                            ' to the user. The remaining checks still run.
+                            ' to the user, and the zip is left there: its Admin copy is gone and
+                            ' it cannot be validated. It stays registered with 0 and goes back to
+                            ' Por_Procesar after the loop. A misnamed trama is handled the same
+                            ' way.
                             Directory.Delete(zipFolder & "\Admin\" & sDir, True)
                             oErrores.EstructuraError("01", "NO EXISTE TRAMA Factura (DFAC TXT).")
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If existeArchivo(zipFolder & "\Admin\" & sDir, "DATE_*.txt") = True Or existeArchivo(zipFolder & "\Admin\" & sDir, "date_*.txt") Then
@@ -420,6 +424,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If existeArchivo(zipFolder & "\Admin\" & sDir, "DFAR_*.txt") = True Or existeArchivo(zipFolder & "\Admin\" & sDir, "dfar_*.txt") Then
@@ -430,6 +435,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If existeArchivo(zipFolder & "\Admin\" & sDir, "DDIA_*.txt") = True Or existeArchivo(zipFolder & "\Admin\" & sDir, "ddia_*.txt") Then
@@ -440,6 +446,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If existeArchivo(zipFolder & "\Admin\" & sDir, "DSER_*.txt") = True Or existeArchivo(zipFolder & "\Admin\" & sDir, "dser_*.txt") Then
@@ -450,6 +457,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         ' The dental file is optional, so its absence is not an error.
@@ -466,6 +474,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
 
@@ -477,6 +486,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If (bDFAR = True) And (existeArchivo(zipFolder & "\Admin\" & sDir, "DFAR_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt") = True) Or existeArchivo(zipFolder & "\Admin\" & sDir, "dfar_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt") = True Then
@@ -487,6 +497,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If (bDDIA = True) And (existeArchivo(zipFolder & "\Admin\" & sDir, "DDIA_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt") = True) Or existeArchivo(zipFolder & "\Admin\" & sDir, "ddia_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt") = True Then
@@ -497,6 +508,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         If (bDSER = True) And (existeArchivo(zipFolder & "\Admin\" & sDir, "DSER_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt") = True) Or existeArchivo(zipFolder & "\Admin\" & sDir, "dser_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt") = True Then
@@ -507,6 +519,7 @@ Public Class ValidaInserta
                             dtError = oErrores.ListaErrores()
                             setErrores(dtError, f, ruta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                            Continue For
                         End If
 
                         ' The dental name is checked only when some DDEN file exists.
@@ -519,6 +532,7 @@ Public Class ValidaInserta
                                 dtError = oErrores.ListaErrores()
                                 setErrores(dtError, f, ruta, oInsertarDatos)
                                 MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
+                                Continue For
                             End If
                         End If
 
@@ -555,7 +569,7 @@ Public Class ValidaInserta
                             errores_ant = errores_act
                             sw.WriteLine(" Hubo Errores al Validar DETALLE FACTURA")
                         Else
-                            TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
+                            Dim filasOrdenadas As DataRow() = TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
 
                             Dim vRucSelect As String
                             Dim vSedeSelect As String
@@ -572,7 +586,7 @@ Public Class ValidaInserta
                             Dim vCodDocAutoPrestaSelect_AUX As String = ""
                             Dim vNumDocAutoPrestaSelect_AUX As String = ""
 
-                            For Each rDet As DataRow In TDet.Rows
+                            For Each rDet As DataRow In filasOrdenadas
                                 vRucSelect = Trim(rDet.Item("C_NRO_RUC_PRESTA_SERVI"))
                                 vSedeSelect = Trim(rDet.Item("C_NRO_SEDE_PRESTA_SERVI"))
                                 vTipoDocPagoSelect = Trim(rDet.Item("C_NRO_TIP_DOCPAGO"))
@@ -584,10 +598,11 @@ Public Class ValidaInserta
                                 vCodDocAutoPrestaSelect = Trim(rDet.Item("C_COD_DOC_AUTORI_PRESTA"))
                                 vNumDocAutoPrestaSelect = Trim(rDet.Item("C_NRO_DOC_AUTORI_PRESTA"))
 
-                                ' Rows are compared in their stored order. Each run of rows with
-                                ' the same payment document type and number is checked against the
-                                ' first row of that run. A document whose rows are not adjacent
-                                ' starts a new run each time it reappears.
+                                ' Rows are compared sorted by payment document type, number and
+                                ' correlative. Each run of rows with the same payment document type
+                                ' and number is checked against the first row of that run, so the
+                                ' rows of one document are compared together wherever they stand in
+                                ' the file.
                                 If (vTipoDocPagoSelect_AUX <> vTipoDocPagoSelect) Or (vNumDocPagoSelect_AUX <> vNumDocPagoSelect) Then
                                     vTipoDocPagoSelect_AUX = vTipoDocPagoSelect
                                     vNumDocPagoSelect_AUX = vNumDocPagoSelect
@@ -743,7 +758,7 @@ Public Class ValidaInserta
                                 ' Padding to five characters applies only to the text line. The
                                 ' database receives the raw value.
                                 If facErr.Length < 5 Then
-                                    facErr = oInsertarDatos.LlenaCeros(facErr.Length, 5)
+                                    facErr = oInsertarDatos.LlenaCeros(Val(facErr), 5)
                                 End If
                                 Dim oInsertarErrores As New InsertarDatos
                                 oInsertarErrores.InsertaErrores(dr("c_nro_ruc_presta_servi"), dr("c_nro_sede_presta_servi"), dr("c_nro_tip_docpago"), dr("IDFACTURA"), CType(dr("FECHAREGISTRO"), Date).ToShortDateString, dr("DESCRIPCION"), dr("OBSERVACIONES"), f.Name.ToString, dr("C_NRO_CORRE_PRESTA"), dr("C_NRO_CORRE_ATE"), 2, 4, "")
@@ -891,7 +906,8 @@ Public Class ValidaInserta
                 Return True
             End If
         Catch ex As Exception
-            sw.WriteLine("Insert - Error: " & ex.Message)
+            ' The log is already closed when the failure came after the end of the process.
+            If sw.BaseStream IsNot Nothing Then sw.WriteLine("Insert - Error: " & ex.Message)
             sw.Close()
 
             If (Not (oInsertarDatos Is Nothing)) Then
@@ -904,7 +920,11 @@ Public Class ValidaInserta
                 oInsertarDatos2 = Nothing
 
                 Dim file As New FileInfo(ruta & "\Comprimidos\" & archivoLote)
-                file.CopyTo(ruta & "\Por_Procesar\" & archivoLote)
+                ' The zip may already be back in Por_Procesar, copied there for a state 2 before
+                ' the failure.
+                If Not System.IO.File.Exists(ruta & "\Por_Procesar\" & archivoLote) Then
+                    file.CopyTo(ruta & "\Por_Procesar\" & archivoLote)
+                End If
                 file.Delete()
                 file = Nothing
             End If
@@ -964,15 +984,18 @@ Public Class ValidaInserta
 
             Dim oclieMail = New SmtpClient()
 
-            ' The sender address doubles as the SMTP user name, and the connection is not
-            ' encrypted.
+            ' The sender address doubles as the SMTP user name. The connection turns into TLS
+            ' (STARTTLS) before the credentials go out.
             oclieMail.Credentials = New NetworkCredential(StrDesde, strPasss)
             oclieMail.Host = ServerSMTP
             oclieMail.Port = strPuerto
-            oclieMail.EnableSsl = False
+            oclieMail.EnableSsl = True
             oclieMail.Send(oMsg)
 
             If Not (oclieMail Is Nothing) Then oclieMail = Nothing
+            ' Disposing the message and its attachment releases the attached error file.
+            oMsg.Attachments.Dispose()
+            oMsg.Dispose()
             If Not (oMsg Is Nothing) Then oMsg = Nothing
 
             Swlog.WriteLine("Estado de envio  : OK")

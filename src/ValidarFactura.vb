@@ -425,7 +425,8 @@ Public Class ValidarFactura
             'Nº de Documento Único (RUC)
             valida_hora = Mid(Linea, 26, 11)
             ' KMDato and iSede keep the RUC and site as read from the line, before any correction
-            ' row is applied. bExisteClinica looks the clinic up with these two values.
+            ' row is applied. bExisteClinica looks the clinic up with the values as checked, after
+            ' any correction.
             KMDato = valida_hora
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
@@ -455,7 +456,7 @@ Public Class ValidarFactura
             If Not ValSedeFacturador(valida_hora, 7) Then Contador += 1
 
             ' Counted as one more failure alongside the RUC and site checks.
-            If Not bExisteClinica(KMDato, iSede) Then Contador += 1
+            If Not bExisteClinica(Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi) Then Contador += 1
 
             valida_hora = Mid(Linea, 42, 2)
             If Not dRows Is Nothing Then
@@ -948,8 +949,8 @@ Public Class ValidarFactura
     ''' Expects eight characters in the form AAAAMMDD. With length 8, Substring(4, Length - 6) and
     ''' Substring(6, Length - 6) each take two characters, the month and the day. The parts are
     ''' joined as "year/month/day" and IsDate decides, so month 13 or day 32 fails. A value shorter
-    ''' than four characters throws. Once the three parts are numeric, the value is stored in
-    ''' Pd_fec_envio whether or not it is a valid date.
+    ''' than four characters throws. The value is stored in Pd_fec_envio whether or not it is a
+    ''' valid date, and any failure, a non-numeric part included, is recorded for its field.
     ''' </summary>
     Public Function EsFecha(ByVal fecha As String, ByVal iCampo As Integer) As Boolean
         Dim anno, el_mes, dia As Object
@@ -966,15 +967,6 @@ Public Class ValidarFactura
                         If IsDate(fech) Then
                             EsFecha = True
                             Pd_fec_envio = fecha
-                        Else
-
-                            EsFecha = False
-                            Pd_fec_envio = fecha
-                            pDESCRIPCION = "Factura = Fecha no Válida"
-                            ArrErr.Add("DFAC  La Fecha Registrada no Corresponde la Formato AAAAMMDD")
-                            pOBSERVACIONES = "Factura = La Fecha Registrada no Corresponde la Formato AAAAMMDD"
-                            ArrErrCampo.Add(iCampo)
-                            ArrErrDato.Add(fecha)
                         End If
 
                     End If
@@ -984,32 +976,38 @@ Public Class ValidarFactura
 
 
         End If
+        If Not EsFecha Then
+            Pd_fec_envio = fecha
+            pDESCRIPCION = "Factura = Fecha no Válida"
+            ArrErr.Add("DFAC  La Fecha Registrada no Corresponde la Formato AAAAMMDD")
+            pOBSERVACIONES = "Factura = La Fecha Registrada no Corresponde la Formato AAAAMMDD"
+            ArrErrCampo.Add(iCampo)
+            ArrErrDato.Add(fecha)
+        End If
     End Function
     ''' <summary>
-    ''' Expects HHMMSS. With six characters each Substring takes two, and hours above 23 or minutes
-    ''' or seconds above 59 give False.
+    ''' Expects HHMMSS. With six characters each Substring takes two. Hours above 23, minutes or
+    ''' seconds above 59 and non-numeric parts give False and are recorded for the field.
     ''' </summary>
     Public Function EsHora(ByVal hora As String, ByVal iCampo As Integer) As Boolean
         EsHora = False 'si no se ha indicao lo contrario, ponemos que no es una hora
         If IsNumeric(Trim(hora.Substring(0, 2))) Then 'si no es un número entonces no es una hora o de hecho 10:a:00
-            If Integer.Parse(Trim(hora.Substring(0, 2))) > 23 Then Exit Function
-            If IsNumeric(Trim(hora.Substring(2, hora.Length - 4))) Then
-                If Integer.Parse(Trim(hora.Substring(2, hora.Length - 4))) > 59 Then Exit Function
-                If IsNumeric(Trim(hora.Substring(4, hora.Length - 4))) Then
+            If Not Integer.Parse(Trim(hora.Substring(0, 2))) > 23 AndAlso IsNumeric(Trim(hora.Substring(2, hora.Length - 4))) Then
+                If Not Integer.Parse(Trim(hora.Substring(2, hora.Length - 4))) > 59 AndAlso IsNumeric(Trim(hora.Substring(4, hora.Length - 4))) Then
                     If Not Integer.Parse(Trim(hora.Substring(4, hora.Length - 4))) > 59 Then
                         EsHora = True
                         Pd_hora_envio = hora
-                    Else
-                        EsHora = False
-                        Pd_hora_envio = hora
-                        pDESCRIPCION = "Hora no Válida"
-                        pOBSERVACIONES = "La Hora Registrada no Corresponde la Formato HHMMSS"
-                        ArrErr.Add("DFAC  La Hora Registrada no Corresponde la Formato HHMMSS")
-                        ArrErrCampo.Add(iCampo)
-                        ArrErrDato.Add(hora)
                     End If
                 End If
             End If
+        End If
+        If Not EsHora Then
+            Pd_hora_envio = hora
+            pDESCRIPCION = "Hora no Válida"
+            pOBSERVACIONES = "La Hora Registrada no Corresponde la Formato HHMMSS"
+            ArrErr.Add("DFAC  La Hora Registrada no Corresponde la Formato HHMMSS")
+            ArrErrCampo.Add(iCampo)
+            ArrErrDato.Add(hora)
         End If
     End Function
     Public Function ValTipoLote(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
@@ -1076,6 +1074,8 @@ Public Class ValidarFactura
                     Next
                 End If
             End If
+            ' A blank value or one of any other length is not a RUC either.
+            If Len(Valor) <> 11 Then j = j + 1
 
             If j = 0 Then
                 ValRucFacturador = True
@@ -1131,8 +1131,9 @@ Public Class ValidarFactura
         End If
     End Function
     ''' <summary>
-    ''' Counts characters other than digits and '-' in an 11-character value. On success the stored
-    ''' value is normalized; on failure the raw text is kept.
+    ''' Counts characters other than digits and '-' in an 11-character value; whatever the length,
+    ''' the value must also split at its first '-' into a serie that fits Int16 and a number that
+    ''' fits Int32. On success the stored value is normalized; on failure the raw text is kept.
     ''' </summary>
     Public Function ValNumeroDocPago(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim i As Integer
@@ -1149,6 +1150,8 @@ Public Class ValidarFactura
                 End If
             Next
         End If
+        i = InStr(Valor, "-")
+        If i < 2 OrElse Not Int16.TryParse(Mid(Valor, 1, i - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Int32.TryParse(Mid(Valor, i + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then j = j + 1
 
         If j > 0 Then
             ValNumeroDocPago = False
@@ -1162,8 +1165,7 @@ Public Class ValidarFactura
             ValNumeroDocPago = True
             i = InStr(Valor, "-")
             ' This drops the leading zeros on each side of the first '-', so "001-0000123" becomes
-            ' "1-123". The part before '-' must fit Int16 (up to 32767) and the part after it must
-            ' fit Int32, or Parse throws. This normalized text is what goes into idFactura.
+            ' "1-123". This normalized text is what goes into idFactura.
             Dim nMasterPago As String = Int16.Parse(Mid(Valor, 1, i - 1))
             Dim nPago As String = Int32.Parse(Mid(Valor, i + 1))
             Pc_nro_doc_pago = nMasterPago & "-" & nPago
@@ -1186,7 +1188,8 @@ Public Class ValidarFactura
         End If
     End Function
     ''' <summary>
-    ''' Same AAAAMMDD parsing as EsFecha, but the value is stored in nc_fec_emision.
+    ''' Same AAAAMMDD parsing and error recording as EsFecha, but the value is stored in
+    ''' nc_fec_emision.
     ''' </summary>
     Public Function FechaEmision(ByVal fecha As String, ByVal iCampo As Integer) As Boolean
         Dim anno, el_mes, dia As Object
@@ -1203,19 +1206,18 @@ Public Class ValidarFactura
                         If IsDate(fech) Then
                             FechaEmision = True
                             nc_fec_emision = fecha
-                        Else
-
-                            FechaEmision = False
-                            nc_fec_emision = fecha
-                            pDESCRIPCION = "Fecha de Emisión No Valida"
-                            pOBSERVACIONES = "La Fecha de Emisión no corresponde al Formato AAAAMMDD"
-                            ArrErr.Add("DFAC  La Fecha de Emisión no corresponde al Formato AAAAMMDD")
-                            ArrErrCampo.Add(iCampo)
-                            ArrErrDato.Add(fecha)
                         End If
                     End If
                 End If
             End If
+        End If
+        If Not FechaEmision Then
+            nc_fec_emision = fecha
+            pDESCRIPCION = "Fecha de Emisión No Valida"
+            pOBSERVACIONES = "La Fecha de Emisión no corresponde al Formato AAAAMMDD"
+            ArrErr.Add("DFAC  La Fecha de Emisión no corresponde al Formato AAAAMMDD")
+            ArrErrCampo.Add(iCampo)
+            ArrErrDato.Add(fecha)
         End If
     End Function
     ''' <summary>
@@ -1270,10 +1272,12 @@ Public Class ValidarFactura
     ''' <summary>
     ''' For mechanisms "02" and "05" the start date must be a valid AAAAMMDD date. For any other
     ''' mechanism the field must be exactly eight spaces. When EsFecha has already recorded a
-    ''' failure, this adds a second entry for the same field.
+    ''' failure, this adds a second entry for the same field. EsFecha stores what it checks as the
+    ''' send date, so the send date is put back after it.
     ''' </summary>
     Public Function FechaInicioPeriodo(ByVal Valor As String, ByVal MecaPago As String, ByVal iCampo As Integer) As Boolean
         FechaInicioPeriodo = False
+        Dim sFecEnvio As String = Pd_fec_envio
         If MecaPago = "02" Or MecaPago = "05" Then
             If EsFecha(Valor, iCampo) = True Then
                 FechaInicioPeriodo = True
@@ -1301,6 +1305,7 @@ Public Class ValidarFactura
                 ArrErrDato.Add(Valor)
             End If
         End If
+        Pd_fec_envio = sFecEnvio
     End Function
     ''' <summary>
     ''' For mechanisms "02" and "05" the amount may hold only digits, spaces and '.', with '.' third
@@ -1540,7 +1545,7 @@ Public Class ValidarFactura
             Next
             If j > 0 Then
                 MontoTotalFactura = False
-                Pf_monto_prepactado = Valor
+                Pf_monto_total = Valor
                 pDESCRIPCION = "Monto Total No Valido"
                 pOBSERVACIONES = "El Monto Total no corresponde al rango Númerico [0-9]"
                 ArrErr.Add("DFAC  El Monto Total no corresponde al rango Númerico [0-9]")
@@ -1548,8 +1553,10 @@ Public Class ValidarFactura
                 ArrErrDato.Add(Valor)
             Else
                 If MecaPago = "02" Or MecaPago = "05" Then
-                    Dim MPREIGV As Double = CDbl(MPrepactado) + CDbl(MIgv)
-                    If MPREIGV = CDbl(Valor) Then
+                    ' Val reads a blank or malformed amount, already reported by its own check, as
+                    ' 0. The sum is rounded to two places before it is compared, as below.
+                    Dim MPREIGV As Double = Val(MPrepactado) + Val(MIgv)
+                    If Math.Round(MPREIGV, 2) = CDbl(Valor) Then
                         MontoTotalFactura = True
                         Pf_monto_total = Valor
                     Else
@@ -1568,7 +1575,7 @@ Public Class ValidarFactura
                         ArrErrDato.Add(Valor)
                     End If
                 Else
-                    Dim MNETOIGV As Double = CDbl(MontoNeto.Trim()) + CDbl(MIgv.Trim())
+                    Dim MNETOIGV As Double = Val(MontoNeto.Trim()) + Val(MIgv.Trim())
                     ' The sum is rounded to two places and formatted as "#0.00" before the text
                     ' comparison, so a binary tail on the Double sum cannot fail the check. For
                     ' example, neto "100.10" plus IGV "18.02" gives "118.12", which is matched

@@ -149,7 +149,19 @@ Public Class PruebasProcesar
         Assert.Contains("01  " & RUC & " 00001", File.ReadAllText(errores(0)))
         Assert.Contains("NO EXISTE TRAMA Disgnosticos (DDIA TXT).", File.ReadAllText(errores(0)))
         Assert.Contains(Correos().Skip(antes), Function(m) m.Contains("facturacion@clinica-sanmarcos.local"))
-        Assert.NotEqual("", Estado(zip))
+        ' The zip is left registered with structure errors, not ended by an exception.
+        Assert.DoesNotContain(g.Mensajes, Function(m) m.StartsWith("Problemas al cargar el lote"))
+        Assert.Equal("0", Estado(zip))
+        Assert.True(File.Exists(Path.Combine(Ruta(), "Por_Procesar", zip)))
+
+        ' Inserta's own checks leave such a zip the same way.
+        File.Move(Path.Combine(Ruta(), "Por_Procesar", zip), Path.Combine(Ruta(), "Comprimidos", zip))
+        Dim g2 As New Guion
+        Dim cargado As Boolean = True
+        g2.Correr(Sub() cargado = New Validador_TEDEF.Inserta().Insert("CLINICA EJEMPLO SAN MARCOS", zip, Nothing, False, 0))
+        Assert.False(cargado)
+        Assert.DoesNotContain(g2.Mensajes, Function(m) m.StartsWith("Problemas al cargar el lote"))
+        Assert.Equal("0", Estado(zip))
         Assert.True(File.Exists(Path.Combine(Ruta(), "Por_Procesar", zip)))
     End Sub
 
@@ -163,6 +175,28 @@ Public Class PruebasProcesar
         Dim errores As String() = Directory.GetFiles(Path.Combine(Ruta(), "Errores", Path.GetFileNameWithoutExtension(zip)))
         Assert.Contains("02  " & RUC & " 00001", File.ReadAllText(errores(0)))
         Assert.Contains("VERIFICAR NOMBRE (DDIA TXT)", File.ReadAllText(errores(0)))
+        Assert.DoesNotContain(g.Mensajes, Function(m) m.StartsWith("Problemas al cargar el lote"))
+        Assert.Equal("0", Estado(zip))
+    End Sub
+
+    <Fact>
+    Public Sub Un_lote_con_DDEN_carga_sus_servicios_odontologicos_y_un_error_en_DDEN_no_lo_deja_cargar()
+        Dim tramas As String() = {"dfac", "date", "dfar", "ddia", "dser", "dden"}
+        Limpiar()
+        Crear("0000112", "001-0000112", tramas:=tramas)
+        Dim g As New Guion
+        g.Cuando("frmDecidirPorLote", Decidir(2))
+        g.Procesar("61")
+        Assert.Equal(1, Cuenta("Oracle", "servicios_odontologicos", "1-112"))
+
+        Limpiar()
+        Dim zip As String = Crear("0000113", "001-0000113", Sub(t, l) If t = "dden" Then l(0) = Poner(l(0), 40, "X"), tramas)
+        Dim conError As New Guion
+        conError.Cuando("frmListaErrores", Sub(f) DirectCast(f, Validador_TEDEF.frmListaErrores).btnCancelar.PerformClick())
+        conError.Cuando("frmDecidirPorLote", Decidir(2))
+        conError.Procesar("61")
+        Assert.Equal(0, Cuenta("Oracle", "factura", "1-113"))
+        Assert.Equal("2", Estado(zip))
     End Sub
 
     <Fact>

@@ -1,9 +1,12 @@
-' Stand-in for the insurer's mail server: a plain SMTP server on localhost that accepts every
-' message (no authentication, no relay) and keeps each one as a .eml file in a folder, where a
-' try or a test can read it. Usage: SmtpStandIn.exe <port> <folder>
+' Stand-in for the insurer's mail server: an SMTP server on localhost that accepts every message
+' (no authentication, no relay) once the client has turned the connection into TLS with
+' STARTTLS, and keeps each one as a .eml file in a folder, where a try or a test can read it.
+' Usage: SmtpStandIn.exe <port> <folder> <certificate for localhost, .pfx without password>
 Imports System.IO
 Imports System.Net
+Imports System.Net.Security
 Imports System.Net.Sockets
+Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 
 Module Servidor
@@ -11,6 +14,7 @@ Module Servidor
     Sub Main(ByVal args() As String)
         Dim puerto As Integer = Integer.Parse(args(0))
         Dim carpeta As String = args(1)
+        Dim certificado As New X509Certificate2(args(2), "")
         Directory.CreateDirectory(carpeta)
         Dim oyente As New TcpListener(IPAddress.Loopback, puerto)
         oyente.Start()
@@ -19,26 +23,43 @@ Module Servidor
         Do
             Using cliente As TcpClient = oyente.AcceptTcpClient()
                 Try
-                    n = Atender(cliente.GetStream(), carpeta, n)
+                    n = Atender(cliente.GetStream(), carpeta, n, certificado)
                 Catch ex As IOException
                     ' A client that went away ends only its own session.
+                Catch ex As System.Security.Authentication.AuthenticationException
+                    ' So does one that refused the certificate.
                 End Try
             End Using
         Loop
     End Sub
 
     ''' <summary>
-    ''' One SMTP session; every DATA block becomes a file named after the time and a counter.
+    ''' One SMTP session; every DATA block becomes a file named after the time and a counter. No
+    ''' message is taken before STARTTLS.
     ''' </summary>
-    Private Function Atender(ByVal red As Stream, ByVal carpeta As String, ByVal n As Integer) As Integer
+    Private Function Atender(ByVal red As Stream, ByVal carpeta As String, ByVal n As Integer, ByVal certificado As X509Certificate2) As Integer
         Dim lector As New StreamReader(red, Encoding.ASCII)
         Dim escritor As New StreamWriter(red, Encoding.ASCII) With {.NewLine = vbCrLf, .AutoFlush = True}
+        Dim cifrado As Boolean = False
         escritor.WriteLine("220 localhost SMTP")
         Do
             Dim linea As String = lector.ReadLine()
             If linea Is Nothing Then Return n
-            Select Case linea.Split(" "c)(0).ToUpperInvariant()
-                Case "EHLO", "HELO", "MAIL", "RCPT", "RSET", "NOOP"
+            Dim orden As String = linea.Split(" "c)(0).ToUpperInvariant()
+            If Not cifrado AndAlso (orden = "MAIL" OrElse orden = "RCPT" OrElse orden = "DATA") Then orden = "STARTTLS primero"
+            Select Case orden
+                Case "EHLO"
+                    escritor.WriteLine(If(cifrado, "250 localhost", "250-localhost" & vbCrLf & "250 STARTTLS"))
+                Case "STARTTLS"
+                    escritor.WriteLine("220 Listo para TLS")
+                    Dim tls As New SslStream(red)
+                    tls.AuthenticateAsServer(certificado)
+                    lector = New StreamReader(tls, Encoding.ASCII)
+                    escritor = New StreamWriter(tls, Encoding.ASCII) With {.NewLine = vbCrLf, .AutoFlush = True}
+                    cifrado = True
+                Case "STARTTLS primero"
+                    escritor.WriteLine("530 Debe usar STARTTLS primero")
+                Case "HELO", "MAIL", "RCPT", "RSET", "NOOP"
                     escritor.WriteLine("250 OK")
                 Case "DATA"
                     escritor.WriteLine("354 Fin con <CRLF>.<CRLF>")
