@@ -6,14 +6,7 @@ cd "$(dirname "$0")"
 bash db/setup.sh
 dotnet build src/ValidadorTEDEF.vbproj -nologo -v q
 dotnet build stubs/SmtpStandIn/SmtpStandIn.vbproj -nologo -v q
-# The mail stand-in speaks TLS with a certificate for localhost, made once and trusted by Mono.
-cert=stubs/SmtpStandIn/bin/localhost
-if [ ! -f $cert.pfx ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=localhost -addext subjectAltName=DNS:localhost \
-    -keyout $cert.key -out $cert.crt 2>/dev/null
-  openssl pkcs12 -export -legacy -passout pass: -inkey $cert.key -in $cert.crt -out $cert.pfx
-  cert-sync --user $cert.crt >/dev/null
-fi
+bash stubs/SmtpStandIn/certificado.sh
 export LANG=es_PE.UTF-8 MONO_IOMAP=all
 pids=""
 trap 'kill $pids 2>/dev/null' EXIT
@@ -22,6 +15,6 @@ if [ -z "${DISPLAY:-}" ]; then
   pids="$pids $!"
   export DISPLAY=:99
 fi
-mono stubs/SmtpStandIn/bin/Debug/net48/SmtpStandIn.exe 2525 "$(pwd)/correos" $cert.pfx >/dev/null &
+mono stubs/SmtpStandIn/bin/Debug/net48/SmtpStandIn.exe 2525 "$(pwd)/correos" stubs/SmtpStandIn/bin/localhost.pfx >/dev/null &
 pids="$pids $!"
 mono src/bin/Debug/net48/ValidadorTEDEF.exe

@@ -57,6 +57,22 @@ Public Module Lotes
     End Function
 
     ''' <summary>
+    ''' The first line of a trama of data/lote_ok ("dfac", "date", ...).
+    ''' </summary>
+    Public Function Linea(ByVal trama As String) As String
+        Return File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "lote_ok", trama & "_" & RUC & "_00001_0000045_20261201.txt"))(0)
+    End Function
+
+    ''' <summary>
+    ''' A temporary trama file holding the lines, as a validator reads it.
+    ''' </summary>
+    Public Function Archivo(ByVal ParamArray lineas() As String) As String
+        Dim ruta As String = Path.GetTempFileName()
+        File.WriteAllLines(ruta, lineas)
+        Return ruta
+    End Function
+
+    ''' <summary>
     ''' Replaces the text at a 1-based position of a fixed-width line.
     ''' </summary>
     Public Function Poner(ByVal linea As String, ByVal posicion As Integer, ByVal valor As String) As String

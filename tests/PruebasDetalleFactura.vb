@@ -3,20 +3,10 @@
 ''' </summary>
 Public Class PruebasDetalleFactura
 
-    Private Shared Function Linea() As String
-        Return File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "lote_ok", "date_" & RUC & "_00001_0000045_20261201.txt"))(0)
-    End Function
-
-    Private Shared Function Archivo(ByVal ParamArray lineas() As String) As String
-        Dim ruta As String = Path.GetTempFileName()
-        File.WriteAllLines(ruta, lineas)
-        Return ruta
-    End Function
-
     <Fact>
     Public Sub La_trama_9_corre_un_caracter_los_campos_desde_la_autorizacion()
         ' Authorisation type 01 with a 9-digit number: every later field moves one column right.
-        Dim linea9 As String = Poner(Linea(), 69, "01").Substring(0, 70) & "123456789" & Linea().Substring(78)
+        Dim linea9 As String = Poner(Linea("date"), 69, "01").Substring(0, 70) & "123456789" & Linea("date").Substring(78)
         Dim conNueve As New Validador_TEDEF.ValidarDetalleFactura
         Dim filas As DataTable = conNueve.ListaDetalleFactura(Archivo(linea9), True)
         Assert.Equal(1, conNueve.PValidaDetalleFactura)
@@ -30,7 +20,7 @@ Public Class PruebasDetalleFactura
 
     <Fact>
     Public Sub Una_fecha_errada_se_corrige_por_su_campo_y_su_trama()
-        Dim ruta As String = Archivo(Poner(Linea(), 116, "20240230"))
+        Dim ruta As String = Archivo(Poner(Linea("date"), 116, "20240230"))
         Dim v As New Validador_TEDEF.ValidarDetalleFactura
         v.ListaDetalleFactura(ruta, False)
         Dim errores As DataTable = v.ListaErrores()
@@ -60,17 +50,16 @@ Public Class PruebasDetalleFactura
     <Fact>
     Public Sub Una_clinica_desconocida_es_un_error_en_cada_trama()
         Dim detalle As New Validador_TEDEF.ValidarDetalleFactura
-        detalle.ListaDetalleFactura(Archivo(Poner(Linea(), 12, "00009")), False)
+        detalle.ListaDetalleFactura(Archivo(Poner(Linea("date"), 12, "00009")), False)
         Assert.Equal(1, detalle.ListaErrores().Rows(0)("iCampo"))
         Assert.Equal(RUC, detalle.ListaErrores().Rows(0)("sDato"))
 
-        Dim datos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "lote_ok")
         Dim factura As New Validador_TEDEF.ValidarFactura
-        factura.ListaFactura(Archivo(Poner(File.ReadAllLines(Path.Combine(datos, "dfac_" & RUC & "_00001_0000045_20261201.txt"))(0), 37, "00009")))
+        factura.ListaFactura(Archivo(Poner(Linea("dfac"), 37, "00009")))
         Assert.Contains(factura.ListaErrores().Rows.Cast(Of DataRow), Function(r) CStr(r("OBSERVACIONES")).Contains("La Clínica no esta registrada"))
 
         Dim servicios As New Validador_TEDEF.ProcedimientosServicios
-        servicios.ListaProcedimientos(Archivo(Poner(File.ReadAllLines(Path.Combine(datos, "dser_" & RUC & "_00001_0000045_20261201.txt"))(0), 12, "00009")), False)
+        servicios.ListaProcedimientos(Archivo(Poner(Linea("dser"), 12, "00009")), False)
         Assert.Contains(servicios.ListaErrores().Rows.Cast(Of DataRow), Function(r) CStr(r("OBSERVACIONES")).Contains("La Clínica no esta registrada"))
     End Sub
 

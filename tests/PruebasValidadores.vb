@@ -5,16 +5,6 @@
 ''' </summary>
 Public Class PruebasValidadores
 
-    Private Shared Function Linea(ByVal trama As String) As String
-        Return File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "lote_ok", trama & "_" & RUC & "_00001_0000045_20261201.txt"))(0)
-    End Function
-
-    Private Shared Function Archivo(ByVal ParamArray lineas() As String) As String
-        Dim ruta As String = Path.GetTempFileName()
-        File.WriteAllLines(ruta, lineas)
-        Return ruta
-    End Function
-
     ''' <summary>
     ''' Corrections of line 1 as frmListaErrores hands them on: field number and new value, in
     ''' pairs, under the trama's prefix.

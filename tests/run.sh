@@ -5,14 +5,7 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 bash db/setup.sh --reset
 dotnet build stubs/SmtpStandIn/SmtpStandIn.vbproj -nologo -v q
-# The mail stand-in speaks TLS with a certificate for localhost, made once and trusted by Mono.
-cert=stubs/SmtpStandIn/bin/localhost
-if [ ! -f $cert.pfx ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=localhost -addext subjectAltName=DNS:localhost \
-    -keyout $cert.key -out $cert.crt 2>/dev/null
-  openssl pkcs12 -export -legacy -passout pass: -inkey $cert.key -in $cert.crt -out $cert.pfx
-  cert-sync --user $cert.crt >/dev/null
-fi
+bash stubs/SmtpStandIn/certificado.sh
 dotnet build tests/Tests.vbproj -nologo -v q
 export LANG=es_PE.UTF-8 MONO_IOMAP=all TEDEF_CORREOS="$(pwd)/correos"
 pids=""
@@ -23,7 +16,7 @@ if [ -z "${DISPLAY:-}" ]; then
   export DISPLAY=:99
 fi
 rm -rf "$TEDEF_CORREOS"
-mono stubs/SmtpStandIn/bin/Debug/net48/SmtpStandIn.exe 2525 "$TEDEF_CORREOS" $cert.pfx >/dev/null &
+mono stubs/SmtpStandIn/bin/Debug/net48/SmtpStandIn.exe 2525 "$TEDEF_CORREOS" stubs/SmtpStandIn/bin/localhost.pfx >/dev/null &
 pids="$pids $!"
 for i in $(seq 50); do
   [ -e "/tmp/.X11-unix/X${DISPLAY#*:}" ] && (echo > /dev/tcp/127.0.0.1/2525) 2>/dev/null && break
