@@ -8,10 +8,10 @@ Imports System.Configuration
 ''' Validates fixed-width invoice header lines of 149 characters. Each validator stores its field in
 ''' the matching property whether or not it passes. On failure it sets pDESCRIPCION and
 ''' pOBSERVACIONES and usually appends to ArrErr, ArrErrCampo and ArrErrDato (message, field number,
-''' data). b turns those lists into TError rows, and valid lines go to TFactura.
+''' data). ValidarLineaFactura turns those lists into TError rows, and valid lines go to TFactura.
 ''' </summary>
 Public Class ValidarFactura
-    Private objIQS As New ValidaDRALARIA
+    Private objDralaRia As New ValidaDRALARIA
     Private ArrErr As New ArrayList
     Private ArrErrCampo As New ArrayList
     Private ArrErrDato As New ArrayList
@@ -333,193 +333,192 @@ Public Class ValidarFactura
     ''' 109-122, 19 total 123-136, 20 reference type 137, 21 reference number 138-148, 22 global
     ''' indicator 149. On a short line Mid returns a shorter or empty string instead of throwing.
     ''' </summary>
-    Public Function b(ByVal Linea As String, ByVal iFila As Integer, Optional ByVal dRows() As DataRow = Nothing) As Boolean
+    Public Function ValidarLineaFactura(ByVal Linea As String, ByVal iFila As Integer, Optional ByVal dRows() As DataRow = Nothing) As Boolean
         Try
             Dim Contador As Integer = 0
-            Dim bandera As Boolean = False
             Dim i As Integer = 0
-            Dim KMDato As String = ""
-            Dim iSede As String = ""
+            Dim sRucLinea As String = ""
+            Dim sSedeLinea As String = ""
             Dim sdRow As DataRow = Nothing
-            Dim valida_hora As String = ""
+            Dim Valor As String = ""
             Dim iMecaPago As String = ""
             Dim iTipoDocRefe As String = ""
             Dim sMontoPrePactado As String = ""
-            Dim iMontoTotal As String = ""
+            Dim sMontoIgv As String = ""
             Dim iMontoNeto As String = ""
             Dim iTipoDocRef As String = ""
 
             'Fecha de Envío
-            valida_hora = Mid(Linea, 1, 8)
+            Valor = Mid(Linea, 1, 8)
             ' A correction row for this field replaces the text taken from the line, and only the
             ' first row with that iCampo counts. Every field below follows the same pattern.
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 1 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not EsFecha(valida_hora, 1) Then Contador += 1
+            If Not EsFecha(Valor, 1) Then Contador += 1
 
             'Hora de Envío
-            valida_hora = Mid(Linea, 9, 6)
+            Valor = Mid(Linea, 9, 6)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 2 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not EsHora(valida_hora, 2) Then Contador += 1
+            If Not EsHora(Valor, 2) Then Contador += 1
 
             'Tipo de Lote 
-            valida_hora = Mid(Linea, 15, 2)
+            Valor = Mid(Linea, 15, 2)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 3 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValTipoLote(valida_hora, 3) Then Contador += 1
+            If Not ValTipoLote(Valor, 3) Then Contador += 1
 
             'Nº de Lote
-            valida_hora = Mid(Linea, 17, 7)
+            Valor = Mid(Linea, 17, 7)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 4 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValNumeroLote(valida_hora, 4) Then Contador += 1
+            If Not ValNumeroLote(Valor, 4) Then Contador += 1
 
             'Cod. de la Entidad Financiadora
-            valida_hora = Mid(Linea, 24, 2)
+            Valor = Mid(Linea, 24, 2)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
 
                         If sdRow("iCampo") = 5 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValCodFinanciador(valida_hora, 5) Then Contador += 1
+            If Not ValCodFinanciador(Valor, 5) Then Contador += 1
 
             'Nº de Documento Único (RUC)
-            valida_hora = Mid(Linea, 26, 11)
-            ' KMDato and iSede keep the RUC and site as read from the line, before any correction
+            Valor = Mid(Linea, 26, 11)
+            ' sRucLinea and sSedeLinea keep the RUC and site as read from the line, before any correction
             ' row is applied. bExisteClinica looks the clinic up with the values as checked, after
             ' any correction.
-            KMDato = valida_hora
+            sRucLinea = Valor
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 6 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValRucFacturador(valida_hora, 6) Then Contador += 1
+            If Not ValRucFacturador(Valor, 6) Then Contador += 1
 
             'Sede del Prestador (Facturador)
-            valida_hora = Mid(Linea, 37, 5)
-            iSede = valida_hora
+            Valor = Mid(Linea, 37, 5)
+            sSedeLinea = Valor
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 7 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValSedeFacturador(valida_hora, 7) Then Contador += 1
+            If Not ValSedeFacturador(Valor, 7) Then Contador += 1
 
             ' Counted as one more failure alongside the RUC and site checks.
             If Not bExisteClinica(Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi) Then Contador += 1
 
-            valida_hora = Mid(Linea, 42, 2)
+            Valor = Mid(Linea, 42, 2)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 8 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValTipoDocPago(valida_hora, 8) Then Contador += 1
+            If Not ValTipoDocPago(Valor, 8) Then Contador += 1
 
             'Nº Documento de Pago 
-            valida_hora = Mid(Linea, 44, 11)
+            Valor = Mid(Linea, 44, 11)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 9 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValNumeroDocPago(valida_hora, 9) Then Contador += 1
+            If Not ValNumeroDocPago(Valor, 9) Then Contador += 1
 
             'Tipo de Entidad Facturadora
-            valida_hora = Mid(Linea, 55, 1)
+            Valor = Mid(Linea, 55, 1)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 10 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValTipoEntidaFactura(valida_hora, 10) Then Contador += 1
+            If Not ValTipoEntidaFactura(Valor, 10) Then Contador += 1
 
             'Fecha de Emisión
-            valida_hora = Mid(Linea, 56, 8)
+            Valor = Mid(Linea, 56, 8)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 11 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not FechaEmision(valida_hora, 11) Then Contador += 1
+            If Not FechaEmision(Valor, 11) Then Contador += 1
 
             'Mecanismo de Pago
-            valida_hora = Mid(Linea, 64, 2)
+            Valor = Mid(Linea, 64, 2)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 12 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
@@ -527,83 +526,83 @@ Public Class ValidarFactura
             End If
             ' iMecaPago is taken after its correction is applied. Fields 14, 15, 17 and 19 are
             ' judged against it, so the payment mechanism must be validated before them.
-            iMecaPago = valida_hora
-            If Not ValMecanismoPago(valida_hora, 12) Then Contador += 1
+            iMecaPago = Valor
+            If Not ValMecanismoPago(Valor, 12) Then Contador += 1
 
             'Cantidad de Prestaciones
-            valida_hora = Mid(Linea, 66, 5)
+            Valor = Mid(Linea, 66, 5)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 13 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not CantidadPrestaciones(valida_hora, 13) Then Contador += 1
+            If Not CantidadPrestaciones(Valor, 13) Then Contador += 1
 
             'Fecha de Inicio del Periodo
-            valida_hora = Mid(Linea, 71, 8)
+            Valor = Mid(Linea, 71, 8)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 14 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not FechaInicioPeriodo(valida_hora, iMecaPago, 14) Then Contador += 1
+            If Not FechaInicioPeriodo(Valor, iMecaPago, 14) Then Contador += 1
 
             'Prepactado
-            valida_hora = Mid(Linea, 79, 14)
+            Valor = Mid(Linea, 79, 14)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 15 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            sMontoPrePactado = valida_hora
-            If Not MontoPrePactado(iMecaPago, valida_hora, 15) Then Contador += 1
+            sMontoPrePactado = Valor
+            If Not MontoPrePactado(iMecaPago, Valor, 15) Then Contador += 1
 
             'Tipo de Moneda
-            valida_hora = Mid(Linea, 93, 2)
+            Valor = Mid(Linea, 93, 2)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 16 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not TipoMoneda(valida_hora, 16) Then Contador += 1
+            If Not TipoMoneda(Valor, 16) Then Contador += 1
 
             'Monto Neto 
-            valida_hora = Mid(Linea, 95, 14)
+            Valor = Mid(Linea, 95, 14)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 17 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            iMontoNeto = valida_hora
-            If Not ValMontoNeto(iMecaPago, valida_hora, 17) Then Contador += 1
+            iMontoNeto = Valor
+            If Not ValMontoNeto(iMecaPago, Valor, 17) Then Contador += 1
 
             'Igv
-            valida_hora = Mid(Linea, 109, 14)
+            Valor = Mid(Linea, 109, 14)
             ' Besides the IGV correction, this loop also reads a correction for field 20
             ' (reference document type) ahead of that field's own block. ValMontoIgv needs it,
             ' because type "E" skips the IGV format check. There is no Exit For here, so if
@@ -613,7 +612,7 @@ Public Class ValidarFactura
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 18 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                         End If
                         If sdRow("iCampo") = 20 Then
                             iTipoDocRefe = sdRow("sDato")
@@ -621,18 +620,17 @@ Public Class ValidarFactura
                     Next
                 End If
             End If
-            ' iMontoTotal receives the IGV text, not the total, and MontoTotalFactura takes it as
-            ' its MIgv argument.
-            iMontoTotal = valida_hora
-            If Not ValMontoIgv(iTipoDocRefe, valida_hora, 18) Then Contador += 1
+            ' MontoTotalFactura takes the IGV text as its MIgv argument.
+            sMontoIgv = Valor
+            If Not ValMontoIgv(iTipoDocRefe, Valor, 18) Then Contador += 1
 
             'Monto Total 
-            valida_hora = Mid(Linea, 123, 14)
+            Valor = Mid(Linea, 123, 14)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 19 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
@@ -640,51 +638,51 @@ Public Class ValidarFactura
             End If
             ' Field numbers 15, 18 and 17 travel with their amounts so a mismatch can be reported
             ' against each of those fields.
-            If Not MontoTotalFactura(iMecaPago, sMontoPrePactado, 15, iMontoTotal, 18, iMontoNeto, 17, valida_hora, 19) Then Contador += 1
+            If Not MontoTotalFactura(iMecaPago, sMontoPrePactado, 15, sMontoIgv, 18, iMontoNeto, 17, Valor, 19) Then Contador += 1
 
             'Tipo de Doc. de Referencia 
-            valida_hora = Mid(Linea, 137, 1)
+            Valor = Mid(Linea, 137, 1)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 20 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
             ' The reference type after correction decides how field 21 is checked.
-            iTipoDocRef = valida_hora
-            If Not ValTipoDocFacturadorReferencia(valida_hora, 20) Then Contador += 1
+            iTipoDocRef = Valor
+            If Not ValTipoDocFacturadorReferencia(Valor, 20) Then Contador += 1
 
             'Nº de Doc. de Referencia 
-            valida_hora = Mid(Linea, 138, 11)
+            Valor = Mid(Linea, 138, 11)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 21 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValNumeroPagoReferencia(iTipoDocRef, valida_hora, 21) Then Contador += 1
+            If Not ValNumeroPagoReferencia(iTipoDocRef, Valor, 21) Then Contador += 1
 
             'Indicador Global de Documentos salvo el ultimo 
-            valida_hora = Mid(Linea, 149, 1)
+            Valor = Mid(Linea, 149, 1)
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each sdRow In dRows
                         If sdRow("iCampo") = 22 Then
-                            valida_hora = sdRow("sDato")
+                            Valor = sdRow("sDato")
                             Exit For
                         End If
                     Next
                 End If
             End If
-            If Not ValIndicadorGlobalDocFacturador(valida_hora, 22) Then Contador += 1
+            If Not ValIndicadorGlobalDocFacturador(Valor, 22) Then Contador += 1
             ' For every valid line, the reception date fields are saved blank and the SEPS code
             ' and reception number get fixed values. These match what CodigoSeps gives for
             ' "Reembolso" and what NumeroRecepcionEPS gives for a non-empty value.
@@ -696,7 +694,7 @@ Public Class ValidarFactura
                 ' idFactura is RUC, site, payment document type and the normalized document number
                 ' joined with no separator. For example, "12345678901" & "00001" & "01" & "1-123"
                 ' gives "1234567890100001011-123".
-                EstructuraTabla(Pd_fec_envio, Pd_hora_envio, Pc_nro_tipo_lote, Pc_nro_lote, Pc_nro_entidad_financia, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Pc_tip_entida_factura, Pc_fec_emision, Pc_nro_mecapago, Pi_cant_servi_presta, Pc_fec_ini_peri_pacta, Pf_monto_prepactado, Pc_nro_tipomoneda, Pf_monto_neto, Pf_igv_monto, Pf_monto_total, Pc_nro_tipdoc_ref, Pc_nro_docref, Pc_ind_glob_docfac, Pc_fec_recep_transa, Pd_fec_recep_doc, Pc_cod_seps_enti_prestaservi.ToString(), Pc_nro_recep_eps.ToString(), Pc_nro_ruc_presta_servi & Pc_nro_sede_presta_servi & Pc_nro_tip_docpago & Pc_nro_doc_pago)
+                EstructuraTabla(Pd_fec_envio, Pd_hora_envio, Pc_nro_tipo_lote, Pc_nro_lote, Pc_nro_entidad_financia, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Pc_tip_entida_factura, Pc_fec_emision, Pc_nro_mecapago, Pi_cant_servi_presta, Pc_fec_ini_peri_pacta, Pf_monto_prepactado, Pc_nro_tipomoneda, Pf_monto_neto, Pf_igv_monto, Pf_monto_total, Pc_nro_tipdoc_ref, Pc_nro_docref, Pc_ind_glob_docfac, Pc_fec_recep_transa, Pd_fec_recep_doc, Pc_cod_seps_enti_prestaservi, Pc_nro_recep_eps, Pc_nro_ruc_presta_servi & Pc_nro_sede_presta_servi & Pc_nro_tip_docpago & Pc_nro_doc_pago)
                 PValidaFactura = 1
             Else 'Hay Error
                 For i = 0 To ArrErr.Count - 1
@@ -705,7 +703,7 @@ Public Class ValidarFactura
                     ' every i. DESCRIPCION is whatever pDESCRIPCION the last failing validator
                     ' left, so it is the same on every row of the line. The IDFACTURA column gets
                     ' the payment document number.
-                    EstructuraError(i + 1, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago.ToString(), Format(Now, "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION.ToString(), ArrErr(i).ToString(), 1, 0, Linea, 0, iFila, ArrErrCampo(i), ArrErrDato(i))
+                    EstructuraError(i + 1, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Format(Now, "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION, ArrErr(i).ToString(), 1, 0, Linea, 0, iFila, ArrErrCampo(i), ArrErrDato(i))
                 Next
                 PValidaFactura = 0
                 ' Clearing only here is enough. When Contador is 0 every check returned True, and
@@ -738,8 +736,7 @@ Public Class ValidarFactura
             db.AddInParameter(oCmd, "pC_NRO_TIP_DOCPAGO", DbType.String, pTipoDocPago)
             db.AddInParameter(oCmd, "pC_NRO_DOC_PAGO", DbType.String, pNumeroDocPago)
             db.AddInParameter(oCmd, "pC_NRO_MECAPAGO", DbType.String, pMecanismoPago)
-            Dim ValRetur As Integer = db.ExecuteNonQuery(oCmd)
-            Return CStr(ValRetur)
+            Return CStr(db.ExecuteNonQuery(oCmd))
         Catch excError As Exception
             Dim strr As StreamWriter = New StreamWriter(My.Application.Info.DirectoryPath & "\ValidarFactura.txt", True)
             strr.WriteLine("insertaMecanismoPagoFactura - Error: " & excError.Message)
@@ -754,33 +751,30 @@ Public Class ValidarFactura
     ''' </summary>
     Public Function ListaErrores() As DataTable
         Try
-            Dim pTabla As New DataTable
-            pTabla = TError
-            Return pTabla
+            Return TError
         Catch excError As Exception
             Throw excError
         End Try
     End Function
     ''' <summary>
-    ''' Validates every line of the file at ruta through b and returns TFactura with the valid
+    ''' Validates every line of the file at ruta through ValidarLineaFactura and returns TFactura with the valid
     ''' lines. TFactura and TError are instance fields, so a second call on the same object adds to
     ''' the rows of the first. On any exception PValidaFactura is set to 0 and the error is logged
     ''' and rethrown. The Finally closes the file in every case.
     ''' </summary>
     Public Function ListaFactura(ByVal ruta As String, Optional ByVal tDatosCorregidos As DataTable = Nothing) As DataTable
-        Dim i As Integer = 1
         Dim Consistente As Boolean = True
-        Dim tBulk As StreamReader = Nothing
+        Dim reader As StreamReader = Nothing
         Dim iFila As Integer = 0
         Dim dRows() As DataRow = Nothing
         Try
             Dim Linea As String = ""
-            tBulk = System.IO.File.OpenText(ruta)
+            reader = System.IO.File.OpenText(ruta)
             ' StreamReader.Peek returns -1 at end of file, which makes Peek - 1 equal -2, and the
             ' condition is still True. The loop actually ends at the Exit While when ReadLine
             ' returns Nothing.
-            While tBulk.Peek - 1
-                Linea = tBulk.ReadLine 'Lee la linea 
+            While reader.Peek - 1
+                Linea = reader.ReadLine 'Lee la linea 
                 If Not Linea Is Nothing Then
                     iFila += 1
                     If Not tDatosCorregidos Is Nothing Then
@@ -790,7 +784,7 @@ Public Class ValidarFactura
                         ' number, and rows come sorted by iCampo.
                         dRows = tDatosCorregidos.Select("iFila='" & CStr(iFila).Trim & "' AND OBSERVACIONES LIKE 'DFAC %'", "iCampo ASC")
                     End If
-                    b(Linea, iFila, dRows)
+                    ValidarLineaFactura(Linea, iFila, dRows)
                     If PValidaFactura = 0 Then Consistente = False
                 Else
                     Exit While
@@ -810,12 +804,12 @@ Public Class ValidarFactura
             strr = Nothing
             Throw oExc
         Finally
-            If Not tBulk Is Nothing Then tBulk.Close() 'Cerramos el archivo 
+            If Not reader Is Nothing Then reader.Close() 'Cerramos el archivo 
         End Try
     End Function
     ''' <summary>
     ''' The columns are created on the first call only, all as strings. The arguments must come in
-    ''' column order, which is the order b passes them.
+    ''' column order, which is the order ValidarLineaFactura passes them.
     ''' </summary>
     Public Sub EstructuraTabla(ByVal d_fec_envio As String, ByVal d_hora_envio As String, ByVal c_nro_tipo_lote As String, ByVal c_nro_lote As String, ByVal c_nro_entidad_financia As String, ByVal c_nro_ruc_presta_servi As String, ByVal c_nro_sede_presta_servi As String, ByVal c_nro_tip_docpago As String, ByVal c_nro_doc_pago As String, ByVal c_tip_entida_factura As String, ByVal c_fec_emision As String, ByVal c_nro_mecapago As String, ByVal i_cant_servi_presta As String, ByVal c_fec_ini_peri_pacta As String, ByVal f_monto_prepactado As String, ByVal c_nro_tipomoneda As String, ByVal f_monto_neto As String, ByVal f_igv_monto As String, ByVal f_monto_total As String, ByVal c_nro_tipdoc_ref As String, ByVal c_nro_docref As String, ByVal c_ind_glob_docfac As String, ByVal c_fec_recep_transa As String, ByVal d_fec_recep_doc As String, ByVal c_cod_seps_enti_prestaservi As String, ByVal c_nro_recep_eps As String, ByVal idFactura As String)
         Try
@@ -1166,9 +1160,9 @@ Public Class ValidarFactura
             i = InStr(Valor, "-")
             ' This drops the leading zeros on each side of the first '-', so "001-0000123" becomes
             ' "1-123". This normalized text is what goes into idFactura.
-            Dim nMasterPago As String = Int16.Parse(Mid(Valor, 1, i - 1))
-            Dim nPago As String = Int32.Parse(Mid(Valor, i + 1))
-            Pc_nro_doc_pago = nMasterPago & "-" & nPago
+            Dim nSerie As String = Int16.Parse(Mid(Valor, 1, i - 1))
+            Dim nNumero As String = Int32.Parse(Mid(Valor, i + 1))
+            Pc_nro_doc_pago = nSerie & "-" & nNumero
         End If
 
     End Function
@@ -1311,7 +1305,7 @@ Public Class ValidarFactura
     ''' For mechanisms "02" and "05" the amount may hold only digits, spaces and '.', with '.' third
     ''' from the end and two digits after it. In 14 characters, "       1234.50" passes and "
     ''' 123450" does not. Any other mechanism requires exactly 14 spaces. A value shorter than three
-    ''' characters makes Substring throw, and b logs and rethrows it.
+    ''' characters makes Substring throw, and ValidarLineaFactura logs and rethrows it.
     ''' </summary>
     Public Function MontoPrePactado(ByVal MecaPago As String, ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim Caracter As String
@@ -1320,7 +1314,6 @@ Public Class ValidarFactura
             MontoPrePactado = False
             Dim j As Integer = 0
             Caracter = ""
-            Dim PosPunto As Integer = Len(Valor.LastIndexOf(".")) - 1
             If MecaPago = "02" Or MecaPago = "05" Then
                 For Each letra As Char In Valor.ToCharArray
                     Caracter = letra
@@ -1400,7 +1393,6 @@ Public Class ValidarFactura
             ValMontoNeto = False
             Dim j As Integer = 0
             Caracter = ""
-            Dim PosPunto As Integer = Len(Valor.LastIndexOf(".")) - 1
             For Each letra As Char In Valor.ToCharArray
                 Caracter = letra
                 If Caracter <> "." Then
@@ -1458,7 +1450,6 @@ Public Class ValidarFactura
             ValMontoIgv = False
             Dim j As Integer = 0
             Caracter = ""
-            Dim PosPunto As Integer = Len(Valor.LastIndexOf(".")) - 1
             If DocuRefe <> "E" Then
                 For Each letra As Char In Valor.ToCharArray
                     Caracter = letra
@@ -1518,7 +1509,6 @@ Public Class ValidarFactura
             MontoTotalFactura = False
             Dim j As Integer = 0
             Caracter = ""
-            Dim PosPunto As Integer = Len(Valor.LastIndexOf(".")) - 1
 
             For Each letra As Char In Valor.ToCharArray
                 Caracter = letra
