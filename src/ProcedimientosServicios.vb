@@ -569,8 +569,8 @@ Public Class ProcedimientosServicios
             ' For example, "0001-000123" (11 characters) becomes "1-123". This normalized form is
             ' what goes into c_nro_doc_pago and into idFactura.
             p = InStr(Valor, "-") 'busca [-] en la cadena
-            serie = CInt(Int16.Parse(Mid(Valor, 1, p - 1)))
-            numero = CInt(Int32.Parse(Mid(Valor, p + 1)))
+            serie = Int16.Parse(Mid(Valor, 1, p - 1))
+            numero = Int32.Parse(Mid(Valor, p + 1))
             Me.Pc_nro_doc_pago = serie + "-" + numero
         End If
 
@@ -579,7 +579,6 @@ Public Class ProcedimientosServicios
     Public Function CorrelativoPrestacion(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim letra As String
         Dim b As Boolean
-        Dim i As Boolean = False
         Dim p As Integer = 0
         b = False
 
@@ -589,8 +588,6 @@ Public Class ProcedimientosServicios
             '-Valida que los carateres evaluados sean solo Numéricos
             If Not Char.IsNumber(letra) Then
                 p += 1
-            Else
-                i = True
             End If
         End While
 
@@ -604,7 +601,7 @@ Public Class ProcedimientosServicios
             ArrErrDato.Add(Valor)
         Else
             b = True
-            Me.Pc_nro_correla_presta = Valor.ToString()
+            Me.Pc_nro_correla_presta = Valor
         End If
 
         Return b
@@ -638,7 +635,7 @@ Public Class ProcedimientosServicios
             ArrErrDato.Add(Valor)
         Else
             b = True
-            Me.Pc_nro_correla_serviproc = Valor.ToString()
+            Me.Pc_nro_correla_serviproc = Valor
         End If
 
         Return b
@@ -837,7 +834,7 @@ Public Class ProcedimientosServicios
                 ArrErrCampo.Add(iCampo)
                 ArrErrDato.Add(Fecha)
             End If
-            Return CBool(b)
+            Return b
         Catch ex As Exception
             Throw ex
         End Try
@@ -933,7 +930,7 @@ Public Class ProcedimientosServicios
             ArrErrDato.Add(Valor)
         Else
             b = True
-            Me.Pi_nro_veces_servpresta = Valor.ToString
+            Me.Pi_nro_veces_servpresta = Valor
         End If
 
         Return b
@@ -948,9 +945,7 @@ Public Class ProcedimientosServicios
         Dim letra As String
         Dim i As Int32 = 0
         Dim b As Boolean = False
-        Dim str As String = ""
 
-        Dim p As Int32 = Len(Valor.LastIndexOf(".")) - 1
 
         If Len(Valor) = 14 Then
             Dim enum1 As System.Collections.IEnumerator = Valor.ToCharArray.GetEnumerator
@@ -968,7 +963,6 @@ Public Class ProcedimientosServicios
                 End If
             End While
 
-            Dim PuntoVal As String = Valor.Substring(Len(Valor) - 3, 1)
 
             'Valida que el antepenultimo caracter sea un '.'
             If Not (Valor.Substring(Len(Valor) - 3, 1)) = "." Then
@@ -978,11 +972,11 @@ Public Class ProcedimientosServicios
 
             Dim x As Integer = 0
             Dim sDato As String = Valor.Substring(Len(Valor) - 2, 2)
-            Dim sterX As String
+            Dim sCaracter As String
             For x = 0 To sDato.Length - 1
-                sterX = sDato(x)
-                If Not (sterX) = "." Then
-                    If Not Char.IsNumber(sterX) Then
+                sCaracter = sDato(x)
+                If Not (sCaracter) = "." Then
+                    If Not Char.IsNumber(sCaracter) Then
                         i += 1
                     End If
                 End If
@@ -1010,9 +1004,7 @@ Public Class ProcedimientosServicios
         Dim letra As String
         Dim i As Int32 = 0
         Dim b As Boolean = False
-        Dim str As String = ""
 
-        Dim p As Int32 = Len(Valor.LastIndexOf(".")) - 1
 
         If Len(Valor) = 14 Then
             Dim enum1 As System.Collections.IEnumerator = Valor.ToCharArray.GetEnumerator
@@ -1028,7 +1020,6 @@ Public Class ProcedimientosServicios
                 End If
             End While
 
-            Dim PuntoVal As String = Valor.Substring(Len(Valor) - 3, 1)
 
             'Valida que el antepenultimo caracter sea un '.'
             If Not (Valor.Substring(Len(Valor) - 3, 1)) = "." Then
@@ -1038,11 +1029,11 @@ Public Class ProcedimientosServicios
 
             Dim x As Integer = 0
             Dim sDato As String = Valor.Substring(Len(Valor) - 2, 2)
-            Dim sterX As String
+            Dim sCaracter As String
             For x = 0 To sDato.Length - 1
-                sterX = sDato(x)
-                If Not (sterX) = "." Then
-                    If Not Char.IsNumber(sterX) Then
+                sCaracter = sDato(x)
+                If Not (sCaracter) = "." Then
+                    If Not Char.IsNumber(sCaracter) Then
                         i += 1
                     End If
                 End If
@@ -1070,7 +1061,6 @@ Public Class ProcedimientosServicios
         Dim letra As String
         Dim i As Int32 = 0
         Dim b As Boolean = False
-        Dim str As String = ""
 
 
         If Len(Valor) = 14 Then
@@ -1089,7 +1079,6 @@ Public Class ProcedimientosServicios
                 End If
             End While
 
-            Dim PuntoVal As String = Valor.Substring(Len(Valor) - 3, 1)
 
             'Valida que el antepenultimo caracter sea un '.'
             If Not (Valor.Substring(Len(Valor) - 3, 1)) = "." Then
@@ -1099,11 +1088,11 @@ Public Class ProcedimientosServicios
 
             Dim x As Integer = 0
             Dim sDato As String = Valor.Substring(Len(Valor) - 2, 2)
-            Dim sterX As String
+            Dim sCaracter As String
             For x = 0 To sDato.Length - 1
-                sterX = sDato(x)
-                If Not (sterX) = "." Then
-                    If Not Char.IsNumber(sterX) Then
+                sCaracter = sDato(x)
+                If Not (sCaracter) = "." Then
+                    If Not Char.IsNumber(sCaracter) Then
                         i += 1
                     End If
                 End If
@@ -1131,9 +1120,7 @@ Public Class ProcedimientosServicios
         Dim letra As String
         Dim i As Int32 = 0
         Dim b As Boolean = False
-        Dim str As String = ""
 
-        Dim p As Int32 = Len(Valor.LastIndexOf(".")) - 1
 
         If Len(Valor) = 14 Then
             Dim enum1 As System.Collections.IEnumerator = Valor.ToCharArray.GetEnumerator
@@ -1151,7 +1138,6 @@ Public Class ProcedimientosServicios
                 End If
             End While
 
-            Dim PuntoVal As String = Valor.Substring(Len(Valor) - 3, 1)
 
             'Valida que el antepenultimo caracter sea un '.'
             If Not (Valor.Substring(Len(Valor) - 3, 1)) = "." Then
@@ -1161,11 +1147,11 @@ Public Class ProcedimientosServicios
 
             Dim x As Integer = 0
             Dim sDato As String = Valor.Substring(Len(Valor) - 2, 2)
-            Dim sterX As String
+            Dim sCaracter As String
             For x = 0 To sDato.Length - 1
-                sterX = sDato(x)
-                If Not (sterX) = "." Then
-                    If Not Char.IsNumber(sterX) Then
+                sCaracter = sDato(x)
+                If Not (sCaracter) = "." Then
+                    If Not Char.IsNumber(sCaracter) Then
                         i += 1
                     End If
                 End If
@@ -1263,13 +1249,13 @@ Public Class ProcedimientosServicios
     ''' stored as "". Otherwise only digits and '-' are allowed, and an empty value passes because
     ''' nothing is counted.
     ''' </summary>
-    Public Function NumeroDocumentoSustentatorio(ByVal TipoDocPago As String, ByVal Valor As String, ByVal iCampo As Integer) As Boolean
+    Public Function NumeroDocumentoSustentatorio(ByVal TipoDocSustenta As String, ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim letra As String
         Dim b As Boolean = False
         Dim i As Integer = 0
 
         '-Valida que el tipo de documento sustentatorio no sea = 99
-        If TipoDocPago = "99" Then
+        If TipoDocSustenta = "99" Then
             b = True
             Me.Pc_nro_doc_sustenta_comple = ""
         Else
@@ -1358,13 +1344,13 @@ Public Class ProcedimientosServicios
     ''' discarded, stored as "", and the check passes. The caller passes the supporting document
     ''' type. A checked value must have '.' third from the end, with digits and spaces elsewhere.
     ''' </summary>
-    Public Function Cancelado1(ByVal TipoDocPago As String, ByVal Valor As String, ByVal iCampo As Integer) As Boolean
+    Public Function Cancelado1(ByVal TipoDocSustenta As String, ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim letra As String
         Dim b As Boolean = False
         Dim i As Integer = 0
 
         Try
-            If TipoDocPago = "07" Then  'Boleta de Venta
+            If TipoDocSustenta = "07" Then  'Boleta de Venta
                 Dim enum1 As System.Collections.IEnumerator = Valor.ToCharArray.GetEnumerator
                 While enum1.MoveNext
                     letra = enum1.Current
@@ -1385,11 +1371,11 @@ Public Class ProcedimientosServicios
                 'Desde este punto se verifica que el valor tenga numeros excepto el punto
                 Dim x As Int32 = 0
                 Dim sDato As String = Valor.Substring(Len(Valor) - 2, 2)
-                Dim sterX As String
+                Dim sCaracter As String
                 For x = 0 To sDato.Length - 1
-                    sterX = sDato(x)
-                    If Not (sterX) = "." Then
-                        If Not Char.IsNumber(sterX) Then
+                    sCaracter = sDato(x)
+                    If Not (sCaracter) = "." Then
+                        If Not Char.IsNumber(sCaracter) Then
                             i += 1
                         End If
                     End If
@@ -1409,7 +1395,7 @@ Public Class ProcedimientosServicios
 
                 End If
             Else
-                If TipoDocPago = "99" Then
+                If TipoDocSustenta = "99" Then
                     b = True
                     Me.Pf_nro_cancela1 = ""
                 Else
@@ -1427,13 +1413,13 @@ Public Class ProcedimientosServicios
     ''' The rules match Cancelado1. The result is written through the field instead of the property,
     ''' which has the same effect.
     ''' </summary>
-    Public Function Cancelado2(ByVal TipoDocPago As String, ByVal Valor As String, ByVal iCampo As Integer) As Boolean
+    Public Function Cancelado2(ByVal TipoDocSustenta As String, ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim letra As String
         Dim b As Boolean = False
         Dim i As Integer = 0
 
         Try
-            If TipoDocPago = "07" Then  'Boleta de Venta
+            If TipoDocSustenta = "07" Then  'Boleta de Venta
                 Dim enum1 As System.Collections.IEnumerator = Valor.ToCharArray.GetEnumerator
                 While enum1.MoveNext
                     letra = enum1.Current
@@ -1453,11 +1439,11 @@ Public Class ProcedimientosServicios
                 'Desde este punto se verifica que el valor tenga numeros excepto el punto
                 Dim x As Int32 = 0
                 Dim sDato As String = Valor.Substring(Len(Valor) - 2, 2)
-                Dim sterX As String
+                Dim sCaracter As String
                 For x = 0 To sDato.Length - 1
-                    sterX = sDato(x)
-                    If Not (sterX) = "." Then
-                        If Not Char.IsNumber(sterX) Then
+                    sCaracter = sDato(x)
+                    If Not (sCaracter) = "." Then
+                        If Not Char.IsNumber(sCaracter) Then
                             i += 1
                         End If
                     End If
@@ -1476,7 +1462,7 @@ Public Class ProcedimientosServicios
                     Me.nf_nro_cancela2 = Valor
                 End If
             Else
-                If TipoDocPago = "99" Then
+                If TipoDocSustenta = "99" Then
                     b = True
                     Me.nf_nro_cancela2 = ""
                 Else
@@ -1653,13 +1639,12 @@ Public Class ProcedimientosServicios
         ' number moves right by j. Each field is checked even when earlier ones failed, so one
         ' line can queue several messages.
         Try
-            Dim xTErr As Integer = 0, bTError As Boolean = False
+            Dim xTErr As Integer = 0
             Dim i As Int32 = 0
             Dim sRUC As String = "", sSede As String = ""
-            Dim obj1 As String = ""
             Dim drDatos As DataRow = Nothing
             Dim sDato As String = "", sProcedim As String = ""
-            Dim sCopago As String = ""
+            Dim sTipoDocSustenta As String = ""
             Dim sTipoProfesionalRespons As String = ""
 
             'Formatos de la Trama Versión 1.1 (1.1.1) como Versión 1.0  {Doc: 'Formato Trama TEDEF v1.0 (24-09-2013)', Doc: 'Formato Trama TEDEF v1.1.1 (04-10-2013)'}
@@ -1996,9 +1981,9 @@ Public Class ProcedimientosServicios
                     Next
                 End If
             End If
-            ' sCopago holds the supporting document type. Fields 22 to 25 are all judged against
+            ' sTipoDocSustenta holds the supporting document type. Fields 22 to 25 are all judged against
             ' it.
-            sCopago = sDato 'se guarda el tipo de Documento de Pago sustentatorio
+            sTipoDocSustenta = sDato 'se guarda el tipo de Documento de Pago sustentatorio
             If Not TipoDocumentoSustentatorio(sDato, 21) Then xTErr += 1
 
             sDato = Mid(linea, 153 + j, 11) 'Número de documento sustentatorio
@@ -2013,7 +1998,7 @@ Public Class ProcedimientosServicios
                     Next
                 End If
             End If
-            If Not NumeroDocumentoSustentatorio(sCopago, sDato, 22) Then xTErr += 1
+            If Not NumeroDocumentoSustentatorio(sTipoDocSustenta, sDato, 22) Then xTErr += 1
 
             sDato = Mid(linea, 164 + j, 11) 'Ruc del prestador del servicio complementario externo
             '===== Ruc del prestador del servicio complementario externo ========================================================
@@ -2028,7 +2013,7 @@ Public Class ProcedimientosServicios
                 End If
             End If
 
-            If Not RucPrestadorServicoProc(sCopago, sDato, 23) Then xTErr += 1
+            If Not RucPrestadorServicoProc(sTipoDocSustenta, sDato, 23) Then xTErr += 1
 
             sDato = Mid(linea, 175 + j, 14) 'Cancelado1
             '===== Cancelado1 ========================================================
@@ -2042,7 +2027,7 @@ Public Class ProcedimientosServicios
                     Next
                 End If
             End If
-            If Not Cancelado1(sCopago, sDato, 24) Then xTErr += 1
+            If Not Cancelado1(sTipoDocSustenta, sDato, 24) Then xTErr += 1
 
 
             sDato = Mid(linea, 189 + j, 14) 'Cancelado2
@@ -2057,7 +2042,7 @@ Public Class ProcedimientosServicios
                     Next
                 End If
             End If
-            If Not Cancelado2(sCopago, sDato, 25) Then xTErr += 1
+            If Not Cancelado2(sTipoDocSustenta, sDato, 25) Then xTErr += 1
             'Consulta de Rubro para el Reporte
             sDato = Trim(Mid(linea, 203 + j, 2))
             '===== Rubro ========================================================
@@ -2108,11 +2093,11 @@ Public Class ProcedimientosServicios
                                          Pc_cod_doc_autori_presta, Pc_nro_autoriza, _
                                          Pi_nro_veces_servpresta, Pf_monto_unitario, _
                                          Pf_pago_serv_comple, Pf_monto_cubre_servproc_comple, _
-                                         Pf_monto_nocubre_serv_comple, Pc_cod_cata_esta_proce.ToString(), _
+                                         Pf_monto_nocubre_serv_comple, Pc_cod_cata_esta_proce, _
                                          Pc_cod_diagnostico, Pc_cod_doc_sustenta_comple, _
                                          Pc_nro_doc_sustenta_comple, Pc_nro_ruc_presta_serv_comple, _
                                          Pf_nro_cancela1, Pf_nro_cancela2, _
-                                         Pc_nro_rubro_servi, Pc_cod_cacenla3, Pc_nro_recep_eps.ToString(), _
+                                         Pc_nro_rubro_servi, Pc_cod_cacenla3, Pc_nro_recep_eps, _
                                          Pc_nro_ruc_presta_servi + Pc_nro_sede_presta_servi + Pc_nro_tip_docpago + Pc_nro_doc_pago)
 
                 PValidaProcedimientos = 1
@@ -2125,7 +2110,7 @@ Public Class ProcedimientosServicios
                     ' The text of each individual error goes to OBSERVACIONES. A correlative that
                     ' is blank or not numeric, which may be the very error being reported, goes in
                     ' as 0. j is stored as n9Digitos.
-                    EstructuraError((i + 1).ToString, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago.ToString, Format(Now, "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION, ArrErr(i).ToString, If(IsNumeric(Me.Pc_nro_correla_presta), CInt(Me.Pc_nro_correla_presta), 0), If(IsNumeric(Me.Pc_nro_correla_serviproc), CInt(Me.Pc_nro_correla_serviproc), 0), linea, j, iFila, CInt(ArrErrCampo(i)), ArrErrDato(i))
+                    EstructuraError((i + 1).ToString, Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Format(Now, "dd/MM/yyyy HH:mm:ss"), pDESCRIPCION, ArrErr(i).ToString, If(IsNumeric(Me.Pc_nro_correla_presta), CInt(Me.Pc_nro_correla_presta), 0), If(IsNumeric(Me.Pc_nro_correla_serviproc), CInt(Me.Pc_nro_correla_serviproc), 0), linea, j, iFila, CInt(ArrErrCampo(i)), ArrErrDato(i))
                 Next
 
                 PValidaProcedimientos = 0
@@ -2151,16 +2136,14 @@ Public Class ProcedimientosServicios
     Public Function ListaProcedimientos(ByVal ruta As String, ByVal b_clinica_trabaja_con_trama_9 As Boolean, Optional tDatosCorregidos As DataTable = Nothing) As DataTable
         ' This reads the file line by line and validates each line. Line numbers start at 1 and
         ' serve as iFila both for selecting corrections and in TError. The return value is
-        ' TProcedimiento, holding the valid rows. The local bErrores stays True until a line fails
-        ' and is separate from the field of the same name.
-        Dim bErrores As Boolean = True
+        ' TProcedimiento, holding the valid rows. The local bSinErrores stays True until a line fails.
+        Dim bSinErrores As Boolean = True
         Dim StreamRead As IO.StreamReader = Nothing
         Dim xCount As Integer = 0
         Dim linea As String
         Dim dRows() As DataRow = Nothing
         Try
             linea = ""
-            Dim d = 1
             StreamRead = IO.File.OpenText(ruta)
             ' The loop ends through the Nothing check below. At end of file ReadLine returns
             ' Nothing, and control jumps to finiy.
@@ -2179,7 +2162,7 @@ Public Class ProcedimientosServicios
 
                     ValidarProcedimientosServicios(linea, b_clinica_trabaja_con_trama_9, xCount, dRows)
 
-                    If Me.PValidaProcedimientos = 0 Then bErrores = False
+                    If Me.PValidaProcedimientos = 0 Then bSinErrores = False
                 Else
                     GoTo finiy
                 End If
@@ -2187,7 +2170,7 @@ Public Class ProcedimientosServicios
 finiy:
             ' Any failing line leaves PValidaProcedimientos at 0, even if the last line passed. If
             ' the file has no lines, it is not assigned here.
-            If Not bErrores Then Me.PValidaProcedimientos = 0 'Hubo errores en el archivo
+            If Not bSinErrores Then Me.PValidaProcedimientos = 0 'Hubo errores en el archivo
 
             Return TProcedimiento
         Catch ex As Exception
@@ -2204,11 +2187,9 @@ finiy:
     End Function
     Public Function ListaErrores() As DataTable
         Try
-            Dim TErrores As New DataTable
             ' This returns the TError instance itself, not a copy. Changes made by the caller are
             ' seen by this object, and the table keeps growing while this object is used.
-            TErrores = TError
-            Return TErrores
+            Return TError
         Catch ex As Exception
             Throw ex
         End Try
@@ -2360,8 +2341,7 @@ finiy:
             db.AddOutParameter(Cmd, "xsalida", DbType.Int32, xsalida)
             '-Ejecuta la consulta
             db.ExecuteNonQuery(Cmd)
-            Dim pResultado As Integer = db.GetParameterValue(Cmd, "xsalida")
-            Return pResultado
+            Return db.GetParameterValue(Cmd, "xsalida")
         Catch ex As Exception
             Dim ar As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\ProcedimientosServicios.txt", True)
             ' propBErrores is set before the rethrow so the flag reports the query failure. The
@@ -2385,8 +2365,7 @@ finiy:
             db.AddOutParameter(Cmd, "xsalida", DbType.Int32, xsalida)
             '-Ejecuta la consulta
             db.ExecuteNonQuery(Cmd)
-            Dim pResultado As Integer = db.GetParameterValue(Cmd, "xsalida")
-            Return pResultado
+            Return db.GetParameterValue(Cmd, "xsalida")
         Catch ex As Exception
             Dim ar As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\ProcedimientosServicios.txt", True)
             ar.WriteLine("ValidaExisteProcedimientos_Medicos - Error: " & ex.Message)
@@ -2401,7 +2380,6 @@ finiy:
         ' exception is logged and rethrown, so any value that does come back carries the "0|"
         ' prefix.
         Dim Dato As String, Cmd As OracleCommand
-        Dim pResult As Integer
 
         Try
             Cmd = db.GetStoredProcCommand("sp_GetConceptoPagoLP")
@@ -2418,7 +2396,7 @@ finiy:
             ' through ToString.
             db.AddOutParameter(Cmd, "pCod_Concepto_Pago_LP", DbType.Int16, 4)
 
-            pResult = db.ExecuteNonQuery(Cmd)
+            db.ExecuteNonQuery(Cmd)
             If IsDBNull(db.GetParameterValue(Cmd, "pCod_Concepto_Pago_LP")) Then
                 Dato = "0| "
             Else
@@ -2447,7 +2425,7 @@ finiy:
             db.AddInParameter(Cmd, "pCOD_PROC", DbType.String, cod_proc)
             db.AddOutParameter(Cmd, "pCOD_RUBRO", DbType.String, 4)
 
-            Dim pResult As Int32 = db.ExecuteNonQuery(Cmd)
+            db.ExecuteNonQuery(Cmd)
             If IsDBNull(db.GetParameterValue(Cmd, "pCOD_RUBRO")) Then
                 Dato = "0| "
             Else
