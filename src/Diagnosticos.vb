@@ -26,8 +26,6 @@ Public Class Diagnosticos
     Private nOBSERVACIONES As String
 
 
-    Private tTabla As New DataTable
-    Private tErrores As New DataTable
     Private TDiagnostico As New DataTable
     Private TError As New DataTable
 
@@ -158,7 +156,7 @@ Public Class Diagnosticos
     ''' as an error, and so does a value of any other length.
     ''' </summary>
     Public Function RucEntidadFactura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim j As Integer = 0
+        Dim ContErrores As Integer = 0
         Dim Caracter As String = ""
         RucEntidadFactura = False
 
@@ -171,14 +169,14 @@ Public Class Diagnosticos
                     For i As Integer = 0 To carac.Length - 1
                         Caracter = carac(i)
                         If Not Char.IsNumber(CChar(Caracter)) Then
-                            j += 1
+                            ContErrores += 1
                         End If
                     Next
                 End If
             End If
-            If Len(Valor) <> 11 Then j += 1
+            If Len(Valor) <> 11 Then ContErrores += 1
 
-            If j = 0 Then
+            If ContErrores = 0 Then
                 RucEntidadFactura = True
                 Me.pRucFactura = Valor
             Else
@@ -199,7 +197,7 @@ Public Class Diagnosticos
     ''' </summary>
     Public Function SedeFActura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         SedeFActura = False
-        Dim j As Integer = 0
+        Dim ContErrores As Integer = 0
         Dim Caracter As String
         'Debe contener exactamente 5 caracteres
         If Len(Valor) = 5 Then
@@ -208,13 +206,13 @@ Public Class Diagnosticos
             For i As Integer = 0 To carac.Length - 1
                 Caracter = carac(i)
                 If Not Char.IsNumber(CChar(Caracter)) Then
-                    j += 1
+                    ContErrores += 1
                 End If
             Next
         End If
-        If Len(Valor) <> 5 Then j += 1
+        If Len(Valor) <> 5 Then ContErrores += 1
 
-        If j > 0 Then
+        If ContErrores > 0 Then
             SedeFActura = False
             ' Each check stores the value in its property whether it passes or fails, so error
             ' rows can show what the line held.
@@ -248,12 +246,12 @@ Public Class Diagnosticos
     End Function
     Public Function ValNumeroDocPago(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim Caracter As String
-        Dim j As Integer
+        Dim ContErrores As Integer
         Dim Posicion As Integer
         Dim Numero As String
         Dim Serie As String
         ValNumeroDocPago = False
-        j = 0
+        ContErrores = 0
         'Debe contener exactamente 11 caracteres, solo numeros y el guion
         If Len(Valor) = 11 Then
             Dim carac() As Char = Valor.ToCharArray
@@ -261,7 +259,7 @@ Public Class Diagnosticos
                 Caracter = carac(i)
                 If Caracter <> "-" Then
                     If Not Char.IsNumber(CChar(Caracter)) Then
-                        j += 1
+                        ContErrores += 1
                     End If
                 End If
             Next
@@ -270,9 +268,9 @@ Public Class Diagnosticos
         ' does not fit a Short and a number that does not fit an Integer (a second hyphen included),
         ' as they are parsed below.
         Posicion = InStr(Valor, "-")
-        If Posicion < 2 OrElse Not Short.TryParse(Mid(Valor, 1, Posicion - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Integer.TryParse(Mid(Valor, Posicion + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then j += 1
+        If Posicion < 2 OrElse Not Short.TryParse(Mid(Valor, 1, Posicion - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Integer.TryParse(Mid(Valor, Posicion + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then ContErrores += 1
 
-        If j > 0 Then
+        If ContErrores > 0 Then
             ValNumeroDocPago = False
             Me.pDocPago = Valor
             Me.pDESCRIPCION = "Diagnosticos = Número Documento Pago No Valido"
@@ -285,30 +283,27 @@ Public Class Diagnosticos
             ' The serie and number are rewritten without leading zeros. For example, "001-0000123"
             ' is stored as "1-123". The serie is parsed as a Short and the number as an Integer.
             Posicion = InStr(Valor, "-")
-            Serie = CStr(CInt(Short.Parse(Mid(Valor, 1, Posicion - 1))))
+            Serie = CStr(Short.Parse(Mid(Valor, 1, Posicion - 1)))
             Numero = CStr(Integer.Parse(Mid(Valor, Posicion + 1)))
             Me.pDocPago = Serie & "-" & Numero
         End If
     End Function
     Public Function CorrelativoAtencion(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim j As Integer = 0
+        Dim ContErrores As Integer = 0
         Dim Caracter As String
-        Dim SoloNumeros As Boolean = False
         CorrelativoAtencion = False
         Dim carac() As Char = Valor.ToCharArray
         'El numero consignamo debe estar en el rango numerico entre 0 y 9 
         For I As Integer = 0 To carac.Length - 1
             Caracter = carac(I)
             If Not Char.IsNumber(CChar(Caracter)) Then
-                j += 1
-            Else
-                SoloNumeros = True
+                ContErrores += 1
             End If
         Next
 
 
         ' Any character other than a digit rejects the value. An empty value is accepted.
-        If j > 0 Then
+        If ContErrores > 0 Then
             CorrelativoAtencion = False
             Me.pCorreAtencion = Valor
             Me.pDESCRIPCION = "Diagnosticos = Número Correlativo de Atención no Valido"
@@ -318,7 +313,7 @@ Public Class Diagnosticos
             ArrErrDato.Add(Valor)
         Else
             CorrelativoAtencion = True
-            Me.pCorreAtencion = Valor.ToString
+            Me.pCorreAtencion = Valor
         End If
     End Function
     Public Function CodigoEnfermedad(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
@@ -335,7 +330,7 @@ Public Class Diagnosticos
             ArrErrDato.Add(Valor)
         Else
             CodigoEnfermedad = True
-            Me.pCodigoEnfermedad = Valor.ToString
+            Me.pCodigoEnfermedad = Valor
         End If
     End Function
     Public Function TipoDiagnostico(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
@@ -381,16 +376,9 @@ Public Class Diagnosticos
     Public Function ValidarDiagnostico(ByVal linea As String, ByVal iFila As Integer, Optional ByVal dRows() As DataRow = Nothing) As Boolean
         Try
             Dim ContErrores As Integer
-            Dim ContCorregidoErrores As Integer
-            Dim cValor1 As String
-            Dim cValor2 As String
             Dim drwCorregir As DataRow
             Dim Valor As String
-            Dim bHayErrores As Boolean = False
             ContErrores = 0
-            ContCorregidoErrores = 0
-            cValor1 = ""
-            cValor2 = ""
             drwCorregir = Nothing
             Valor = ""
 #Region "Validación de Campos"
@@ -399,7 +387,6 @@ Public Class Diagnosticos
             ' type, 43 qualification, 44-57 reception number. Mid returns a shorter or empty
             ' string when the line ends early.
             Valor = Mid(linea, 1, 11)
-            cValor1 = Valor
             ' A correction row whose iCampo matches replaces the value read from the line before
             ' the check runs. The check and the stored property then use the corrected value.
             If Not (dRows Is Nothing) Then
@@ -417,7 +404,6 @@ Public Class Diagnosticos
             End If
 
             Valor = Mid(linea, 12, 5)
-            cValor2 = Valor
             If Not (dRows Is Nothing) Then
                 If dRows.Length > 0 Then
                     For Each drwCorregir In dRows
@@ -574,11 +560,9 @@ Public Class Diagnosticos
     End Function
     Public Function ListaErrores() As DataTable
         Try
-            Dim dtTabla As New DataTable
             ' This returns the same TError instance, not a copy, so the caller sees later rows and
             ' any change it makes.
-            dtTabla = TError
-            Return dtTabla
+            Return TError
         Catch ex As Exception
             Throw ex
         End Try
@@ -683,7 +667,6 @@ Public Class Diagnosticos
     ''' tDatosCorregidos when given. Returns the valid-row table.
     ''' </summary>
     Public Function ListaDiagnostico(ByVal ruta As String, Optional ByVal tDatosCorregidos As DataTable = Nothing) As DataTable
-        Dim iFila As Integer = 1
         Dim Valido As Boolean = True
         Dim reader As System.IO.StreamReader = Nothing
         Dim iContFila As Integer = 0

@@ -263,7 +263,7 @@ Public Class ProductosFarmacia
     '                   TABLA PRODUCTOS FARMACIA
     '==================================================================================
     Function RucEntidadFactura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim iLongitud As Integer = 0
+        Dim iError As Integer = 0
         Dim cCaracter As String = ""
         '-----------------------------------------------------------
         RucEntidadFactura = False
@@ -277,15 +277,15 @@ Public Class ProductosFarmacia
                         ' Char.IsNumber accepts any Unicode numeric character, not only 0-9; this
                         ' holds for every digit check in this class.
                         If Char.IsNumber(cCaracter) = False Then
-                            iLongitud += 1
+                            iError += 1
                         End If
                     Next
                 End If
             End If
             ' Nothing, empty or any other length fails as well.
-            If Len(Valor) <> 11 Then iLongitud += 1
+            If Len(Valor) <> 11 Then iError += 1
             '------------------------------------------
-            If iLongitud = 0 Then
+            If iError = 0 Then
                 RucEntidadFactura = True
                 Pc_nro_ruc_presta_servi = Valor
             Else
@@ -358,19 +358,19 @@ Public Class ProductosFarmacia
         '-----------------------------------------------------------
     End Function
     Function NumeroDocPago(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim iLongitud As Integer
+        Dim iError As Integer
         Dim cCaracter As String
         Dim NroSerie, NroDoc As String
         Dim iPosGuion As Integer
         '-----------------------------------------------------------
         NumeroDocPago = False
-        iLongitud = 0
+        iError = 0
         ' Only an 11-character value is scanned, and hyphens may sit anywhere in it.
         If Len(Valor) = 11 Then
             For Each cCaracter In Valor.ToCharArray
                 If cCaracter <> "-" Then
                     If Char.IsNumber(cCaracter) = False Then
-                        iLongitud += 1
+                        iError += 1
                     End If
                 End If
             Next
@@ -378,9 +378,9 @@ Public Class ProductosFarmacia
         ' Whatever the length, the value must hold a hyphen after the serie, the serie must fit a
         ' Short and the number after the hyphen an Integer, as they are parsed below.
         iPosGuion = InStr(Valor, "-")
-        If iPosGuion < 2 OrElse Not Short.TryParse(Mid(Valor, 1, iPosGuion - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Integer.TryParse(Mid(Valor, iPosGuion + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then iLongitud += 1
+        If iPosGuion < 2 OrElse Not Short.TryParse(Mid(Valor, 1, iPosGuion - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Integer.TryParse(Mid(Valor, iPosGuion + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then iError += 1
         '-----------------------------------------------------------
-        If iLongitud > 0 Then
+        If iError > 0 Then
             NumeroDocPago = False
             '-- Variables de Error -----------------------------------------------------------------
             Pc_nro_doc_pago = Valor
@@ -405,16 +405,12 @@ Public Class ProductosFarmacia
     Function CorrelativoPrestacion(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         Dim cCaracter As String
         Dim iError As Integer = 0
-        Dim enc As Boolean = False
         '------------------------------------------------
         CorrelativoPrestacion = False
         iError = 0
-        enc = False
         For Each cCaracter In Valor.ToCharArray
             If Char.IsNumber(cCaracter) = False Then
                 iError = iError + 1
-            Else
-                enc = True
             End If
         Next
         '-----------------------------------------------
@@ -430,7 +426,7 @@ Public Class ProductosFarmacia
             '---------------------------------------------------------------------------------------
         Else
             CorrelativoPrestacion = True
-            Pc_nro_correla_presta = Valor.ToString
+            Pc_nro_correla_presta = Valor
         End If
         '------------------------------------------------
     End Function
@@ -461,7 +457,7 @@ Public Class ProductosFarmacia
             '---------------------------------------------------------------------------------------
         Else
             CorrelativoProductos = True
-            nc_cod_correla_produc = Valor.ToString
+            nc_cod_correla_produc = Valor
         End If
         '------------------------------------------------
     End Function
@@ -537,28 +533,26 @@ Public Class ProductosFarmacia
             '---------------------------------------------------------------------------------------
         Else
             CantidadProducto = True
-            Pi_cant_prod = Valor.ToString
+            Pi_cant_prod = Valor
         End If
         '------------------------------------------------
 
     End Function
     Function MontoUnitario(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim iLongitud As Integer
+        Dim iError As Integer
         Dim cCaracter As String
-        Dim n As Integer
         Try
             MontoUnitario = False
             '-----------------------------------------------------------
-            iLongitud = 0
+            iError = 0
             cCaracter = ""
-            n = Len(Valor.LastIndexOf(".")) - 1
 
 
             For Each cCaracter In Valor.ToCharArray
                 If cCaracter <> "." Then
                     If cCaracter <> " " Then
                         If Char.IsNumber(cCaracter) = False Then
-                            iLongitud += 1
+                            iError += 1
                         End If
                     End If
                 End If
@@ -569,18 +563,18 @@ Public Class ProductosFarmacia
             ' and "  12.5 " fails because of its trailing space. A value shorter than 3 characters
             ' makes Substring throw, and the exception propagates.
             If (Valor.Substring(Len(Valor) - 3, 1)) <> "." Then
-                iLongitud += 1
+                iError += 1
             End If
 
             For Each cCaracter In Valor.Substring(Len(Valor) - 2, 2)
                 If cCaracter <> "." Then
                     If Char.IsNumber(cCaracter) = False Then
-                        iLongitud += 1
+                        iError += 1
                     End If
                 End If
             Next
 
-            If iLongitud > 0 Then
+            If iError > 0 Then
                 MontoUnitario = False
                 '-- Variables de Error -----------------------------------------------------------------
                 Pf_monto_unit = Valor
@@ -601,20 +595,18 @@ Public Class ProductosFarmacia
         End Try
     End Function
     Function CodPagoProducto(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim iLongitud As Integer
+        Dim iError As Integer
         Dim cCaracter As String
-        Dim n As Integer
         Try
             CodPagoProducto = False
             '-----------------------------------------------------------
-            iLongitud = 0
+            iError = 0
             cCaracter = ""
-            n = Len(Valor.LastIndexOf(".")) - 1
             For Each cCaracter In Valor.ToCharArray
                 If cCaracter <> "." Then
                     If cCaracter <> " " Then
                         If Char.IsNumber(cCaracter) = False Then
-                            iLongitud += 1
+                            iError += 1
                         End If
                     End If
                 End If
@@ -623,18 +615,18 @@ Public Class ProductosFarmacia
             ' Same format rule as MontoUnitario: only digits, points and spaces, a point third
             ' from the end, and two digits after it.
             If (Valor.Substring(Len(Valor) - 3, 1)) <> "." Then
-                iLongitud += 1
+                iError += 1
             End If
 
             For Each cCaracter In Valor.Substring(Len(Valor) - 2, 2)
                 If cCaracter <> "." Then
                     If Char.IsNumber(cCaracter) = False Then
-                        iLongitud += 1
+                        iError += 1
                     End If
                 End If
             Next
 
-            If iLongitud > 0 Then
+            If iError > 0 Then
                 CodPagoProducto = False
                 '-- Variables de Error -----------------------------------------------------------------
                 Pf_cod_pago_prod = Valor
@@ -654,15 +646,13 @@ Public Class ProductosFarmacia
         End Try
     End Function
     Function MontoCubreProductosFarmacia(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim iLongitud As Integer
+        Dim iError As Integer
         Dim cCaracter As String
-        Dim n As Integer
         Try
             MontoCubreProductosFarmacia = False
             '-----------------------------------------------------------
-            iLongitud = 0
+            iError = 0
             cCaracter = ""
-            n = Len(Valor.LastIndexOf(".")) - 1
             For Each cCaracter In Valor.ToCharArray
                 If cCaracter <> "." Then
                     If cCaracter <> " " Then
@@ -670,7 +660,7 @@ Public Class ProductosFarmacia
                         ' passes, and so does a hyphen in mid-value.
                         If cCaracter <> "-" Then
                             If Char.IsNumber(cCaracter) = False Then
-                                iLongitud += 1
+                                iError += 1
                             End If
                         End If
                     End If
@@ -678,17 +668,17 @@ Public Class ProductosFarmacia
             Next
 
             If (Valor.Substring(Len(Valor) - 3, 1)) <> "." Then
-                iLongitud += 1
+                iError += 1
             End If
 
             For Each cCaracter In Valor.Substring(Len(Valor) - 2, 2)
                 If cCaracter <> "." Then
                     If Char.IsNumber(cCaracter) = False Then
-                        iLongitud += 1
+                        iError += 1
                     End If
                 End If
             Next
-            If iLongitud > 0 Then
+            If iError > 0 Then
                 MontoCubreProductosFarmacia = False
                 '-- Variables de Error -----------------------------------------------------------------
                 Pf_monto_cubre_prod_farma = Valor
@@ -710,22 +700,20 @@ Public Class ProductosFarmacia
         End Try
     End Function
     Function MontoNoCubreProductosFarmacia(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim iLongitud As Integer
+        Dim iError As Integer
         Dim cCaracter As String
-        Dim n As Integer
         Try
             MontoNoCubreProductosFarmacia = False
             '-----------------------------------------------------------
-            iLongitud = 0
+            iError = 0
             cCaracter = ""
-            n = Len(Valor.LastIndexOf(".")) - 1
 
             If Trim(Valor) <> "" Then
                 For Each cCaracter In Valor.ToCharArray
                     If cCaracter <> "." Then
                         If cCaracter <> " " Then
                             If Char.IsNumber(cCaracter) = False Then
-                                iLongitud += 1
+                                iError += 1
                             End If
 
                         End If
@@ -736,7 +724,7 @@ Public Class ProductosFarmacia
                 ' last two positions. A blank or empty value skips the whole check and passes.
                 If (Valor.Substring(Len(Valor) - 3, 1)) <> "." Then
                     If (Valor.Substring(Len(Valor) - 3, 1)) <> " " Then
-                        iLongitud += 1
+                        iError += 1
                     End If
                 End If
 
@@ -746,7 +734,7 @@ Public Class ProductosFarmacia
                         If cCaracter <> "." Then
                             If cCaracter <> " " Then
                                 If Char.IsNumber(cCaracter) = False Then
-                                    iLongitud += 1
+                                    iError += 1
                                 End If
                             End If
                         End If
@@ -754,7 +742,7 @@ Public Class ProductosFarmacia
                 End If
             End If
 
-            If iLongitud > 0 Then
+            If iError > 0 Then
                 MontoNoCubreProductosFarmacia = False
                 '-- Variables de Error -----------------------------------------------------------------
                 Pf_monto_nocubre_prod_farma = Valor
@@ -791,8 +779,7 @@ Public Class ProductosFarmacia
 
             ' DiagnosticoAsociado treats 1 as "exists". A null output makes CType throw; the catch
             ' logs it and rethrows.
-            Dim xsalida1 As Integer = CType(db.GetParameterValue(dbCommand, "xsalida"), Integer)
-            Return xsalida1
+            Return CType(db.GetParameterValue(dbCommand, "xsalida"), Integer)
 
         Catch ex As Exception
             Dim err As StreamWriter
@@ -839,7 +826,7 @@ Public Class ProductosFarmacia
     End Function
 
     Function RucDispenzador(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim iLongitud As Integer = 0
+        Dim iError As Integer = 0
         Dim cCaracter As String = ""
         '-----------------------------------------------------------
         RucDispenzador = False
@@ -847,12 +834,12 @@ Public Class ProductosFarmacia
             '------------------------------------------
             If Not Valor Is Nothing Then
                 '------------------------------------------
-                Select Case LTrim(RTrim(CStr(Len(Valor))))
+                Select Case Len(Valor)
                     Case 11
                         For Each cCaracter In Valor.ToCharArray
                             If cCaracter <> " " Then
                                 If Char.IsNumber(cCaracter) = False Then
-                                    iLongitud += 1
+                                    iError += 1
                                 End If
                             End If
                         Next
@@ -860,7 +847,7 @@ Public Class ProductosFarmacia
                 End Select
             End If
             '------------------------------------------
-            If iLongitud = 0 Then
+            If iError = 0 Then
                 RucDispenzador = True
                 Pc_nro_ruc_farma = Valor
             Else
@@ -918,16 +905,16 @@ Public Class ProductosFarmacia
         '--- Carga las Estructuras
         '---------------------------
         Dim iError As Integer = 0
-        Dim cCadena As String = ""
-        Dim xdato As String = ""
+        Dim cSedeLinea As String = ""
+        Dim cRucLinea As String = ""
         Dim Valor As String = ""
 
         Try
             '-------------------------------------
             Valor = Mid(Linea, 1, 11)
-            ' xdato and cCadena keep the RUC and site exactly as read from the line; the clinic
+            ' cRucLinea and cSedeLinea keep the RUC and site exactly as read from the line; the clinic
             ' lookup below uses them as checked, after any correction.
-            xdato = Valor
+            cRucLinea = Valor
             '-------- RUC DE LA CLINICA
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
@@ -943,7 +930,7 @@ Public Class ProductosFarmacia
             '-------------------------------------
             '-------- SEDE DE LA CLINICA
             Valor = Mid(Linea, 12, 5)
-            cCadena = Valor
+            cSedeLinea = Valor
             If Not dRows Is Nothing Then
                 If dRows.Length > 0 Then
                     For Each r As DataRow In dRows
@@ -1220,17 +1207,14 @@ Public Class ProductosFarmacia
     End Function
     Function ListaErrores() As DataTable
         Try
-            Dim tErrores As New DataTable
-            ' Returns the TError instance itself, not a copy; the new table is replaced at once.
+            ' Returns the TError instance itself, not a copy.
             ' Rows from all lines and calls accumulate in it.
-            tErrores = TError
-            Return tErrores
+            Return TError
         Catch ex As Exception
             Throw ex
         End Try
     End Function
     Function ListaProductos(ByVal ruta As String, Optional ByVal tDatosCorregidos As DataTable = Nothing) As DataTable
-        Dim iRow As Integer = 1
         Dim validar As Boolean = True
         Dim dReader As IO.StreamReader = Nothing
         Dim iLectura As Integer = 0

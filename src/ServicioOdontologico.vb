@@ -172,7 +172,7 @@ Public Class ServicioOdontologico
     Function RucEntidadFactura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
         'Funcion que valida RUC de la Entidad Facturadora
 
-        Dim n9 As Integer = 0, car As String = ""
+        Dim nError As Integer = 0, car As String = ""
         RucEntidadFactura = False
         Try
             If Valor Is Nothing = False Or Valor <> "" Then
@@ -180,15 +180,15 @@ Public Class ServicioOdontologico
                 If Len(Valor) = 11 Then
                     For Each car In Valor.ToCharArray
                         If Char.IsNumber(CChar(car)) = False Then
-                            n9 += 1
+                            nError += 1
                         End If
                     Next
                 End If
             End If
             ' A blank value or one of any other length is rejected too.
-            If Len(Valor) <> 11 Then n9 += 1
+            If Len(Valor) <> 11 Then nError += 1
 
-            If n9 = 0 Then
+            If nError = 0 Then
                 RucEntidadFactura = True
                 Pc_nro_ruc_presta_servi = Valor
             Else
@@ -208,21 +208,21 @@ Public Class ServicioOdontologico
     End Function
 
     Function SedeFActura(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim n9 As Integer, ncar As String
+        Dim nError As Integer, ncar As String
 
         SedeFActura = False
-        n9 = 0
+        nError = 0
         ' The characters are inspected only when the value is exactly five characters long; a blank
         ' value or one of any other length is rejected.
         If Len(Valor) = 5 Then
             For Each ncar In Valor.ToCharArray
                 If Char.IsNumber(CChar(ncar)) = False Then
-                    n9 += 1
+                    nError += 1
                 End If
             Next
         End If
-        If Len(Valor) <> 5 Then n9 += 1
-        If n9 > 0 Then
+        If Len(Valor) <> 5 Then nError += 1
+        If nError > 0 Then
             SedeFActura = False
             Pc_nro_sede_presta_servi = Valor
             pDESCRIPCION = "Sede No Valido"
@@ -238,7 +238,6 @@ Public Class ServicioOdontologico
 
     End Function
     Function TipoDocPago(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim n9 As Integer, ncar As String
         TipoDocPago = False
         ' Only the two-character codes "01" to "08" are accepted.
         If Valor = "01" Or Valor = "02" Or Valor = "03" Or Valor = "04" Or Valor = "05" Or Valor = "06" Or Valor = "07" Or Valor = "08" Then
@@ -257,16 +256,15 @@ Public Class ServicioOdontologico
     End Function
 
     Function NumeroDocPago(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim n9 As Integer, ncar, sNuminicial, sNumfinal As String, posCaracter As Integer
-        Dim idPago As String, iNroPago As String
+        Dim nError As Integer, ncar, sNuminicial, sNumfinal As String, posCaracter As Integer
         NumeroDocPago = False
-        n9 = 0
+        nError = 0
         ' Digits and dashes are allowed. Any other character in an 11-character value rejects it.
         If Len(Valor) = 11 Then
             For Each ncar In Valor.ToCharArray
                 If ncar <> "-" Then
                     If Char.IsNumber(CChar(ncar)) = False Then
-                        n9 += 1
+                        nError += 1
                     End If
                 End If
 
@@ -275,8 +273,8 @@ Public Class ServicioOdontologico
         ' Whatever the length, a dash must follow the part before it, which must fit Int16, and
         ' the part after it must fit Int32, as they are parsed below.
         posCaracter = InStr(Valor, "-")
-        If posCaracter < 2 OrElse Not Int16.TryParse(Mid(Valor, 1, posCaracter - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Int32.TryParse(Mid(Valor, posCaracter + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then n9 += 1
-        If n9 > 0 Then
+        If posCaracter < 2 OrElse Not Int16.TryParse(Mid(Valor, 1, posCaracter - 1), Globalization.NumberStyles.None, Nothing, Nothing) OrElse Not Int32.TryParse(Mid(Valor, posCaracter + 1), Globalization.NumberStyles.None, Nothing, Nothing) Then nError += 1
+        If nError > 0 Then
             NumeroDocPago = False
             Pc_nro_doc_pago = Valor
             pDESCRIPCION = "Nº Documento Pago No Valido"
@@ -295,19 +293,19 @@ Public Class ServicioOdontologico
         End If
     End Function
     Function CorrelativoAtencion(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim n9 As Integer, ncar As String
+        Dim nError As Integer, ncar As String
         CorrelativoAtencion = False
-        n9 = 0
+        nError = 0
         ' Spaces are skipped, so an empty or all-blank value passes because no character is
         ' counted.
         For Each ncar In Valor.ToCharArray
             If ncar <> " " Then
                 If Char.IsNumber(CChar(ncar)) = False Then
-                    n9 += 1
+                    nError += 1
                 End If
             End If
         Next
-        If n9 > 0 Then
+        If nError > 0 Then
             CorrelativoAtencion = False
             Pc_nro_correla_aten = Valor
             pDESCRIPCION = "Número Correlativo de Atención no Valido"
@@ -317,21 +315,21 @@ Public Class ServicioOdontologico
             ArrErrDato.Add(Valor)
         Else
             CorrelativoAtencion = True
-            Pc_nro_correla_aten = Valor.ToString
+            Pc_nro_correla_aten = Valor
         End If
     End Function
     Function CorrelativoServicios(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
-        Dim n9 As Integer, ncar As String
+        Dim nError As Integer, ncar As String
         CorrelativoServicios = False
-        n9 = 0
+        nError = 0
         For Each ncar In Valor.ToCharArray
             If ncar <> " " Then
                 If Char.IsNumber(CChar(ncar)) = False Then
-                    n9 += 1
+                    nError += 1
                 End If
             End If
         Next
-        If n9 > 0 Then
+        If nError > 0 Then
             CorrelativoServicios = False
             Pc_nro_correla_serproc_aten = Valor
             pDESCRIPCION = "Número Correlativo de Servicios no Valido"
@@ -341,7 +339,7 @@ Public Class ServicioOdontologico
             ArrErrDato.Add(Valor)
         Else
             CorrelativoServicios = True
-            Pc_nro_correla_serproc_aten = Valor.ToString
+            Pc_nro_correla_serproc_aten = Valor
         End If
     End Function
     Function CodigoPiezaDental(ByVal Valor As String, ByVal iCampo As Integer) As Boolean
@@ -391,12 +389,8 @@ Public Class ServicioOdontologico
     ''' </summary>
     Public Function ValidarOdontologia(ByVal Linea As String, ByVal iFila As Integer, Optional ByVal dRows() As DataRow = Nothing) As Boolean
         Try
-            Dim x9 As Integer = 0
-            Dim i As Boolean = False
+            Dim nErrores As Integer = 0
 
-            Dim nError As Integer = 0
-            Dim sCampo1 As String = ""
-            Dim sCampo2 As String = ""
             Dim r As DataRow = Nothing
             Dim sTmpValidaDato As String = ""
 
@@ -407,7 +401,6 @@ Public Class ServicioOdontologico
             ' SALUD ODONTOLOGIA
             '********************************************************************************************************************************'
             sTmpValidaDato = Mid(Linea, 1, 11)
-            sCampo1 = sTmpValidaDato
             If dRows Is Nothing = False Then
                 If dRows.Length > 0 Then
                     For Each r In dRows
@@ -421,10 +414,9 @@ Public Class ServicioOdontologico
 
 
             If RucEntidadFactura(sTmpValidaDato, 1) = False Then
-                x9 += 1
+                nErrores += 1
             End If
             sTmpValidaDato = Mid(Linea, 12, 5)
-            sCampo2 = sTmpValidaDato
             If dRows Is Nothing = False Then
                 If dRows.Length > 0 Then
                     For Each r In dRows
@@ -437,12 +429,12 @@ Public Class ServicioOdontologico
             End If
 
             If SedeFActura(sTmpValidaDato, 2) = False Then
-                x9 += 1
+                nErrores += 1
             End If
             ' The clinic lookup gets the RUC and branch as checked above, after any correction from
             ' dRows. It runs even when the RUC or branch check has just failed.
             If bExisteClinica(Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi) = False Then
-                x9 += 1
+                nErrores += 1
             End If
 
             sTmpValidaDato = Mid(Linea, 17, 2)
@@ -457,7 +449,7 @@ Public Class ServicioOdontologico
                 End If
             End If
             If TipoDocPago(sTmpValidaDato, 3) = False Then
-                x9 += 1
+                nErrores += 1
             End If
 
             sTmpValidaDato = Mid(Linea, 19, 11)
@@ -472,7 +464,7 @@ Public Class ServicioOdontologico
                 End If
             End If
             If NumeroDocPago(sTmpValidaDato, 4) = False Then
-                x9 += 1
+                nErrores += 1
             End If
             ' Fields 5 and 6 are trimmed before checking, while the other fields keep their
             ' padding.
@@ -488,7 +480,7 @@ Public Class ServicioOdontologico
                 End If
             End If
             If CorrelativoAtencion(sTmpValidaDato, 5) = False Then
-                x9 += 1
+                nErrores += 1
             End If
             sTmpValidaDato = Trim(Mid(Linea, 35, 3))
             If dRows Is Nothing = False Then
@@ -502,7 +494,7 @@ Public Class ServicioOdontologico
                 End If
             End If
             If CorrelativoServicios(sTmpValidaDato, 6) = False Then
-                x9 += 1
+                nErrores += 1
             End If
 
             sTmpValidaDato = Mid(Linea, 38, 2)
@@ -517,7 +509,7 @@ Public Class ServicioOdontologico
                 End If
             End If
             If CodigoPiezaDental(sTmpValidaDato, 7) = False Then
-                x9 += 1
+                nErrores += 1
             End If
             sTmpValidaDato = Mid(Linea, 40, 1)
             If dRows Is Nothing = False Then
@@ -531,17 +523,17 @@ Public Class ServicioOdontologico
                 End If
             End If
             If SuperficieDental(sTmpValidaDato, 8) = False Then
-                x9 += 1
+                nErrores += 1
             End If
 
 
-            If x9 = 0 Then
+            If nErrores = 0 Then
 
                 ' idFactura joins RUC, branch, type and the normalized number with no separator,
                 ' e.g. "12345678901" + "00001" + "01" + "1-123" gives "12345678901000010 11-123"
                 ' without the space. The c_nro_recep_eps column is always "000" for rows built
                 ' here.
-                EstructuraProductos(Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Pc_nro_correla_aten, Pc_nro_correla_serproc_aten, Pc_cod_pieza_dent, Pc_cod_super_denta, "000", Pc_nro_ruc_presta_servi + Pc_nro_sede_presta_servi + Pc_nro_tip_docpago + Pc_nro_doc_pago)
+                EstructuraOdontologia(Pc_nro_ruc_presta_servi, Pc_nro_sede_presta_servi, Pc_nro_tip_docpago, Pc_nro_doc_pago, Pc_nro_correla_aten, Pc_nro_correla_serproc_aten, Pc_cod_pieza_dent, Pc_cod_super_denta, "000", Pc_nro_ruc_presta_servi + Pc_nro_sede_presta_servi + Pc_nro_tip_docpago + Pc_nro_doc_pago)
 
 
                 PValidaOdontologia = 1
@@ -575,13 +567,11 @@ Public Class ServicioOdontologico
 
     Function ListaErrores() As DataTable
         Try
-            Dim Td_Temp As New DataTable
 
             ' This returns the instance's own TError, not a copy, so changes made by the caller
-            ' show up in later calls. The new DataTable created above is discarded.
-            Td_Temp = TError
+            ' show up in later calls.
 
-            Return Td_Temp
+            Return TError
 
         Catch ex As Exception
 
@@ -592,16 +582,16 @@ Public Class ServicioOdontologico
     End Function
 
     Public Function ListaServicosOdontologicos(ByVal ruta As String, Optional ByVal tDatosCorregidos As DataTable = Nothing) As DataTable
-        Dim bValidaError As Boolean = True, i As Integer = 1, lectura As StreamReader = Nothing, nFila As Integer = 0, dRows() As DataRow = Nothing
+        Dim bValido As Boolean = True, lectura As StreamReader = Nothing, nFila As Integer = 0, dRows() As DataRow = Nothing
         Try
-            Dim r As String = ""
+            Dim sLinea As String = ""
             lectura = File.OpenText(ruta)
             ' The loop is ended by ReadLine returning Nothing. At end of file Peek returns -1,
             ' which makes the condition -2, so it stays true.
             While lectura.Peek - 1 <> 0
 
-                r = lectura.ReadLine
-                If Not r Is Nothing Then
+                sLinea = lectura.ReadLine
+                If Not sLinea Is Nothing Then
                     ' nFila counts every line read, blank ones included, starting at 1. It must
                     ' match iFila in the correction table and in TError.
                     nFila += 1
@@ -612,9 +602,9 @@ Public Class ServicioOdontologico
                     ' sorted by iCampo, and each field takes the first row that has its number.
                     If Not tDatosCorregidos Is Nothing Then dRows = tDatosCorregidos.Select("iFila='" & CStr(nFila).Trim & "' AND OBSERVACIONES LIKE 'DDEN %'", "iCampo ASC")
 
-                    ValidarOdontologia(r, nFila, dRows)
+                    ValidarOdontologia(sLinea, nFila, dRows)
 
-                    If PValidaOdontologia = 0 Then bValidaError = False
+                    If PValidaOdontologia = 0 Then bValido = False
 
                 Else : Exit While
                 End If
@@ -622,7 +612,7 @@ Public Class ServicioOdontologico
 
             ' PValidaOdontologia is overwritten for each line, so without this step it would
             ' reflect only the last line. This sets it to 0 when any line failed.
-            If bValidaError = False Then
+            If bValido = False Then
                 PValidaOdontologia = 0
             End If
             Return TOdontologia
@@ -644,7 +634,7 @@ Public Class ServicioOdontologico
     End Function
 
 
-    Sub EstructuraProductos(ByVal c_nro_ruc_presta_servi As String, ByVal c_nro_sede_presta_servi As String, ByVal c_nro_tip_docpago As String, ByVal c_nro_doc_pago As String, ByVal c_nro_correla_aten As String, ByVal c_nro_correla_serproc_aten As String, ByVal c_cod_pieza_dent As String, ByVal c_cod_super_denta As String, ByVal c_nro_recep_eps As String, ByVal idFactura As String)
+    Sub EstructuraOdontologia(ByVal c_nro_ruc_presta_servi As String, ByVal c_nro_sede_presta_servi As String, ByVal c_nro_tip_docpago As String, ByVal c_nro_doc_pago As String, ByVal c_nro_correla_aten As String, ByVal c_nro_correla_serproc_aten As String, ByVal c_cod_pieza_dent As String, ByVal c_cod_super_denta As String, ByVal c_nro_recep_eps As String, ByVal idFactura As String)
 
         Try
 
@@ -662,20 +652,20 @@ Public Class ServicioOdontologico
                 TOdontologia.Columns.Add("c_nro_recep_eps", GetType(String))
                 TOdontologia.Columns.Add("idFactura", GetType(String))
             End If
-            Dim drEncabezado As DataRow = Nothing
+            Dim drFila As DataRow = Nothing
 
-            drEncabezado = TOdontologia.NewRow
-            drEncabezado.Item("c_nro_ruc_presta_servi") = c_nro_ruc_presta_servi.ToString
-            drEncabezado.Item("c_nro_sede_presta_servi") = c_nro_sede_presta_servi.ToString
-            drEncabezado.Item("c_nro_tip_docpago") = c_nro_tip_docpago.ToString
-            drEncabezado.Item("c_nro_doc_pago") = c_nro_doc_pago.ToString
-            drEncabezado.Item("c_nro_correla_aten") = c_nro_correla_aten.ToString
-            drEncabezado.Item("c_nro_correla_serproc_aten") = c_nro_correla_serproc_aten.ToString
-            drEncabezado.Item("c_cod_pieza_dent") = c_cod_pieza_dent.ToString
-            drEncabezado.Item("c_cod_super_denta") = c_cod_super_denta.ToString
-            drEncabezado.Item("c_nro_recep_eps") = c_nro_recep_eps.ToString
-            drEncabezado.Item("idFactura") = idFactura.ToString
-            TOdontologia.Rows.Add(drEncabezado)
+            drFila = TOdontologia.NewRow
+            drFila.Item("c_nro_ruc_presta_servi") = c_nro_ruc_presta_servi.ToString
+            drFila.Item("c_nro_sede_presta_servi") = c_nro_sede_presta_servi.ToString
+            drFila.Item("c_nro_tip_docpago") = c_nro_tip_docpago.ToString
+            drFila.Item("c_nro_doc_pago") = c_nro_doc_pago.ToString
+            drFila.Item("c_nro_correla_aten") = c_nro_correla_aten.ToString
+            drFila.Item("c_nro_correla_serproc_aten") = c_nro_correla_serproc_aten.ToString
+            drFila.Item("c_cod_pieza_dent") = c_cod_pieza_dent.ToString
+            drFila.Item("c_cod_super_denta") = c_cod_super_denta.ToString
+            drFila.Item("c_nro_recep_eps") = c_nro_recep_eps.ToString
+            drFila.Item("idFactura") = idFactura.ToString
+            TOdontologia.Rows.Add(drFila)
 
         Catch ex As Exception
 
@@ -710,30 +700,30 @@ Public Class ServicioOdontologico
 
 
             End If
-            Dim drEncabezado As DataRow = Nothing
+            Dim drFila As DataRow = Nothing
 
 
 
-            drEncabezado = TError.NewRow
-            drEncabezado.Item("IDERROR") = IDERROR.ToString
-            drEncabezado.Item("C_NRO_RUC_PRESTA_SERVI") = C_NRO_RUC_PRESTA_SERVI.ToString
-            drEncabezado.Item("C_NRO_SEDE_PRESTA_SERVI") = C_NRO_SEDE_PRESTA_SERVI.ToString
-            drEncabezado.Item("C_NRO_TIP_DOCPAGO") = C_NRO_TIP_DOCPAGO.ToString
-            drEncabezado.Item("IDFACTURA") = IDFACTURA.ToString
-            drEncabezado.Item("FECHAREGISTRO") = FECHAREGISTRO.ToString
-            drEncabezado.Item("DESCRIPCION") = DESCRIPCION.ToString
-            drEncabezado.Item("OBSERVACIONES") = OBSERVACIONES.ToString
-            drEncabezado.Item("C_NRO_CORRE_PRESTA") = C_NRO_CORRE_PRESTA.ToString
-            drEncabezado.Item("C_NRO_CORRE_ATE") = C_NRO_CORRE_ATE.ToString
-            drEncabezado.Item("LINEA_DE_DATOS") = sLinea
+            drFila = TError.NewRow
+            drFila.Item("IDERROR") = IDERROR.ToString
+            drFila.Item("C_NRO_RUC_PRESTA_SERVI") = C_NRO_RUC_PRESTA_SERVI.ToString
+            drFila.Item("C_NRO_SEDE_PRESTA_SERVI") = C_NRO_SEDE_PRESTA_SERVI.ToString
+            drFila.Item("C_NRO_TIP_DOCPAGO") = C_NRO_TIP_DOCPAGO.ToString
+            drFila.Item("IDFACTURA") = IDFACTURA.ToString
+            drFila.Item("FECHAREGISTRO") = FECHAREGISTRO.ToString
+            drFila.Item("DESCRIPCION") = DESCRIPCION.ToString
+            drFila.Item("OBSERVACIONES") = OBSERVACIONES.ToString
+            drFila.Item("C_NRO_CORRE_PRESTA") = C_NRO_CORRE_PRESTA.ToString
+            drFila.Item("C_NRO_CORRE_ATE") = C_NRO_CORRE_ATE.ToString
+            drFila.Item("LINEA_DE_DATOS") = sLinea
 
-            drEncabezado.Item("n9Digitos") = n9Digitos
-            drEncabezado.Item("iFila") = iFila
+            drFila.Item("n9Digitos") = n9Digitos
+            drFila.Item("iFila") = iFila
 
-            drEncabezado.Item("iCampo") = iCampo
-            drEncabezado.Item("sDato") = sDato
+            drFila.Item("iCampo") = iCampo
+            drFila.Item("sDato") = sDato
 
-            TError.Rows.Add(drEncabezado)
+            TError.Rows.Add(drFila)
 
         Catch ex As Exception
             Throw ex
