@@ -53,16 +53,15 @@ Public Class Inserta
                                            ByVal i_opcion As Int16) _
                                        As String
         ' This method inserts the detail rows of one invoice into TEDEF, resolving ramo, section,
-        ' claim number and claim type per row. For a row whose authorization type is "99" with no
+        ' policy and certificate per row. For a row whose authorization type is "99" with no
         ' number, those values come from the form. Otherwise the claim lookup is tried first, then
         ' the web service, and then the form's ramo or the grid option.
         Dim s_respuesta As String = "1|"
         Dim s_novedad As String
         Dim dt As DataTable
-        Dim drNew As Data.DataRow
         Dim idx As Integer
-        Dim tipo_Doc As String
-        Dim num_doc As String
+        Dim nro_certificado As String
+        Dim nro_poliza As String
         Dim p_i_pos As Integer
         Dim p_i_pos_fin As Integer
         Dim cod_ramo As String
@@ -74,24 +73,21 @@ Public Class Inserta
 
             i_contador = 0 ' inicializando el contador de registro
 
-            dt = New DataTable
-            drNew = Nothing
-
             ' realizando la busqueda de la información a insertar
             dt = oInsertarDatos.SelectDataTable(TDet, idFactura)
 
             For Each rdn In dt.Rows
 
                 ' Authorization type "99" with an empty number has nothing to look up. Ramo and
-                ' section come straight from the form, num_doc and tipo_Doc stay empty, and no
+                ' section come straight from the form, nro_poliza and nro_certificado stay empty, and no
                 ' service is called for such rows.
                 If Trim(rdn("C_COD_DOC_AUTORI_PRESTA")) = "99" And _
                     Trim(rdn("C_NRO_DOC_AUTORI_PRESTA")) = "" Then
 
                     cod_ramo = frmLotesPendientes.txtCodRamo.Text.Trim()
                     cod_seccion = frmLotesPendientes.txtSeccion.Text.Trim.ToUpper
-                    num_doc = ""
-                    tipo_Doc = ""
+                    nro_poliza = ""
+                    nro_certificado = ""
 
                     ' Option 3 chosen for every comprobante rejects the lote here too.
                     If b_accion_todos And i_opcion = 3 Then
@@ -113,13 +109,13 @@ Public Class Inserta
                         ' evitando cargas erradas usando cod_ramo '-1' evita el ingreso de los registros
                         cod_ramo = "-1"
                         cod_seccion = "-1"
-                        num_doc = "-1"
-                        tipo_Doc = "-1"
+                        nro_poliza = "-1"
+                        nro_certificado = "-1"
                     Else
 
                         ' This strips only the first two-character prefix. The remainder either
                         ' equals the no-data marker tested next, or carries a second two-character
-                        ' prefix in front of "ramo[número]tipo". The branch at the bottom strips
+                        ' prefix in front of "ramo[póliza]certificado". The branch at the bottom strips
                         ' that second prefix before parsing.
                         s_novedad = Mid(s_novedad, 3)
 
@@ -135,8 +131,8 @@ Public Class Inserta
                                 ' evitando cargas erradas usando cod_ramo '-1' evita el ingreso de los registros
                                 cod_ramo = "-1"
                                 cod_seccion = "-1"
-                                num_doc = "-1"
-                                tipo_Doc = "-1"
+                                nro_poliza = "-1"
+                                nro_certificado = "-1"
 
                             Else
 
@@ -155,10 +151,10 @@ Public Class Inserta
                                     ' cod_ramo is cleared just before being compared with the
                                     ' form's ramo. So the grid or i_opcion is consulted only when
                                     ' the form has a ramo typed in. With an empty form ramo, the
-                                    ' row is inserted with empty ramo, section, number and type.
+                                    ' row is inserted with empty ramo, section, policy and certificate.
                                     cod_seccion = ""
-                                    num_doc = ""
-                                    tipo_Doc = ""
+                                    nro_poliza = ""
+                                    nro_certificado = ""
 
                                     ' antes de obtener el ramo como una opción general y manual
                                     'verificar que el ramo haya sido seleccionado en el Form
@@ -199,17 +195,17 @@ Public Class Inserta
                                             Next
                                         End If
                                         ' In this branch option 1 keeps the cleared values, so the
-                                        ' row goes in with empty ramo, section, number and type.
+                                        ' row goes in with empty ramo, section, policy and certificate.
                                         If i_opcion = 1 Then ' no se hace nada, se mantiene que aparezca el ramo segun el siniestro
 
                                         ElseIf i_opcion = 2 Then ' se usa el ramo que aparece en el frame: Datos del Lote
                                             ' Option 2 takes ramo and section from the form and
-                                            ' clears num_doc and tipo_Doc, so the inserted row
-                                            ' carries no claim reference.
+                                            ' clears nro_poliza and nro_certificado, so the inserted row
+                                            ' carries no policy or certificate.
                                             cod_ramo = frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper
                                             cod_seccion = frmLotesPendientes.txtSeccion.Text.Trim.ToUpper
-                                            num_doc = ""
-                                            tipo_Doc = ""
+                                            nro_poliza = ""
+                                            nro_certificado = ""
                                         ElseIf i_opcion = 3 Then ' se anula todo el lote y se marca como lote devuelto
                                             ' Option 3 clears bProcesTEDEFOK and returns "".
                                             ' Insert tests that flag right after this call, leaves
@@ -223,20 +219,20 @@ Public Class Inserta
                                 Else
                                     s_novedad = Mid(s_novedad, 3)
                                     p_i_pos = InStr(s_novedad, "[", CompareMethod.Binary)
-                                    ' The web service answer uses the same "ramo[número]tipo"
+                                    ' The web service answer uses the same "ramo[póliza]certificado"
                                     ' layout as the branch below, and both brackets are required
                                     ' or Mid throws on a negative length.
                                     cod_ramo = Mid(s_novedad, 1, p_i_pos - 1)
                                     p_i_pos_fin = InStr(s_novedad, "]", CompareMethod.Binary)
-                                    num_doc = Mid(s_novedad, p_i_pos + 1, p_i_pos_fin - p_i_pos - 1)
-                                    tipo_Doc = Mid(s_novedad, p_i_pos_fin + 1)
+                                    nro_poliza = Mid(s_novedad, p_i_pos + 1, p_i_pos_fin - p_i_pos - 1)
+                                    nro_certificado = Mid(s_novedad, p_i_pos_fin + 1)
 
                                     ' verificando si el sp_tipo_doc existente en el lote: DDEN o DSER corresponde con el tipo_doc digitado por el usuario
                                     cod_seccion = oInsertarDatos.sp_Ramo_Seccion(cod_ramo)
 
                                     ' The section is looked up from the parsed ramo. A "1|" prefix
                                     ' marks a failed lookup: only the section becomes "-1", while
-                                    ' the parsed ramo, number and type are kept. Otherwise the
+                                    ' the parsed ramo, policy and certificate are kept. Otherwise the
                                     ' two-character prefix is stripped.
                                     If Left(cod_seccion, 2) = "1|" Then
                                         ' evitando cargas erradas usando cod_ramo '-1' evita el ingreso de los registros
@@ -269,15 +265,15 @@ Public Class Inserta
                                                 End If
                                             Next
                                         End If
-                                        ' Option 1 keeps the ramo, section, claim number and type
+                                        ' Option 1 keeps the ramo, section, policy and certificate
                                         ' obtained from the lookup.
                                         If i_opcion = 1 Then ' no se hace nada, se mantiene que aparezca el ramo segun el siniestro
 
                                         ElseIf i_opcion = 2 Then ' se usa el ramo que aparece en el frame: Datos del Lote
                                             cod_ramo = frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper
                                             cod_seccion = frmLotesPendientes.txtSeccion.Text.Trim.ToUpper
-                                            num_doc = ""
-                                            tipo_Doc = ""
+                                            nro_poliza = ""
+                                            nro_certificado = ""
                                         ElseIf i_opcion = 3 Then ' se anula todo el lote y se marca como lote devuelto
                                             oInsertarDatos.bProcesTEDEFOK = False
                                             InsertarDetalleFactura = ""
@@ -290,26 +286,26 @@ Public Class Inserta
                         Else
                             s_novedad = Mid(s_novedad, 3)
                             ' After the two two-character prefixes are stripped, the answer must
-                            ' read "ramo[número]tipo". For example, "12[3456]01" has "[" at
+                            ' read "ramo[póliza]certificado". For example, "12[3456]01" has "[" at
                             ' position 3 and "]" at position 8. That gives cod_ramo "12" (the
-                            ' first 3 - 1 = 2 characters), num_doc "3456" (from position 4, for 8
-                            ' - 3 - 1 = 4 characters) and tipo_Doc "01" (everything from position
+                            ' first 3 - 1 = 2 characters), nro_poliza "3456" (from position 4, for 8
+                            ' - 3 - 1 = 4 characters) and nro_certificado "01" (everything from position
                             ' 9).
                             p_i_pos = InStr(s_novedad, "[", CompareMethod.Binary)
                             cod_ramo = Mid(s_novedad, 1, p_i_pos - 1)
                             p_i_pos_fin = InStr(s_novedad, "]", CompareMethod.Binary)
-                            ' The length of num_doc is p_i_pos_fin - p_i_pos - 1. If "[" is
+                            ' The length of nro_poliza is p_i_pos_fin - p_i_pos - 1. If "[" is
                             ' absent, or "]" comes before it, Mid receives a negative length and
                             ' throws. The Catch below logs and rethrows that, and Insert then
                             ' abandons the whole lote.
-                            num_doc = Mid(s_novedad, p_i_pos + 1, p_i_pos_fin - p_i_pos - 1)
-                            tipo_Doc = Mid(s_novedad, p_i_pos_fin + 1)
+                            nro_poliza = Mid(s_novedad, p_i_pos + 1, p_i_pos_fin - p_i_pos - 1)
+                            nro_certificado = Mid(s_novedad, p_i_pos_fin + 1)
 
                             ' verificando si el sp_tipo_doc existente en el lote: DDEN o DSER corresponde con el tipo_doc digitado por el usuario
                             cod_seccion = oInsertarDatos.sp_Ramo_Seccion(cod_ramo)
 
                             ' A failed section lookup leaves section "-1" but keeps the parsed
-                            ' ramo, number and type.
+                            ' ramo, policy and certificate.
                             If Left(cod_seccion, 2) = "1|" Then
                                 ' evitando cargas erradas usando cod_ramo '-1' evita el ingreso de los registros
                                 cod_seccion = "-1"
@@ -347,8 +343,8 @@ Public Class Inserta
                                 ElseIf i_opcion = 2 Then ' se usa el ramo que aparece en el frame: Datos del Lote
                                     cod_ramo = frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper
                                     cod_seccion = frmLotesPendientes.txtSeccion.Text.Trim.ToUpper
-                                    num_doc = ""
-                                    tipo_Doc = ""
+                                    nro_poliza = ""
+                                    nro_certificado = ""
                                 ElseIf i_opcion = 3 Then ' se anula todo el lote y se marca como lote devuelto
                                     oInsertarDatos.bProcesTEDEFOK = False
                                     InsertarDetalleFactura = ""
@@ -362,7 +358,7 @@ Public Class Inserta
 
                 ' The function returns the section of the last detail row processed. It returns
                 ' "1|" when the invoice has no detail rows, and "" when option 3 aborted. Insert
-                ' passes this value as s_novedad to execSP_POS5I900 and to the interface record.
+                ' passes this value as s_seccion to execSP_POS5I900 and to the interface record.
                 s_respuesta = cod_seccion
 
                 ' Every row reaches this insert, whichever path set the four values, including the
@@ -428,8 +424,8 @@ Public Class Inserta
                                                 rdn("C_COD_FILIACION"), _
                                                 rdn("C_NRO_RECEPCION"), _
                                                 Trim(cod_seccion), _
-                                                Trim(num_doc), _
-                                                Trim(tipo_Doc))
+                                                Trim(nro_poliza), _
+                                                Trim(nro_certificado))
                 i_contador = i_contador + 1
             Next
             Return s_respuesta
@@ -437,16 +433,16 @@ Public Class Inserta
             ' Oracle errors are tagged Error(1) and other errors Error(2), both in the same
             ' append-mode file next to the executable. They are rethrown so that Insert rolls back
             ' the lote.
-            Dim f_putero As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDetalleFactura.txt", True)
-            f_putero.WriteLine("InsertarDetalleFactura - Error(1): " & oe.Message)
-            f_putero.Close()
-            f_putero = Nothing
+            Dim sw As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDetalleFactura.txt", True)
+            sw.WriteLine("InsertarDetalleFactura - Error(1): " & oe.Message)
+            sw.Close()
+            sw = Nothing
             Throw oe
         Catch ex As Exception
-            Dim f_putero As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDetalleFactura.txt", True)
-            f_putero.WriteLine("InsertarDetalleFactura - Error(2): " & ex.Message)
-            f_putero.Close()
-            f_putero = Nothing
+            Dim sw As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDetalleFactura.txt", True)
+            sw.WriteLine("InsertarDetalleFactura - Error(2): " & ex.Message)
+            sw.Close()
+            sw = Nothing
             Throw ex
         End Try
     End Function
@@ -465,7 +461,6 @@ Public Class Inserta
 
         Try
             idx = 0
-            dt = New DataTable
             dt = oInsertarDatos.SelectDataTable(TProd, idfactura)
 
             For Each rdn In dt.Rows
@@ -489,10 +484,10 @@ Public Class Inserta
                 idx += 1
             Next
         Catch ex As Exception
-            Dim f_putero As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertaProductos.txt", True)
-            f_putero.WriteLine("InsertaProductos - Error: " & ex.Message)
-            f_putero.Close()
-            f_putero = Nothing
+            Dim sw As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertaProductos.txt", True)
+            sw.WriteLine("InsertaProductos - Error: " & ex.Message)
+            sw.Close()
+            sw = Nothing
             Throw ex
         End Try
 
@@ -513,7 +508,6 @@ Public Class Inserta
 
         Try
             idx = 0
-            dt = New DataTable
             dt = oInsertarDatos.SelectDataTable(TDiag, idFactura)
 
             For Each rdn In dt.Rows
@@ -529,10 +523,10 @@ Public Class Inserta
                 idx += 1
             Next
         Catch ex As Exception
-            Dim f_putero As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertaDiagnosticos.txt", True)
-            f_putero.WriteLine("InsertaDiagnosticos - Error: " & ex.Message)
-            f_putero.Close()
-            f_putero = Nothing
+            Dim sw As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertaDiagnosticos.txt", True)
+            sw.WriteLine("InsertaDiagnosticos - Error: " & ex.Message)
+            sw.Close()
+            sw = Nothing
             Throw ex
         End Try
     End Sub
@@ -551,7 +545,6 @@ Public Class Inserta
 
         Try
             idx = 0
-            dt = New DataTable
             dt = oInsertarDatos.SelectDataTable(TProc, idfactura)
 
             For Each rdn In dt.Rows
@@ -588,10 +581,10 @@ Public Class Inserta
                 idx += 1
             Next
         Catch ex As Exception
-            Dim f_putero As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertaProcedimientosServicios.txt", True)
-            f_putero.WriteLine("InsertaProcedimientosServicios - Error: " & ex.Message)
-            f_putero.Close()
-            f_putero = Nothing
+            Dim sw As New StreamWriter(My.Application.Info.DirectoryPath & "\InsertaProcedimientosServicios.txt", True)
+            sw.WriteLine("InsertaProcedimientosServicios - Error: " & ex.Message)
+            sw.Close()
+            sw = Nothing
             Throw ex
         End Try
     End Sub
@@ -610,7 +603,6 @@ Public Class Inserta
 
         Try
             idx = 0
-            dt = New DataTable
             dt = oInsertarDatos.SelectDataTable(TOdo, idFactura)
 
             For Each rdn In dt.Rows
@@ -626,10 +618,10 @@ Public Class Inserta
                 idx += 1
             Next
         Catch ex As Exception
-            Dim f_putero As New StreamWriter(My.Application.Info.DirectoryPath & "\IngresaServiciosOdontologicos.txt", True)
-            f_putero.WriteLine("IngresaServiciosOdontologicos - Error: " & ex.Message)
-            f_putero.Close()
-            f_putero = Nothing
+            Dim sw As New StreamWriter(My.Application.Info.DirectoryPath & "\IngresaServiciosOdontologicos.txt", True)
+            sw.WriteLine("IngresaServiciosOdontologicos - Error: " & ex.Message)
+            sw.Close()
+            sw = Nothing
             Throw ex
         End Try
     End Sub
@@ -649,7 +641,7 @@ Public Class Inserta
                            ByVal i_opcion As Int16, _
                            Optional tDatosCorregidos As DataTable = Nothing) As Boolean
 
-        Dim tDir As New DataTable
+        Dim tDir As DataTable
 
         Dim rdn As DataRow
         Dim vEstadoProc As Short
@@ -662,10 +654,10 @@ Public Class Inserta
 
         Dim nro_sucursal As String ' numero de Sucursal que proviene de la tabla clinica
         Dim tSucusal As DataTable ' tabla con la informacion del numero de sucursal dada por la tabla clinica
-        Dim tTbl As DataTable = Nothing
+        Dim tCorreos As DataTable = Nothing
 
         Dim pidx As Integer = 0
-        Dim s_novedad As String
+        Dim s_seccion As String
         Dim s_resultado As String
         Dim cod_prov_lp As Long
         Dim i_existeTrxCorrectoIniciado As Boolean
@@ -757,7 +749,7 @@ Public Class Inserta
                         ' the loop can set it back to 2.
                         vEstadoProc = 2
 
-                        Dim f_novedad As AdminErrores
+                        Dim oErrores As AdminErrores
                         Dim v_nom_clinica As String
                         Dim v_nro_ruc As String
                         Dim v_nro_sed As String
@@ -773,14 +765,13 @@ Public Class Inserta
                         Dim tErrEstructura As DataTable
                         Dim iErr As Integer
                         Dim iErrAct As Integer
-                        Dim vi_factura As Boolean
+                        Dim bTrabajaCon9 As Boolean
 
                         ofile.WriteLine("Archivo Base: " + archivo.Name)
 
-                        tErrores = New DataTable
                         tErrEstructura = New DataTable
 
-                        f_novedad = New AdminErrores
+                        oErrores = New AdminErrores
 
                         ' The zip name is fixed-width. Characters 1-3 are v_nom_clinica, 5-15 the
                         ' RUC (11 characters), 17-21 the sede (5), 23-29 the reception number (7)
@@ -813,7 +804,7 @@ Public Class Inserta
                         End If
 
                         ' preparar el proyecto para descomprimir el archivo de validación y luego revisar los archivos
-                        Dim zippedFile As ZipFile = ZipFile.Read(rutaOrigen & "\" & archivo.Name.ToString)
+                        Dim zippedFile As ZipFile = ZipFile.Read(rutaOrigen & "\" & archivo.Name)
                         Dim rutaDescarga As String = sCarpeta + "\Descomprimidos"
                         ' Every entry is checked before anything is extracted, so an entry that
                         ' would land outside the target throws before any file is written. This
@@ -857,8 +848,8 @@ Public Class Inserta
                             f_existe_DFAC = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("01", "NO EXISTE TRAMA Factura (DFAC TXT).")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("01", "NO EXISTE TRAMA Factura (DFAC TXT).")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -869,8 +860,8 @@ Public Class Inserta
                             f_existe_DATE = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("01", "NO EXISTE TRAMA Detalle Factura (DATE TXT).")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("01", "NO EXISTE TRAMA Detalle Factura (DATE TXT).")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -881,8 +872,8 @@ Public Class Inserta
                             f_existe_DFAR = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("01", "NO EXISTE TRAMA Productos de Farmacia (DFAR TXT).")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("01", "NO EXISTE TRAMA Productos de Farmacia (DFAR TXT).")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -893,8 +884,8 @@ Public Class Inserta
                             f_existe_DDIA = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("01", "NO EXISTE TRAMA Disgnosticos (DDIA TXT).")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("01", "NO EXISTE TRAMA Disgnosticos (DDIA TXT).")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -905,8 +896,8 @@ Public Class Inserta
                             f_existe_DSER = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("01", "NO EXISTE TRAMA Servicios Proced. (DSER TXT).")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("01", "NO EXISTE TRAMA Servicios Proced. (DSER TXT).")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -928,8 +919,8 @@ Public Class Inserta
                             f_nombre_DFAC = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("02", "LA TRAMA Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAC TXT)")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("02", "LA TRAMA Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAC TXT)")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -940,8 +931,8 @@ Public Class Inserta
                             f_nombre_DATE = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("02", "LA TRAMA Detalle Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DATE TXT)")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("02", "LA TRAMA Detalle Factura NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DATE TXT)")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -952,8 +943,8 @@ Public Class Inserta
                             f_nombre_DFAR = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("02", "LA TRAMA Productos de farmacia NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAR TXT)")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("02", "LA TRAMA Productos de farmacia NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DFAR TXT)")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -964,8 +955,8 @@ Public Class Inserta
                             f_nombre_DDIA = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("02", "LA TRAMA Diagnosticos NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DDIA TXT)")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("02", "LA TRAMA Diagnosticos NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DDIA TXT)")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -976,8 +967,8 @@ Public Class Inserta
                             f_nombre_DSER = True
                         Else
                             Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                            f_novedad.EstructuraError("02", "LA TRAMA Servicios Proced. NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DSER TXT)")
-                            tErrEstructura = f_novedad.ListaErrores()
+                            oErrores.EstructuraError("02", "LA TRAMA Servicios Proced. NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DSER TXT)")
+                            tErrEstructura = oErrores.ListaErrores()
                             setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                             MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                             Continue For
@@ -991,8 +982,8 @@ Public Class Inserta
                                 f_nombre_DDEN = True
                             Else
                                 Directory.Delete(rutaDescarga & "\Admin\" & zippedCarpetaFile, True)
-                                f_novedad.EstructuraError("02", "LA TRAMA Servicios Odontologicos NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DDEN TXT)")
-                                tErrEstructura = f_novedad.ListaErrores()
+                                oErrores.EstructuraError("02", "LA TRAMA Servicios Odontologicos NO TIENE LA ESTRUCTURA DESEADA, VERIFICAR NOMBRE (DDEN TXT)")
+                                tErrEstructura = oErrores.ListaErrores()
                                 setErrores(tErrEstructura, archivo, sCarpeta, oInsertarDatos)
                                 MsgBox("Problemas al validar estructura de tramas (archivos TXT). Revisar el Log de Errores.", MsgBoxStyle.Exclamation)
                                 Continue For
@@ -1029,14 +1020,14 @@ Public Class Inserta
                             ' The result selects the layout the detail and service validators
                             ' apply for this clinic and sede. It is also stored in the
                             ' authorization error row as 1 or 0.
-                            vi_factura = objLiqui.b_clinica_trabaja_con_trama_9(v_nro_ruc, v_nro_sed)
+                            bTrabajaCon9 = objLiqui.b_clinica_trabaja_con_trama_9(v_nro_ruc, v_nro_sed)
                         Catch ex As Exception
                             Throw ex
                         End Try
 
                         ' adicionando al repositorio los datos de los procedimientos excluidos en la validacion
                         rutaDetalle = rutaDescarga & carpeta & "\date_" & v_nro_ruc & "_" & v_nro_sed & "_" & v_num_recepcion & "_" & v_corre_rece_eps & ".txt"
-                        TDet = ObjDetFac.ListaDetalleFactura(rutaDetalle, vi_factura, tDatosCorregidos)
+                        TDet = ObjDetFac.ListaDetalleFactura(rutaDetalle, bTrabajaCon9, tDatosCorregidos)
 
                         tErrores.Merge(ObjDetFac.ListaErrores)
 
@@ -1050,13 +1041,13 @@ Public Class Inserta
                         Else
                             Dim filasOrdenadas As DataRow() = TDet.Select("", "C_NRO_TIP_DOCPAGO ASC, C_NRO_DOC_PAGO ASC, I_NRO_CORRELA_PRESTA ASC")
 
-                            Dim svType_ant As String = ""
+                            Dim sTipoDocPago_ant As String = ""
                             Dim sfactura_ant As String = ""
                             Dim sDocAutoriza_ant As String = ""
                             Dim num_autoriza As String = ""
-                            Dim cod_tip_prov As String
+                            Dim sRuc As String
                             Dim sSede As String
-                            Dim svType As String
+                            Dim sTipoDocPago As String
                             Dim sfactura As String
                             Dim correlativo As Integer
                             Dim sDocAutoriza As String
@@ -1071,9 +1062,9 @@ Public Class Inserta
                             ' "99". The rows are walked sorted by document and correlative, so the
                             ' rows of one document form one group wherever they stand in the file.
                             For Each rdnTDet In filasOrdenadas
-                                cod_tip_prov = Trim(rdnTDet("C_NRO_RUC_PRESTA_SERVI"))
+                                sRuc = Trim(rdnTDet("C_NRO_RUC_PRESTA_SERVI"))
                                 sSede = Trim(rdnTDet("C_NRO_SEDE_PRESTA_SERVI"))
-                                svType = Trim(rdnTDet("C_NRO_TIP_DOCPAGO"))
+                                sTipoDocPago = Trim(rdnTDet("C_NRO_TIP_DOCPAGO"))
                                 sfactura = Trim(rdnTDet("C_NRO_DOC_PAGO"))
 
                                 correlativo = IIf(Trim(rdnTDet("I_NRO_CORRELA_PRESTA")) = "", "0", Trim(rdnTDet("I_NRO_CORRELA_PRESTA")))
@@ -1083,9 +1074,9 @@ Public Class Inserta
                                 ' The first row of a document sets the reference authorization.
                                 ' Later rows are compared with that reference, not with the row
                                 ' just before them.
-                                If (svType_ant <> svType) Or _
+                                If (sTipoDocPago_ant <> sTipoDocPago) Or _
                                     (sfactura_ant <> sfactura) Then
-                                    svType_ant = svType
+                                    sTipoDocPago_ant = sTipoDocPago
                                     sfactura_ant = sfactura
                                     sDocAutoriza_ant = sDocAutoriza
                                     num_autoriza = sAutorizacion
@@ -1102,9 +1093,9 @@ Public Class Inserta
                                             mensaje_error = "Nº de Autorización No Valido. El comprobante:|" & (sfactura) & "| registra diferentes números de autorización, comparar el correlativo:|" & correlativo.ToString.Trim & "| con los correlativos anteriores y/o siguientes."
                                             accion_error = "DATE  Nº de Autorización No Valido. El comprobante:|" & (sfactura) & "| registra diferentes números de autorización, comparar el correlativo:|" & correlativo.ToString.Trim & "| con los correlativos anteriores y/o siguientes."
                                             ObjDetFac.EstructuraError("01", _
-                                                                      cod_tip_prov, _
+                                                                      sRuc, _
                                                                       sSede, _
-                                                                      svType, _
+                                                                      sTipoDocPago, _
                                                                       sfactura, _
                                                                       Now, _
                                                                       mensaje_error, _
@@ -1112,7 +1103,7 @@ Public Class Inserta
                                                                       correlativo, _
                                                                       0, _
                                                                       "", _
-                                                                      IIf(vi_factura, 1, 0), _
+                                                                      IIf(bTrabajaCon9, 1, 0), _
                                                                       -1, _
                                                                       11, _
                                                                       num_autoriza)
@@ -1158,7 +1149,7 @@ Public Class Inserta
 
                         ' adicionando al repositorio los datos de los procedimientos excluidos en La validacion
                         rutaProcedimientos = rutaDescarga & carpeta & "\dser_" & v_nro_ruc & "_" & v_nro_sed & "_" & v_num_recepcion & "_" & v_corre_rece_eps & ".txt"
-                        TProc = ObjProc.ListaProcedimientos(rutaProcedimientos, vi_factura, tDatosCorregidos)
+                        TProc = ObjProc.ListaProcedimientos(rutaProcedimientos, bTrabajaCon9, tDatosCorregidos)
                         tErrores.Merge(ObjProc.ListaErrores())
 
                         iErrAct = tErrores.Rows.Count
@@ -1263,10 +1254,10 @@ Public Class Inserta
                                         Exit For
                                     End If
                                     ' The detail rows are selected by the invoice's idFActura. The
-                                    ' section returned becomes s_novedad for the INSUNIX and
+                                    ' section returned becomes s_seccion for the INSUNIX and
                                     ' interface records. A "" return together with a cleared flag
                                     ' means the grid or i_opcion asked to reject the lote.
-                                    s_novedad = InsertarDetalleFactura(TDet, rdn("idFActura"), oInsertarDatos, v_num_recepcion, s_clinica, b_accion_todos, i_opcion)
+                                    s_seccion = InsertarDetalleFactura(TDet, rdn("idFActura"), oInsertarDatos, v_num_recepcion, s_clinica, b_accion_todos, i_opcion)
 
                                     ' verificando si se inicio la transaccion para cargar a la factura 
                                     ' y sus datos relacionados con exito, de lo contrario se abandona la carga atómica 
@@ -1288,7 +1279,7 @@ Public Class Inserta
                                     ' to ME, and any other code to "".
                                     s_resultado = oInsertarDatos.execSP_POS5I900("1", _
                                                                     nro_sucursal, _
-                                                                    s_novedad, _
+                                                                    s_seccion, _
                                                                     Short.Parse(Mid(rdn("C_NRO_DOC_PAGO"), 1, InStr(rdn("C_NRO_DOC_PAGO"), "-", CompareMethod.Binary) - 1)), _
                                                                     Integer.Parse(Mid(rdn("C_NRO_DOC_PAGO"), InStr(rdn("C_NRO_DOC_PAGO"), "-", CompareMethod.Binary) + 1)), _
                                                                     IIf(rdn("C_NRO_TIP_DOCPAGO") = "01", "1", IIf(rdn("C_NRO_TIP_DOCPAGO") = "03", "2", IIf(rdn("C_NRO_TIP_DOCPAGO") = "06", "6", IIf(rdn("C_NRO_TIP_DOCPAGO") = "07", "7", IIf(rdn("C_NRO_TIP_DOCPAGO") = "02", "22", ""))))), _
@@ -1304,21 +1295,21 @@ Public Class Inserta
                                                                                                     Mid(Format(Today, "yyyyMMdd"), 7, 2)), _
                                     Double.Parse(IIf(Trim(rdn("F_MONTO_NETO")) = "", "0.00", rdn("F_MONTO_NETO"))), _
                                     Double.Parse(IIf(Trim(rdn("F_IGV_MONTO")) = "", "0.00", rdn("F_IGV_MONTO"))), _
-                                    Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
-                                    Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
+                                    Double.Parse("0.00"), _
+                                    Double.Parse("0.00"), _
                                     Double.Parse(IIf(Trim(rdn("F_MONTO_TOTAL")) = "", "0.00", rdn("F_MONTO_TOTAL"))), _
                                     v_nro_ruc, _
                                     "102", _
-                                    Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
+                                    Double.Parse("0.00"), _
                                     "USER", _
-                                    Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
-                                    IIf(rdn("C_NRO_TIPDOC_REF") = "F", "1", IIf(rdn("C_NRO_TIPDOC_REF") = "C", "6", IIf(rdn("C_NRO_TIPDOC_REF") = "D", "7", IIf(rdn("C_NRO_TIPDOC_REF") = "N", "", "")))), _
+                                    Double.Parse("0.00"), _
+                                    IIf(rdn("C_NRO_TIPDOC_REF") = "F", "1", IIf(rdn("C_NRO_TIPDOC_REF") = "C", "6", IIf(rdn("C_NRO_TIPDOC_REF") = "D", "7", ""))), _
                                     Mid(rdn("C_NRO_DOCREF"), 1, 3), _
                                     Mid(rdn("C_NRO_DOCREF"), 5, 7), _
                                     "200901", _
                                     "", _
                                     "NO", _
-                                    Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
+                                    Double.Parse("0.00"), _
                                 "INS", "", IIf(Trim(rdn("C_FEC_EMISION")) = "", "", Mid(rdn("C_FEC_EMISION"), 1, 4) & "/" & _
                                                                                                     Mid(rdn("C_FEC_EMISION"), 5, 2) & "/" & _
                                                                                                     Mid(rdn("C_FEC_EMISION"), 7, 2)), _
@@ -1339,7 +1330,7 @@ Public Class Inserta
                                     End If
 
                                     ' registro de la carga de la tabla INTRFAZ_COA_TEDEF
-                                    oInsertarDatos.InsertaINTRFAZ_COA_TEDEF("1", nro_sucursal, s_novedad, _
+                                    oInsertarDatos.InsertaINTRFAZ_COA_TEDEF("1", nro_sucursal, s_seccion, _
                                                                             Short.Parse(Mid(rdn("C_NRO_DOC_PAGO"), 1, InStr(rdn("C_NRO_DOC_PAGO"), "-", CompareMethod.Binary) - 1)), _
                                                                             Integer.Parse(Mid(rdn("C_NRO_DOC_PAGO"), InStr(rdn("C_NRO_DOC_PAGO"), "-", CompareMethod.Binary) + 1)), _
                                                                             IIf(rdn("C_NRO_TIP_DOCPAGO") = "01", "1", IIf(rdn("C_NRO_TIP_DOCPAGO") = "03", "2", IIf(rdn("C_NRO_TIP_DOCPAGO") = "06", "6", IIf(rdn("C_NRO_TIP_DOCPAGO") = "07", "7", IIf(rdn("C_NRO_TIP_DOCPAGO") = "02", "22", "--"))))), _
@@ -1355,21 +1346,21 @@ Public Class Inserta
                                                                                                   Mid(Format(Today, "yyyyMMdd"), 7, 2)), _
                                                                    Double.Parse(IIf(Trim(rdn("F_MONTO_NETO")) = "", "0.00", rdn("F_MONTO_NETO"))), _
                                                                    Double.Parse(IIf(Trim(rdn("F_IGV_MONTO")) = "", "0.00", rdn("F_IGV_MONTO"))), _
-                                                                   Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
-                                                                   Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
+                                                                   Double.Parse("0.00"), _
+                                                                   Double.Parse("0.00"), _
                                                                    Double.Parse(IIf(Trim(rdn("F_MONTO_TOTAL")) = "", "0.00", rdn("F_MONTO_TOTAL"))), _
                                                                    v_nro_ruc, _
                                                                    "102", _
-                                                                   Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
+                                                                   Double.Parse("0.00"), _
                                                                    "USER", _
-                                                                   Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
-                                                                   IIf(rdn("C_NRO_TIPDOC_REF") = "F", "1", IIf(rdn("C_NRO_TIPDOC_REF") = "C", "6", IIf(rdn("C_NRO_TIPDOC_REF") = "D", "7", IIf(rdn("C_NRO_TIPDOC_REF") = "N", "", "")))), _
+                                                                   Double.Parse("0.00"), _
+                                                                   IIf(rdn("C_NRO_TIPDOC_REF") = "F", "1", IIf(rdn("C_NRO_TIPDOC_REF") = "C", "6", IIf(rdn("C_NRO_TIPDOC_REF") = "D", "7", ""))), _
                                                                    Mid(rdn("C_NRO_DOCREF"), 1, 3), _
                                                                    Mid(rdn("C_NRO_DOCREF"), 5, 7), _
                                                                    "200901", _
                                                                    "", _
                                                                    "NO", _
-                                                                   Double.Parse(IIf(Trim("0.00") = "", "0.00", "0.00")), _
+                                                                   Double.Parse("0.00"), _
                                                                    Mid(s_resultado, 1, 1), _
                                                                    "INS", _
                                                                    Mid(s_resultado, 3, Len(s_resultado)), _
@@ -1512,9 +1503,7 @@ Public Class Inserta
                             Directory.CreateDirectory(sCarpeta & "\Errores\" & zippedCarpetaFileError)
 
                             Dim carpetaErrores As String = sCarpeta & "\Errores\" & zippedCarpetaFileError & "\"
-                            Dim sNameErrorFile As String
                             Dim sTiempo = oInsertarDatos.Tiempo
-                            sNameErrorFile = carpetaErrores + zippedCarpetaFileError + "_" + sTiempo + ".txt"
 
                             Dim oStream As Stream = File.OpenWrite(carpetaErrores + zippedCarpetaFileError + "_" + sTiempo + ".txt")
                             Dim writer As New StreamWriter(oStream, System.Text.Encoding.UTF8)
@@ -1537,7 +1526,7 @@ Public Class Inserta
                                                              CDate(rdnError("FECHAREGISTRO")).ToShortDateString, _
                                                              rdnError("DESCRIPCION"), _
                                                              rdnError("OBSERVACIONES"), _
-                                                             archivo.Name.ToString, _
+                                                             archivo.Name, _
                                                              rdnError("C_NRO_CORRE_PRESTA"), _
                                                              rdnError("C_NRO_CORRE_ATE"), _
                                                              2, _
@@ -1585,43 +1574,41 @@ Public Class Inserta
                                 s_estado_mail = ConfigurationManager.AppSettings("estado_errores_validacion").ToString
                             End If
 
-                            dt_clinica = New DataTable
-                            tTbl = New DataTable
                             ' The configured strPara is replaced by the clinic's email. A RUC
                             ' without a clinic row makes Rows(0) throw into the Catch, and the
                             ' lote ends registered as 2.
                             dt_clinica = objLiqui.ListaDatos("select idclinica, nombreclinica, ruc, email from clinica where ruc='" & v_nro_ruc.Replace("'", "''") & "'")
                             s_proveedor = dt_clinica.Rows(0).Item("nombreclinica").ToString
                             s_para = dt_clinica.Rows(0).Item("email").ToString
-                            s_mensaje = "Sres. " & s_proveedor.ToString & " : " & Chr(13) & " Por intermedio de la presente se remite adjunto el lote " & _
-                                        v_num_recepcion.ToString & " del proceso de facturacion 837 " & Chr(13) & "Atentamente " & Chr(13) & Chr(13) & " Compañía de Seguros Ejemplo"
+                            s_mensaje = "Sres. " & s_proveedor & " : " & vbCr & " Por intermedio de la presente se remite adjunto el lote " & _
+                                        v_num_recepcion & " del proceso de facturacion 837 " & vbCr & "Atentamente " & vbCr & vbCr & " Compañía de Seguros Ejemplo"
 
                             ' A failure to send propagates to the Catch below. That path rolls
                             ' back any open transaction, registers the zip as 2 and moves it to
                             ' Por_Procesar.
-                            Call EnviarMail(s_de.ToString, _
+                            Call EnviarMail(s_de, _
                                             s_para, _
                                             s_asunto & "_" & zippedCarpetaFileError & "_" & sTiempo & "_" & s_estado_mail, _
                                             s_mensaje, _
                                             s_attach, _
-                                            s_server.ToString, _
+                                            s_server, _
                                             s_pass, _
                                             n_puerto)
 
                             ' envio de correos adicionales
-                            tTbl = objLiqui.ListaDatos("select correo_adicional from clinica_correos where ruc='" & v_nro_ruc.Replace("'", "''") & "' and idclinica=" & Long.Parse(v_nro_sed).ToString)
+                            tCorreos = objLiqui.ListaDatos("select correo_adicional from clinica_correos where ruc='" & v_nro_ruc.Replace("'", "''") & "' and idclinica=" & Long.Parse(v_nro_sed).ToString)
 
                             ' Every extra address for this RUC and sede gets the same subject,
                             ' body and attachment, one message each.
-                            If tTbl.Rows.Count > 0 Then
-                                For pidx = 0 To tTbl.Rows.Count - 1
-                                    s_para = tTbl.Rows(pidx).Item("correo_adicional").ToString
-                                    Call EnviarMail(s_de.ToString, _
+                            If tCorreos.Rows.Count > 0 Then
+                                For pidx = 0 To tCorreos.Rows.Count - 1
+                                    s_para = tCorreos.Rows(pidx).Item("correo_adicional").ToString
+                                    Call EnviarMail(s_de, _
                                             s_para, _
                                             s_asunto & "_" & zippedCarpetaFileError & "_" & sTiempo & "_" & s_estado_mail, _
                                             s_mensaje, _
                                             s_attach, _
-                                            s_server.ToString, _
+                                            s_server, _
                                             s_pass, _
                                             n_puerto)
                                 Next
@@ -1670,7 +1657,7 @@ Public Class Inserta
                         ' insertando el lote como: procesado y validado
                         Dim oRegistro As New InsertarDatos
                         ' The zip is registered with today's date and its final state.
-                        oRegistro.registra_archivo_procesado_int(archivo.Name.ToString, _
+                        oRegistro.registra_archivo_procesado_int(archivo.Name, _
                                                           Date.Now.ToShortDateString, vEstadoProc)
                         oRegistro = Nothing
                         If vEstadoProc = 2 Then
@@ -1791,15 +1778,11 @@ Public Class Inserta
     ''' followed by endTr for the same database, and exceptions are rethrown to Insert.
     ''' </summary>
     Private Sub CommitTr(ByVal bd As Integer, ByVal oInsertarDatos As InsertarDatos)
-        Dim sBase As String
-
         Try
             If bd = 1 Then
-                sBase = "TEDEF"
                 oInsertarDatos.trTEDEF.Commit()
                 oInsertarDatos.endTrTEDEF()
             ElseIf bd = 2 Then
-                sBase = "INSUNIX"
                 oInsertarDatos.trINSUNIX.Commit()
                 oInsertarDatos.endTrINSUNIX()
             End If
@@ -1813,15 +1796,11 @@ Public Class Inserta
     ''' rollback is followed by endTr for the same database.
     ''' </summary>
     Private Sub rollbackTr(ByVal bd As Integer, ByVal oInsertarDatos As InsertarDatos)
-        Dim sBase As String
-
         Try
             If bd = 1 Then
-                sBase = "TEDEF"
                 oInsertarDatos.trTEDEF.Rollback()
                 oInsertarDatos.endTrTEDEF()
             ElseIf bd = 2 Then
-                sBase = "INSUNIX"
                 oInsertarDatos.trINSUNIX.Rollback()
                 oInsertarDatos.endTrINSUNIX()
             End If
@@ -1897,10 +1876,9 @@ Public Class Inserta
     ''' zip name positions Insert uses. With no error rows, only the registration happens.
     ''' </summary>
     Private Sub setErrores(ByVal tError As DataTable, ByVal f As FileInfo, ByVal ruta As String, ByVal oInsertarDatos As InsertarDatos)
-        Dim codClinica As String = Mid(f.Name, 5, 11)
+        Dim sRuc As String = Mid(f.Name, 5, 11)
         Dim sedes As String = Mid(f.Name, 17, 5)
         Dim sNumRece As String = Mid(f.Name, 23, 7)
-        Dim sCorreRecEPS As String = Mid(f.Name, 31, 8)
         Dim objLiqui As Liquidaciones = Nothing
 
         Try
@@ -1911,20 +1889,17 @@ Public Class Inserta
                 Directory.CreateDirectory(ruta & "\Errores\" & zippedCarpetaFileError)
 
                 Dim carpetaErrores As String = ruta & "\Errores\" & zippedCarpetaFileError & "\"
-                Dim sRutaErrorFile As String
                 Dim sTiempo = oInsertarDatos.Tiempo
-
-                sRutaErrorFile = carpetaErrores + zippedCarpetaFileError + "_" + sTiempo + ".txt"
 
                 Dim oStream As Stream = File.OpenWrite(carpetaErrores + zippedCarpetaFileError + "_" + sTiempo + ".txt")
                 Dim writer As New StreamWriter(oStream, System.Text.Encoding.UTF8)
-                Dim nro_claro As String
+                Dim sRucSede As String
                 ' escribiendo los errores en el archivo *.txt
                 For Each rdn As Data.DataRow In tError.Rows
-                    nro_claro = codClinica & " " & sedes
+                    sRucSede = sRuc & " " & sedes
                     ' Each line holds IDERROR, the RUC and sede, today's date, the tag ERR and the
                     ' description.
-                    writer.WriteLine(rdn("IDERROR") & "  " & nro_claro & " " & Date.Now.ToShortDateString & " " & "ERR" & " " & rdn("DESCRIPCION"))
+                    writer.WriteLine(rdn("IDERROR") & "  " & sRucSede & " " & Date.Now.ToShortDateString & " " & "ERR" & " " & rdn("DESCRIPCION"))
                 Next
 
                 writer.Close()
@@ -1953,30 +1928,28 @@ Public Class Inserta
                 s_asunto = ConfigurationManager.AppSettings("asunto_respuesta_servidor").ToString
                 s_estado_mail = ConfigurationManager.AppSettings("estado_errores_validacion").ToString
 
-                dt_clinica = New DataTable
-
                 If objLiqui Is Nothing Then
                     objLiqui = New Liquidaciones
                 End If
 
                 ' Rows(0) requires a clinic row for the RUC; otherwise the exception reaches
                 ' Insert's Catch.
-                dt_clinica = objLiqui.ListaDatos("select idclinica, nombreclinica, ruc, email from clinica where ruc='" & codClinica.Replace("'", "''") & "'")
+                dt_clinica = objLiqui.ListaDatos("select idclinica, nombreclinica, ruc, email from clinica where ruc='" & sRuc.Replace("'", "''") & "'")
 
                 s_proveedor = dt_clinica.Rows(0).Item("nombreclinica").ToString
                 s_para = dt_clinica.Rows(0).Item("email").ToString
-                s_mensaje = "Sres. " & s_proveedor.ToString & " : " & Chr(13) & " Por intermedio de la presente se remite adjunto el lote " & _
-                            sNumRece.ToString & " del proceso de facturacion 837 " & Chr(13) & "Atentamente " & Chr(13) & Chr(13) & " Compañía de Seguros Ejemplo."
+                s_mensaje = "Sres. " & s_proveedor & " : " & vbCr & " Por intermedio de la presente se remite adjunto el lote " & _
+                            sNumRece & " del proceso de facturacion 837 " & vbCr & "Atentamente " & vbCr & vbCr & " Compañía de Seguros Ejemplo."
 
                 ' Mail is sent only when strPass is set. The error mail in Insert is sent
                 ' regardless of strPass.
                 If s_pass.Length <> 0 Then
-                    EnviarMail(s_de.ToString, _
-                               s_para.ToString, _
+                    EnviarMail(s_de, _
+                               s_para, _
                                s_asunto & "_" & zippedCarpetaFileError & "_" & sTiempo & "_" & s_estado_mail, _
                                s_mensaje, _
                                s_attach, _
-                               s_server.ToString, _
+                               s_server, _
                                s_pass, _
                                nPuerto)
                 End If
@@ -1985,7 +1958,7 @@ Public Class Inserta
             tError.Dispose()
             tError.Clear()
             ' The zip is registered with state 0 whether or not there were error rows.
-            oInsertarDatos.InsertaArchivosProcesados(f.Name.ToString, _
+            oInsertarDatos.InsertaArchivosProcesados(f.Name, _
                                              Date.Now.ToShortDateString, 0)
         Catch ex As Exception
             Throw ex

@@ -41,8 +41,7 @@ Public Class ValidaInserta
             Dim valret As String = "1|"
             Dim ds As String
             Dim ndete As Integer = 0
-            Dim ti As New DataTable
-            ti = oInsertarDatos.SelectDataTable(TDet, idFactura)
+            Dim ti As DataTable = oInsertarDatos.SelectDataTable(TDet, idFactura)
 
             ' Created once and then accumulates rows across invoices and batches. Nothing in this
             ' class resets it.
@@ -66,26 +65,26 @@ Public Class ValidaInserta
             End If
 
             Dim dr As DataRow
-            Dim sp_ramo As String
+            Dim cod_seccion As String
             Dim poliza As String
             Dim certi As String
-            Dim ramo_user As String
+            Dim cod_ramo As String
 
-            For Each obs As DataRow In ti.Rows
+            For Each rDet As DataRow In ti.Rows
                 ' Code "99" with no authorization number means no authorization document applies.
                 ' The ramo and section typed by the user are used, and the row is always added as
                 ' pending.
-                If Trim(obs.Item("C_COD_DOC_AUTORI_PRESTA")) = "99" And Trim(obs.Item("C_NRO_DOC_AUTORI_PRESTA")) = "" Then
+                If Trim(rDet.Item("C_COD_DOC_AUTORI_PRESTA")) = "99" And Trim(rDet.Item("C_NRO_DOC_AUTORI_PRESTA")) = "" Then
                     dr = dt_facturas_pendientes.NewRow
                     dr("OBSERVACIONES") = "El comprobante No aplica Documento de autorización de la prestación. Se establecerá por defecto el Código de Ramo indicado por el Usuario, es decir " + frmLotesPendientes.txtCodRamo.Text.Trim
-                    dr("RUC") = obs.Item("C_NRO_RUC_PRESTA_SERVI")
+                    dr("RUC") = rDet.Item("C_NRO_RUC_PRESTA_SERVI")
                     dr("CLINICA") = s_clinica
-                    dr("SEDE") = obs.Item("C_NRO_SEDE_PRESTA_SERVI")
+                    dr("SEDE") = rDet.Item("C_NRO_SEDE_PRESTA_SERVI")
                     dr("LOTE") = lote
-                    dr("TIPO_DOC") = obs.Item("C_NRO_TIP_DOCPAGO")
-                    dr("NRO_DOC") = obs.Item("C_NRO_DOC_PAGO")
-                    dr("ID_PRESTAMO") = Trim(obs.Item("I_NRO_CORRELA_PRESTA"))
-                    dr("NRO_SINIESTRO") = Trim(obs.Item("C_NRO_DOC_AUTORI_PRESTA"))
+                    dr("TIPO_DOC") = rDet.Item("C_NRO_TIP_DOCPAGO")
+                    dr("NRO_DOC") = rDet.Item("C_NRO_DOC_PAGO")
+                    dr("ID_PRESTAMO") = Trim(rDet.Item("I_NRO_CORRELA_PRESTA"))
+                    dr("NRO_SINIESTRO") = Trim(rDet.Item("C_NRO_DOC_AUTORI_PRESTA"))
                     dr("RAMO_LP") = ""
                     dr("SECCION_LP") = ""
                     dr("POLIZA_LP") = ""
@@ -94,17 +93,17 @@ Public Class ValidaInserta
                     dr("SECCION_USUARIO") = frmLotesPendientes.txtSeccion.Text.Trim.ToUpper
                     dt_facturas_pendientes.Rows.Add(dr)
 
-                    ramo_user = frmLotesPendientes.txtCodRamo.Text.Trim
-                    sp_ramo = frmLotesPendientes.txtSeccion.Text.Trim.ToUpper
+                    cod_ramo = frmLotesPendientes.txtCodRamo.Text.Trim
+                    cod_seccion = frmLotesPendientes.txtSeccion.Text.Trim.ToUpper
                     poliza = ""
                     certi = ""
                 Else
-                    ds = oInsertarDatos.sp_tedef_stro(Trim(obs.Item("C_NRO_DOC_AUTORI_PRESTA")))
+                    ds = oInsertarDatos.sp_tedef_stro(Trim(rDet.Item("C_NRO_DOC_AUTORI_PRESTA")))
                     ' A "1|" prefix marks a failed call. All four values then become "-1" and no
                     ' pending row is added.
                     If Left(ds, 2) = "1|" Then
-                        ramo_user = "-1"
-                        sp_ramo = "-1"
+                        cod_ramo = "-1"
+                        cod_seccion = "-1"
                         poliza = "-1"
                         certi = "-1"
                     Else
@@ -112,36 +111,36 @@ Public Class ValidaInserta
                         ' "0|_[_]_" means the lookup moves on to sp_getDatosVTIME.
                         ds = Mid(ds, 3)
                         If Trim(ds) = "0|_[_]_" Then
-                            ds = oInsertarDatos.sp_getDatosVTIME(Trim(obs.Item("C_NRO_DOC_AUTORI_PRESTA")))
+                            ds = oInsertarDatos.sp_getDatosVTIME(Trim(rDet.Item("C_NRO_DOC_AUTORI_PRESTA")))
                             If Left(ds, 2) = "1|" Then
-                                ramo_user = "-1"
-                                sp_ramo = "-1"
+                                cod_ramo = "-1"
+                                cod_seccion = "-1"
                                 poliza = "-1"
                                 certi = "-1"
                             Else
                                 ds = Mid(ds, 3)
-                                ' Both lookups returned the placeholder, so ramo_user becomes "".
+                                ' Both lookups returned the placeholder, so cod_ramo becomes "".
                                 ' A pending row is therefore added whenever the user's ramo box is
                                 ' not blank.
                                 If Trim(ds) = "0|_[_]_" Then
-                                    ramo_user = ""
-                                    sp_ramo = ""
+                                    cod_ramo = ""
+                                    cod_seccion = ""
                                     poliza = ""
                                     certi = ""
 
-                                    If ramo_user.Trim.ToUpper <> frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper Then
+                                    If cod_ramo.Trim.ToUpper <> frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper Then
                                         dr = dt_facturas_pendientes.NewRow
                                         dr("OBSERVACIONES") = "El Código de Ramo devuelto por el SP y el indicado por el Usuario nos diferentes."
-                                        dr("RUC") = obs.Item("C_NRO_RUC_PRESTA_SERVI")
+                                        dr("RUC") = rDet.Item("C_NRO_RUC_PRESTA_SERVI")
                                         dr("CLINICA") = s_clinica
                                         dr("LOTE") = lote
-                                        dr("SEDE") = obs.Item("C_NRO_SEDE_PRESTA_SERVI")
-                                        dr("TIPO_DOC") = obs.Item("C_NRO_TIP_DOCPAGO")
-                                        dr("NRO_DOC") = obs.Item("C_NRO_DOC_PAGO")
-                                        dr("ID_PRESTAMO") = Trim(obs.Item("I_NRO_CORRELA_PRESTA"))
-                                        dr("NRO_SINIESTRO") = Trim(obs.Item("C_NRO_DOC_AUTORI_PRESTA"))
-                                        dr("RAMO_LP") = ramo_user
-                                        dr("SECCION_LP") = sp_ramo
+                                        dr("SEDE") = rDet.Item("C_NRO_SEDE_PRESTA_SERVI")
+                                        dr("TIPO_DOC") = rDet.Item("C_NRO_TIP_DOCPAGO")
+                                        dr("NRO_DOC") = rDet.Item("C_NRO_DOC_PAGO")
+                                        dr("ID_PRESTAMO") = Trim(rDet.Item("I_NRO_CORRELA_PRESTA"))
+                                        dr("NRO_SINIESTRO") = Trim(rDet.Item("C_NRO_DOC_AUTORI_PRESTA"))
+                                        dr("RAMO_LP") = cod_ramo
+                                        dr("SECCION_LP") = cod_seccion
                                         dr("POLIZA_LP") = poliza
                                         dr("CERTIF_LP") = certi
                                         dr("RAMO_USUARIO") = frmLotesPendientes.txtCodRamo.Text.Trim
@@ -151,38 +150,38 @@ Public Class ValidaInserta
                                 Else
                                     ds = Mid(ds, 3)
                                     ' The remaining text must have the form ramo[poliza]certi.
-                                    ' Example: "61[12345]7" gives t = 3 and f = 9, so ramo_user is
+                                    ' Example: "61[12345]7" gives t = 3 and f = 9, so cod_ramo is
                                     ' "61", poliza is Mid(ds, 4, 5) = "12345" and certi is "7".
                                     ' Without a "[", t is 0, Mid gets a length of -1 and throws,
                                     ' and the exception ends in the Catch below.
                                     Dim t As Integer = InStr(ds, "[")
-                                    ramo_user = Mid(ds, 1, t - 1)
+                                    cod_ramo = Mid(ds, 1, t - 1)
                                     Dim f As Integer = InStr(ds, "]")
                                     poliza = Mid(ds, t + 1, f - t - 1)
                                     certi = Mid(ds, f + 1)
 
                                     ' A "1|" prefix from sp_Ramo_Seccion becomes "-1". Otherwise
                                     ' the section is the text after the two-character prefix.
-                                    sp_ramo = oInsertarDatos.sp_Ramo_Seccion(ramo_user)
-                                    If Left(sp_ramo, 2) = "1|" Then
-                                        sp_ramo = "-1"
+                                    cod_seccion = oInsertarDatos.sp_Ramo_Seccion(cod_ramo)
+                                    If Left(cod_seccion, 2) = "1|" Then
+                                        cod_seccion = "-1"
                                     Else
-                                        sp_ramo = Mid(sp_ramo, 3)
+                                        cod_seccion = Mid(cod_seccion, 3)
                                     End If
 
-                                    If ramo_user.Trim.ToUpper <> frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper Then
+                                    If cod_ramo.Trim.ToUpper <> frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper Then
                                         dr = dt_facturas_pendientes.NewRow
                                         dr("OBSERVACIONES") = "El Código de Ramo devuelto por el SP y el indicado por el Usuario nos diferentes."
-                                        dr("RUC") = obs.Item("C_NRO_RUC_PRESTA_SERVI")
+                                        dr("RUC") = rDet.Item("C_NRO_RUC_PRESTA_SERVI")
                                         dr("LOTE") = lote
                                         dr("CLINICA") = s_clinica
-                                        dr("SEDE") = obs.Item("C_NRO_SEDE_PRESTA_SERVI")
-                                        dr("TIPO_DOC") = obs.Item("C_NRO_TIP_DOCPAGO")
-                                        dr("NRO_DOC") = obs.Item("C_NRO_DOC_PAGO")
-                                        dr("ID_PRESTAMO") = Trim(obs.Item("I_NRO_CORRELA_PRESTA"))
-                                        dr("NRO_SINIESTRO") = Trim(obs.Item("C_NRO_DOC_AUTORI_PRESTA"))
-                                        dr("RAMO_LP") = ramo_user
-                                        dr("SECCION_LP") = sp_ramo
+                                        dr("SEDE") = rDet.Item("C_NRO_SEDE_PRESTA_SERVI")
+                                        dr("TIPO_DOC") = rDet.Item("C_NRO_TIP_DOCPAGO")
+                                        dr("NRO_DOC") = rDet.Item("C_NRO_DOC_PAGO")
+                                        dr("ID_PRESTAMO") = Trim(rDet.Item("I_NRO_CORRELA_PRESTA"))
+                                        dr("NRO_SINIESTRO") = Trim(rDet.Item("C_NRO_DOC_AUTORI_PRESTA"))
+                                        dr("RAMO_LP") = cod_ramo
+                                        dr("SECCION_LP") = cod_seccion
                                         dr("POLIZA_LP") = poliza
                                         dr("CERTIF_LP") = certi
                                         dr("RAMO_USUARIO") = frmLotesPendientes.txtCodRamo.Text.Trim
@@ -196,31 +195,31 @@ Public Class ValidaInserta
                             ' Same ramo[poliza]certi parsing as the branch above, for the case
                             ' where sp_tedef_stro answers directly.
                             Dim t As Integer = InStr(ds, "[")
-                            ramo_user = Mid(ds, 1, t - 1)
+                            cod_ramo = Mid(ds, 1, t - 1)
                             Dim f As Integer = InStr(ds, "]")
                             poliza = Mid(ds, t + 1, f - t - 1)
                             certi = Mid(ds, f + 1)
 
-                            sp_ramo = oInsertarDatos.sp_Ramo_Seccion(ramo_user)
-                            If Left(sp_ramo, 2) = "1|" Then
-                                sp_ramo = "-1"
+                            cod_seccion = oInsertarDatos.sp_Ramo_Seccion(cod_ramo)
+                            If Left(cod_seccion, 2) = "1|" Then
+                                cod_seccion = "-1"
                             Else
-                                sp_ramo = Mid(sp_ramo, 3)
+                                cod_seccion = Mid(cod_seccion, 3)
                             End If
 
-                            If ramo_user.Trim.ToUpper <> frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper Then
+                            If cod_ramo.Trim.ToUpper <> frmLotesPendientes.txtCodRamo.Text.Trim.ToUpper Then
                                 dr = dt_facturas_pendientes.NewRow
                                 dr("OBSERVACIONES") = "El Código de Ramo devuelto por el SP y el indicado por el Usuario nos diferentes."
-                                dr("RUC") = obs.Item("C_NRO_RUC_PRESTA_SERVI")
+                                dr("RUC") = rDet.Item("C_NRO_RUC_PRESTA_SERVI")
                                 dr("LOTE") = lote
                                 dr("CLINICA") = s_clinica
-                                dr("SEDE") = obs.Item("C_NRO_SEDE_PRESTA_SERVI")
-                                dr("TIPO_DOC") = obs.Item("C_NRO_TIP_DOCPAGO")
-                                dr("NRO_DOC") = obs.Item("C_NRO_DOC_PAGO")
-                                dr("ID_PRESTAMO") = Trim(obs.Item("I_NRO_CORRELA_PRESTA"))
-                                dr("NRO_SINIESTRO") = Trim(obs.Item("C_NRO_DOC_AUTORI_PRESTA"))
-                                dr("RAMO_LP") = ramo_user
-                                dr("SECCION_LP") = sp_ramo
+                                dr("SEDE") = rDet.Item("C_NRO_SEDE_PRESTA_SERVI")
+                                dr("TIPO_DOC") = rDet.Item("C_NRO_TIP_DOCPAGO")
+                                dr("NRO_DOC") = rDet.Item("C_NRO_DOC_PAGO")
+                                dr("ID_PRESTAMO") = Trim(rDet.Item("I_NRO_CORRELA_PRESTA"))
+                                dr("NRO_SINIESTRO") = Trim(rDet.Item("C_NRO_DOC_AUTORI_PRESTA"))
+                                dr("RAMO_LP") = cod_ramo
+                                dr("SECCION_LP") = cod_seccion
                                 dr("POLIZA_LP") = poliza
                                 dr("CERTIF_LP") = certi
                                 dr("RAMO_USUARIO") = frmLotesPendientes.txtCodRamo.Text.Trim
@@ -232,7 +231,7 @@ Public Class ValidaInserta
                 End If
 
                 ' Overwritten on every row, so only the last row's section reaches the caller.
-                valret = sp_ramo
+                valret = cod_seccion
                 ndete += 1
             Next
 
@@ -266,35 +265,20 @@ Public Class ValidaInserta
 
         Dim bTrabajaCon9 As Boolean
 
-        Dim boolTree As Boolean
-        Dim bTreats As Boolean
-        Dim bChanged As Decimal
-        Dim bSupChanged As Boolean
-
-        Dim sRuc As String
-        Dim pl As Long
-        Dim sLote As String
+        Dim cod_prov_lp As Long
         Dim dtTemporal As DataTable
         Dim boolFileZip As Boolean
 
         Dim ruta As String = ""
-        Dim archivo As String
 
-        Dim seguir As Boolean = True
-        Dim TFacCorrect As DataTable = Nothing
-
-        Dim n_errores As Integer = 0
         ' Appended on every call. It is closed at the end of the Try or in the Catch block.
         Dim sw As New StreamWriter(My.Application.Info.DirectoryPath & "\ValidadorTEDEF.txt", True)
         sw.WriteLine(get_fecha_hora_actual_Str)
 
-        Dim lote_factura As String = ""
-        Dim lote_facturas_detalle As String = ""
-
         Dim oLiquidaciones As Liquidaciones = Nothing
         Dim oInsertarDatos As Validador_TEDEF.InsertarDatos = Nothing
 
-        Dim dtRutas As DataTable = New DataTable
+        Dim dtRutas As DataTable
 
         Dim rutaArchivos As String
         Dim rutaLote As String
@@ -366,14 +350,14 @@ Public Class ValidaInserta
                         dtTemporal = oLiquidaciones.ListaDatos("select cod_proveedor_lp from clinica where ruc = '" & os_ruc.Replace("'", "''") & "' and idclinica = " & Long.Parse(institucion).ToString)
                         ' A missing provider code is only logged, and the batch still goes on.
                         If dtTemporal.Rows.Count > 0 Then
-                            pl = Long.Parse(dtTemporal.Rows(0).Item("cod_proveedor_lp").ToString)
+                            cod_prov_lp = Long.Parse(dtTemporal.Rows(0).Item("cod_proveedor_lp").ToString)
                         Else
                             sw.WriteLine(" LA CLINICA NO CUENTA CON <COD_PROVEEDOR_LP>, NECESARIO PARA LA CARGA DEL LOTE")
                         End If
 
                         ' The validators read the text files from this flat copy.
-                        Dim zip As ZipFile = ZipFile.Read(rutaLote & "\" & f.Name.ToString)
-                        Dim zipFolder As String = ruta.ToString + "\" + "Descomprimidos"
+                        Dim zip As ZipFile = ZipFile.Read(rutaLote & "\" & f.Name)
+                        Dim zipFolder As String = ruta + "\" + "Descomprimidos"
                         verificarEntradasZip(zip, zipFolder)
                         zip.ExtractAll(zipFolder, True)
 
@@ -538,7 +522,6 @@ Public Class ValidaInserta
 
                         Directory.Delete(zipFolder & "\Admin\" & sDir, True)
                         'FIN DE CONTROL DE TRAMAS TXT
-                        Dim itentos As Integer = 0
 
                         Dim carpeta As String = ""
                         ' carpeta is empty, so files are read from the root of the Descomprimidos
@@ -623,7 +606,7 @@ Public Class ValidaInserta
 
                                             vMensaje = "Nº de Autorización No Valido. El comprobante:|" + vNumDocPagoSelect + "| registra diferentes números de autorización, comparar el correlativo:|" + vCorrelaPrestaSelect.ToString.Trim + "| con los correlativos anteriores y/o siguientes."
                                             vMensajeSP = "DATE  Nº de Autorización No Valido. El comprobante:|" + vNumDocPagoSelect + "| registra diferentes números de autorización, comparar el correlativo:|" + vCorrelaPrestaSelect.ToString.Trim + "| con los correlativos anteriores y/o siguientes."
-                                            ObjDetFac.EstructuraError("01", vRucSelect, vSedeSelect, vTipoDocPagoSelect, vNumDocPagoSelect, CDate(Now), vMensaje, vMensajeSP, vCorrelaPrestaSelect, 0, "", IIf(bTrabajaCon9, 1, 0), -1, 11, vNumDocAutoPrestaSelect_AUX)
+                                            ObjDetFac.EstructuraError("01", vRucSelect, vSedeSelect, vTipoDocPagoSelect, vNumDocPagoSelect, Now, vMensaje, vMensajeSP, vCorrelaPrestaSelect, 0, "", IIf(bTrabajaCon9, 1, 0), -1, 11, vNumDocAutoPrestaSelect_AUX)
                                             tError.Merge(ObjDetFac.ListaErrores())
                                             errores_act = tError.Rows.Count
                                             If errores_act > errores_ant Then
@@ -645,8 +628,8 @@ Public Class ValidaInserta
                             sw.WriteLine(" Hubo Errores al Validar PRODUCTOS FARMACIA")
                         End If
 
-                        Dim PTxt As String = zipFolder & carpeta & "\" & "ddia_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt"
-                        TDiag = ObjDiag.ListaDiagnostico(PTxt, tDatosCorregidos)
+                        Dim DiagTxt As String = zipFolder & carpeta & "\" & "ddia_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt"
+                        TDiag = ObjDiag.ListaDiagnostico(DiagTxt, tDatosCorregidos)
                         tError.Merge(ObjDiag.ListaErrores())
                         errores_act = tError.Rows.Count
                         If errores_act > errores_ant Then
@@ -654,8 +637,8 @@ Public Class ValidaInserta
                             sw.WriteLine(" Hubo Errores al Validar DIAGNOSTICO")
                         End If
 
-                        Dim PTxc As String = zipFolder & carpeta & "\" & "dser_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt"
-                        TProc = ObjProc.ListaProcedimientos(PTxc, bTrabajaCon9, tDatosCorregidos)
+                        Dim ProcTxt As String = zipFolder & carpeta & "\" & "dser_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt"
+                        TProc = ObjProc.ListaProcedimientos(ProcTxt, bTrabajaCon9, tDatosCorregidos)
                         tError.Merge(ObjProc.ListaErrores())
                         errores_act = tError.Rows.Count
                         If errores_act > errores_ant Then
@@ -665,8 +648,8 @@ Public Class ValidaInserta
 
                         If bDDEN = True Then
                             If bol_DDEN Then
-                                Dim ostr As String = zipFolder & carpeta & "\" & "dden_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt"
-                                TOdo = ObjOdo.ListaServicosOdontologicos(ostr, tDatosCorregidos)
+                                Dim OdoTxt As String = zipFolder & carpeta & "\" & "dden_" & os_ruc & "_" & institucion & "_" & lote & "_" & fecha & ".txt"
+                                TOdo = ObjOdo.ListaServicosOdontologicos(OdoTxt, tDatosCorregidos)
                                 tError.Merge(ObjOdo.ListaErrores())
                                 errores_act = tError.Rows.Count
 
@@ -678,7 +661,7 @@ Public Class ValidaInserta
                         End If
                         sw.WriteLine(" Se intentará procesar " & TFac.Rows.Count.ToString & " FACTURA(S)")
                         Dim esValido As Boolean = True
-                        For Each TFacFuc As DataRow In TFac.Rows
+                        For Each rFac As DataRow In TFac.Rows
                             ' These flags belong to each validator, not to each invoice. One
                             ' failing row anywhere in the batch blocks insertion of every invoice.
                             ' Dental validation does not take part in this test, and its errors
@@ -686,16 +669,16 @@ Public Class ValidaInserta
                             If ObjFac.PValidaFactura = 1 And ObjDetFac.PValidaDetalleFactura = 1 And ObjProd.PValidaProductos = 1 And ObjDiag.pValidaDiagnostico = 1 And ObjProc.PValidaProcedimientos = 1 Then
                                 ' 0 means the invoice is not registered yet. A duplicate is only
                                 ' logged and the next invoice is still tried.
-                                If oInsertarDatos.ValidaExisteFactura(TFacFuc.Item("C_NRO_RUC_PRESTA_SERVI"), TFacFuc.Item("C_NRO_SEDE_PRESTA_SERVI"), TFacFuc.Item("C_NRO_TIP_DOCPAGO"), TFacFuc.Item("C_NRO_DOC_PAGO"), 0) = 0 Then 'SE AGREGÓ EL PARÁMETRO PARA SABER SI SE ESTÁ VALIDANDO EL LOTE PARA RE-VALIDACIÓN DE LOTES ENVIADOS A CLÍNICA O PARA UN PROCESO NUEVO(0 PARA PROCESO NUEVO SIN FABRICA)
+                                If oInsertarDatos.ValidaExisteFactura(rFac.Item("C_NRO_RUC_PRESTA_SERVI"), rFac.Item("C_NRO_SEDE_PRESTA_SERVI"), rFac.Item("C_NRO_TIP_DOCPAGO"), rFac.Item("C_NRO_DOC_PAGO"), 0) = 0 Then 'SE AGREGÓ EL PARÁMETRO PARA SABER SI SE ESTÁ VALIDANDO EL LOTE PARA RE-VALIDACIÓN DE LOTES ENVIADOS A CLÍNICA O PARA UN PROCESO NUEVO(0 PARA PROCESO NUEVO SIN FABRICA)
                                     ' Dates arrive as eight digits in year-month-day order and are
                                     ' passed as day/month/year. Example: "12345678" becomes
                                     ' "78/56/1234". A blank date becomes "". Blank amounts become
                                     ' "0.00" before Double.Parse, which uses the current culture's
                                     ' decimal separator. CInt rounds the service count half to
                                     ' even, so "2.5" becomes 2.
-                                    oInsertarDatos.InsertaFactura(IIf(Trim(TFacFuc.Item("D_FEC_ENVIO")) = "", "", Mid(TFacFuc.Item("D_FEC_ENVIO"), 7, 2) + "/" & Mid(TFacFuc.Item("D_FEC_ENVIO"), 5, 2) + "/" & Mid(TFacFuc.Item("D_FEC_ENVIO"), 1, 4)), TFacFuc.Item("D_HORA_ENVIO"), TFacFuc.Item("C_NRO_TIPO_LOTE"), TFacFuc.Item("C_NRO_LOTE"), TFacFuc.Item("C_NRO_ENTIDAD_FINANCIA"), TFacFuc.Item("C_NRO_RUC_PRESTA_SERVI"), TFacFuc.Item("C_NRO_SEDE_PRESTA_SERVI"), TFacFuc.Item("C_NRO_TIP_DOCPAGO"), TFacFuc.Item("C_NRO_DOC_PAGO"), TFacFuc.Item("C_TIP_ENTIDA_FACTURA"), IIf(Trim(TFacFuc.Item("C_FEC_EMISION")) = "", "", Mid(TFacFuc.Item("C_FEC_EMISION"), 7, 2) + "/" & Mid(TFacFuc.Item("C_FEC_EMISION"), 5, 2) + "/" & Mid(TFacFuc.Item("C_FEC_EMISION"), 1, 4)), TFacFuc.Item("C_NRO_MECAPAGO"), CInt(Double.Parse(IIf(Trim(TFacFuc.Item("I_CANT_SERVI_PRESTA")) = "", "0.00", TFacFuc.Item("I_CANT_SERVI_PRESTA")))), IIf(Trim(TFacFuc.Item("C_FEC_INI_PERI_PACTA")) = "", "", Mid(TFacFuc.Item("C_FEC_INI_PERI_PACTA"), 7, 2) + "/" & Mid(TFacFuc.Item("C_FEC_INI_PERI_PACTA"), 5, 2) + "/" & Mid(TFacFuc.Item("C_FEC_INI_PERI_PACTA"), 1, 4)), Double.Parse(IIf(Trim(TFacFuc.Item("F_MONTO_PREPACTADO")) = "", "0.00", TFacFuc.Item("F_MONTO_PREPACTADO"))), TFacFuc.Item("C_NRO_TIPOMONEDA"), Double.Parse(IIf(Trim(TFacFuc.Item("F_MONTO_NETO")) = "", "0.00", TFacFuc.Item("F_MONTO_NETO"))), Double.Parse(IIf(Trim(TFacFuc.Item("F_IGV_MONTO")) = "", "0.00", TFacFuc.Item("F_IGV_MONTO"))), Double.Parse(IIf(Trim(TFacFuc.Item("F_MONTO_TOTAL")) = "", "0.00", TFacFuc.Item("F_MONTO_TOTAL"))), TFacFuc.Item("C_NRO_TIPDOC_REF"), TFacFuc.Item("C_NRO_DOCREF"), TFacFuc.Item("C_IND_GLOB_DOCFAC"), IIf(Trim(TFacFuc.Item("C_FEC_RECEP_TRANSA")) = "", "", Mid(TFacFuc.Item("C_FEC_RECEP_TRANSA"), 7, 2) & "/" & Mid(TFacFuc.Item("C_FEC_RECEP_TRANSA"), 5, 2) & "/" & Mid(TFacFuc.Item("C_FEC_RECEP_TRANSA"), 1, 4)), IIf(Trim(TFacFuc.Item("D_FEC_RECEP_DOC")) = "", "", Mid(TFacFuc.Item("D_FEC_RECEP_DOC"), 7, 2) & "/" & Mid(TFacFuc.Item("D_FEC_RECEP_DOC"), 5, 2) & "/" & Mid(TFacFuc.Item("D_FEC_RECEP_DOC"), 1, 4)), TFacFuc.Item("C_COD_SEPS_ENTI_PRESTASERVI"), TFacFuc.Item("C_NRO_RECEP_EPS"))
-                                    ' Only the value returned for the last invoice is kept.
-                                    lote_facturas_detalle = InsertarDetalleFactura(TDet, TFacFuc.Item("idFActura"), oInsertarDatos, lote, s_clinica)
+                                    oInsertarDatos.InsertaFactura(IIf(Trim(rFac.Item("D_FEC_ENVIO")) = "", "", Mid(rFac.Item("D_FEC_ENVIO"), 7, 2) + "/" & Mid(rFac.Item("D_FEC_ENVIO"), 5, 2) + "/" & Mid(rFac.Item("D_FEC_ENVIO"), 1, 4)), rFac.Item("D_HORA_ENVIO"), rFac.Item("C_NRO_TIPO_LOTE"), rFac.Item("C_NRO_LOTE"), rFac.Item("C_NRO_ENTIDAD_FINANCIA"), rFac.Item("C_NRO_RUC_PRESTA_SERVI"), rFac.Item("C_NRO_SEDE_PRESTA_SERVI"), rFac.Item("C_NRO_TIP_DOCPAGO"), rFac.Item("C_NRO_DOC_PAGO"), rFac.Item("C_TIP_ENTIDA_FACTURA"), IIf(Trim(rFac.Item("C_FEC_EMISION")) = "", "", Mid(rFac.Item("C_FEC_EMISION"), 7, 2) + "/" & Mid(rFac.Item("C_FEC_EMISION"), 5, 2) + "/" & Mid(rFac.Item("C_FEC_EMISION"), 1, 4)), rFac.Item("C_NRO_MECAPAGO"), CInt(Double.Parse(IIf(Trim(rFac.Item("I_CANT_SERVI_PRESTA")) = "", "0.00", rFac.Item("I_CANT_SERVI_PRESTA")))), IIf(Trim(rFac.Item("C_FEC_INI_PERI_PACTA")) = "", "", Mid(rFac.Item("C_FEC_INI_PERI_PACTA"), 7, 2) + "/" & Mid(rFac.Item("C_FEC_INI_PERI_PACTA"), 5, 2) + "/" & Mid(rFac.Item("C_FEC_INI_PERI_PACTA"), 1, 4)), Double.Parse(IIf(Trim(rFac.Item("F_MONTO_PREPACTADO")) = "", "0.00", rFac.Item("F_MONTO_PREPACTADO"))), rFac.Item("C_NRO_TIPOMONEDA"), Double.Parse(IIf(Trim(rFac.Item("F_MONTO_NETO")) = "", "0.00", rFac.Item("F_MONTO_NETO"))), Double.Parse(IIf(Trim(rFac.Item("F_IGV_MONTO")) = "", "0.00", rFac.Item("F_IGV_MONTO"))), Double.Parse(IIf(Trim(rFac.Item("F_MONTO_TOTAL")) = "", "0.00", rFac.Item("F_MONTO_TOTAL"))), rFac.Item("C_NRO_TIPDOC_REF"), rFac.Item("C_NRO_DOCREF"), rFac.Item("C_IND_GLOB_DOCFAC"), IIf(Trim(rFac.Item("C_FEC_RECEP_TRANSA")) = "", "", Mid(rFac.Item("C_FEC_RECEP_TRANSA"), 7, 2) & "/" & Mid(rFac.Item("C_FEC_RECEP_TRANSA"), 5, 2) & "/" & Mid(rFac.Item("C_FEC_RECEP_TRANSA"), 1, 4)), IIf(Trim(rFac.Item("D_FEC_RECEP_DOC")) = "", "", Mid(rFac.Item("D_FEC_RECEP_DOC"), 7, 2) & "/" & Mid(rFac.Item("D_FEC_RECEP_DOC"), 5, 2) & "/" & Mid(rFac.Item("D_FEC_RECEP_DOC"), 1, 4)), rFac.Item("C_COD_SEPS_ENTI_PRESTASERVI"), rFac.Item("C_NRO_RECEP_EPS"))
+                                    ' The value it returns is not used.
+                                    InsertarDetalleFactura(TDet, rFac.Item("idFActura"), oInsertarDatos, lote, s_clinica)
                                 Else
                                     sw.WriteLine(" EL COMPROBANTE YA ESTA REGISTRADO EN LA BASE DE DATOS")
                                 End If
@@ -744,26 +727,24 @@ Public Class ValidaInserta
                             Dim path As String = f.Name.Substring(0, (f.Name.Length - (f.Name.Length - f.Name.LastIndexOf("."))))
                             Directory.CreateDirectory(ruta + "\Errores\" & path)
 
-                            Dim zipFolders As String = ruta + "\Errores\" & path + "\"
+                            Dim carpetaErrores As String = ruta + "\Errores\" & path + "\"
 
                             Dim tiempo As String = oInsertarDatos.Tiempo()
 
-                            Dim archbase2 As String = zipFolders & path & "_" & tiempo & ".txt"
-
-                            Dim objfile As Stream = System.IO.File.OpenWrite(zipFolders & path & "_" & tiempo & ".txt")
+                            Dim objfile As Stream = System.IO.File.OpenWrite(carpetaErrores & path & "_" & tiempo & ".txt")
                             Dim objstream As New StreamWriter(objfile, System.Text.Encoding.UTF8)
 
                             For Each dr As DataRow In tError.Rows
-                                Dim facErr As String = CType(dr("C_NRO_CORRE_PRESTA"), String)
+                                Dim sCorrelativo As String = CType(dr("C_NRO_CORRE_PRESTA"), String)
                                 ' Padding to five characters applies only to the text line. The
                                 ' database receives the raw value.
-                                If facErr.Length < 5 Then
-                                    facErr = oInsertarDatos.LlenaCeros(Val(facErr), 5)
+                                If sCorrelativo.Length < 5 Then
+                                    sCorrelativo = oInsertarDatos.LlenaCeros(Val(sCorrelativo), 5)
                                 End If
                                 Dim oInsertarErrores As New InsertarDatos
-                                oInsertarErrores.InsertaErrores(dr("c_nro_ruc_presta_servi"), dr("c_nro_sede_presta_servi"), dr("c_nro_tip_docpago"), dr("IDFACTURA"), CType(dr("FECHAREGISTRO"), Date).ToShortDateString, dr("DESCRIPCION"), dr("OBSERVACIONES"), f.Name.ToString, dr("C_NRO_CORRE_PRESTA"), dr("C_NRO_CORRE_ATE"), 2, 4, "")
+                                oInsertarErrores.InsertaErrores(dr("c_nro_ruc_presta_servi"), dr("c_nro_sede_presta_servi"), dr("c_nro_tip_docpago"), dr("IDFACTURA"), CType(dr("FECHAREGISTRO"), Date).ToShortDateString, dr("DESCRIPCION"), dr("OBSERVACIONES"), f.Name, dr("C_NRO_CORRE_PRESTA"), dr("C_NRO_CORRE_ATE"), 2, 4, "")
                                 oInsertarErrores = Nothing
-                                objstream.WriteLine(dr("IDFACTURA") & "  " & facErr & " " & Now.ToShortDateString & " " & "ERR" & " " & dr("OBSERVACIONES"))
+                                objstream.WriteLine(dr("IDFACTURA") & "  " & sCorrelativo & " " & Now.ToShortDateString & " " & "ERR" & " " & dr("OBSERVACIONES"))
                             Next
 
                             objstream.Close()
@@ -778,8 +759,8 @@ Public Class ValidaInserta
                             Dim strPuerto As String
                             Dim strAdjunto As String
 
+                            Dim strNombreClinica As String
                             Dim strAsunto As String
-                            Dim strAsunto2 As String
                             Dim strMensaje As String
 
                             Dim EstCorreo As String
@@ -793,25 +774,22 @@ Public Class ValidaInserta
                             strPass = System.Configuration.ConfigurationManager.AppSettings("strPass").ToString()
                             strPuerto = System.Configuration.ConfigurationManager.AppSettings("strPuerto").ToString()
 
-                            strAdjunto = zipFolders & path & "_" & tiempo & ".txt"
+                            strAdjunto = carpetaErrores & path & "_" & tiempo & ".txt"
 
-                            strAsunto2 = System.Configuration.ConfigurationManager.AppSettings("asunto_respuesta_servidor").ToString()
+                            strAsunto = System.Configuration.ConfigurationManager.AppSettings("asunto_respuesta_servidor").ToString()
                             EstCorreo = System.Configuration.ConfigurationManager.AppSettings("estado_errores_validacion").ToString()
-
-                            dtCliente = New DataTable
-                            dtCorreos = New DataTable
 
                             ' The first clinic row for the RUC is used. With no row, Rows(0)
                             ' throws and the batch goes to the Catch block.
                             dtCliente = oLiquidaciones.ListaDatos("select idclinica, nombreclinica, ruc, email from clinica where ruc='" & os_ruc.Replace("'", "''") & "'")
-                            strAsunto = dtCliente.Rows(0).Item("nombreclinica").ToString
+                            strNombreClinica = dtCliente.Rows(0).Item("nombreclinica").ToString
                             strPara = dtCliente.Rows(0).Item("email").ToString
 
-                            strMensaje = "Sres. " & strAsunto.ToString & " : " & vbCr & " Por intermedio de la presente se remite adjunto el lote " & lote.ToString & " del proceso de facturacion 837 " & vbCr & "Atentamente " & vbCr & vbCr & " Compañía Aseguradora Ejemplo"
+                            strMensaje = "Sres. " & strNombreClinica & " : " & vbCr & " Por intermedio de la presente se remite adjunto el lote " & lote & " del proceso de facturacion 837 " & vbCr & "Atentamente " & vbCr & vbCr & " Compañía Aseguradora Ejemplo"
 
                             'ENVIA CORREOS DESDE EL SERVIDOR 
 
-                            EnviarMail(strDe.ToString, strPara, strAsunto2 & "_" & path & "_" & tiempo & "_" & EstCorreo, strMensaje, strAdjunto, strSMTP.ToString, strPass, strPuerto)
+                            EnviarMail(strDe, strPara, strAsunto & "_" & path & "_" & tiempo & "_" & EstCorreo, strMensaje, strAdjunto, strSMTP, strPass, strPuerto)
 
                             ' Every additional address gets the same message and attachment.
                             dtCorreos = oLiquidaciones.ListaDatos("select correo_adicional from clinica_correos where ruc='" & os_ruc.Replace("'", "''") & "' and idclinica=" & Long.Parse(institucion).ToString)
@@ -821,7 +799,7 @@ Public Class ValidaInserta
                                 Do While i <= dtCorreos.Rows.Count - 1
                                     strPara = dtCorreos.Rows(i).Item("correo_adicional").ToString()
 
-                                    EnviarMail(strDe.ToString, strPara, strAsunto2 & "_" & path & "_" & tiempo & "_" & EstCorreo, strMensaje, strAdjunto, strSMTP.ToString, strPass, strPuerto)
+                                    EnviarMail(strDe, strPara, strAsunto & "_" & path & "_" & tiempo & "_" & EstCorreo, strMensaje, strAdjunto, strSMTP, strPass, strPuerto)
 
                                     i = i + 1
                                 Loop
@@ -854,7 +832,7 @@ Public Class ValidaInserta
                         Dim oInsertarDatos1 As New InsertarDatos
                         ' Registers the zip with the final status, so ValidaExisteArchivos will
                         ' skip it on later runs.
-                        oInsertarDatos1.registra_archivo_procesado_int(f.Name.ToString, CDate(Now).ToShortDateString, status)
+                        oInsertarDatos1.registra_archivo_procesado_int(f.Name, Now.ToShortDateString, status)
                         oInsertarDatos1 = Nothing
 
                         If status = 2 Then
@@ -916,7 +894,7 @@ Public Class ValidaInserta
             End If
             If archivoLote <> "" Then
                 Dim oInsertarDatos2 As New InsertarDatos()
-                oInsertarDatos2.registra_archivo_procesado_int(archivoLote, CDate(Now).ToShortDateString, 2)
+                oInsertarDatos2.registra_archivo_procesado_int(archivoLote, Now.ToShortDateString, 2)
                 oInsertarDatos2 = Nothing
 
                 Dim file As New FileInfo(ruta & "\Comprimidos\" & archivoLote)
@@ -944,12 +922,10 @@ Public Class ValidaInserta
     Private Sub rollbackTr(ByVal bd As Integer, ByVal oInsertarDatos As Validador_TEDEF.InsertarDatos)
         Try
             If bd = 1 Then
-                Dim strBD = "TEDEF"
                 oInsertarDatos.trTEDEF.Rollback()
                 'TERMINA LA TRANSACCION TEDEF
                 oInsertarDatos.endTrTEDEF()
             ElseIf bd = 2 Then
-                Dim strBD = "INSUNIX"
                 'TERMINA LA TRANSACCION INSUNIX
                 oInsertarDatos.trINSUNIX.Rollback()
                 oInsertarDatos.endTrINSUNIX()
@@ -1031,21 +1007,19 @@ Public Class ValidaInserta
 
                 Directory.CreateDirectory(ruta & "\Errores\" & path)
 
-                Dim zipFolders As String = ruta & "\Errores\" & path & "\"
+                Dim carpetaErrores As String = ruta & "\Errores\" & path & "\"
 
                 Dim tiempo As String = oInsertarDatos.Tiempo()
 
-                Dim archbase2 As String = zipFolders & path & "_" & tiempo & ".txt"
-
-                Dim objfile As Stream = System.IO.File.OpenWrite(zipFolders & path & "_" & tiempo & ".txt")
-                Dim file$
+                Dim objfile As Stream = System.IO.File.OpenWrite(carpetaErrores & path & "_" & tiempo & ".txt")
+                Dim s_ruc_inst As String
                 Dim objstream As New StreamWriter(objfile, System.Text.Encoding.UTF8)
 
                 For Each dr As DataRow In tError.Rows
                     ' Structural errors carry no invoice, so each line is tagged with the RUC and
                     ' institution.
-                    file$ = s_ruc & " " & inst
-                    objstream.WriteLine(dr("IDERROR") & "  " & file & " " & CDate(Now).ToShortDateString & " " & "ERR" & " " & dr("DESCRIPCION"))
+                    s_ruc_inst = s_ruc & " " & inst
+                    objstream.WriteLine(dr("IDERROR") & "  " & s_ruc_inst & " " & Now.ToShortDateString & " " & "ERR" & " " & dr("DESCRIPCION"))
                 Next
 
                 objstream.Close()
@@ -1060,8 +1034,8 @@ Public Class ValidaInserta
                 Dim strPuerto As String
                 Dim strAdjunto As String
 
+                Dim strNombreClinica As String
                 Dim strAsunto As String
-                Dim strAsunto2 As String
                 Dim strMensaje As String
 
                 Dim EstCorreo As String
@@ -1074,32 +1048,30 @@ Public Class ValidaInserta
                 strPass = System.Configuration.ConfigurationManager.AppSettings("strPass").ToString()
                 strPuerto = System.Configuration.ConfigurationManager.AppSettings("strPuerto").ToString()
 
-                strAdjunto = zipFolders & path & "_" & tiempo & ".txt"
+                strAdjunto = carpetaErrores & path & "_" & tiempo & ".txt"
 
-                strAsunto2 = System.Configuration.ConfigurationManager.AppSettings("asunto_respuesta_servidor").ToString()
+                strAsunto = System.Configuration.ConfigurationManager.AppSettings("asunto_respuesta_servidor").ToString()
                 EstCorreo = System.Configuration.ConfigurationManager.AppSettings("estado_errores_validacion").ToString()
-
-                dtCliente = New DataTable
 
                 If oLiquidaciones Is Nothing Then oLiquidaciones = New Liquidaciones
 
                 dtCliente = oLiquidaciones.ListaDatos("select idclinica, nombreclinica, ruc, email from clinica where ruc='" & s_ruc.Replace("'", "''") & "'")
-                strAsunto = dtCliente.Rows(0).Item("nombreclinica").ToString
+                strNombreClinica = dtCliente.Rows(0).Item("nombreclinica").ToString
                 strPara = dtCliente.Rows(0).Item("email").ToString
 
-                strMensaje = "Sres. " & strAsunto.ToString & " : " & vbCr & " Por intermedio de la presente se remite adjunto el lote " & lote.ToString & " del proceso de facturacion 837 " & vbCr & "Atentamente " & vbCr & vbCr & " Compañía Aseguradora Ejemplo."
+                strMensaje = "Sres. " & strNombreClinica & " : " & vbCr & " Por intermedio de la presente se remite adjunto el lote " & lote & " del proceso de facturacion 837 " & vbCr & "Atentamente " & vbCr & vbCr & " Compañía Aseguradora Ejemplo."
 
                 'ENVIA CORREOS DESDE EL SERVIDOR 
 
                 If strPass.Length Then
-                    EnviarMail(strDe.ToString, strPara.ToString, strAsunto2 & "_" & path & "_" & tiempo & "_" & EstCorreo, strMensaje, strAdjunto, strSMTP.ToString, strPass, strPuerto)
+                    EnviarMail(strDe, strPara, strAsunto & "_" & path & "_" & tiempo & "_" & EstCorreo, strMensaje, strAdjunto, strSMTP, strPass, strPuerto)
                 End If
             End If
 
             tError.Dispose()
             tError.Clear()
 
-            oInsertarDatos.InsertaArchivosProcesados(f.Name.ToString, CDate(Now).ToShortDateString, 0)
+            oInsertarDatos.InsertaArchivosProcesados(f.Name, Now.ToShortDateString, 0)
         Catch ex As Exception
             Throw ex
         Finally
