@@ -7,10 +7,8 @@ Public Class AdminErrores
 
     Public Function ListaErrores() As DataTable
         Try
-            Dim dtTabla As New DataTable
             ' The same TError instance, so the rows of earlier structure errors stay in it.
-            dtTabla = TError
-            Return dtTabla
+            Return TError
         Catch ex As Exception
             Throw ex
         End Try
@@ -23,8 +21,8 @@ Public Class AdminErrores
                 TError.Columns.Add("DESCRIPCION", GetType(System.String))
             End If
             Dim drFila As DataRow = TError.NewRow()
-            drFila.Item("IDERROR") = IDERROR.ToString
-            drFila.Item("DESCRIPCION") = DESCRIPCION.ToString
+            drFila.Item("IDERROR") = IDERROR
+            drFila.Item("DESCRIPCION") = DESCRIPCION
             TError.Rows.Add(drFila)
         Catch ex As Exception
             Throw ex

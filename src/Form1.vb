@@ -2,8 +2,8 @@ Public Class Form1
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
 
-        Dim objFormulario As New Inserta
-        objFormulario = Nothing
+        Dim objInsert As New Inserta
+        objInsert = Nothing
 
     End Sub
 

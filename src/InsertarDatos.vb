@@ -84,7 +84,6 @@ Public Class InsertarDatos
     ''' </summary>
     Public Sub iniTrTEDEF()
         Try
-            cnTEDEF = New OracleConnection
             cnTEDEF = db.CreateConnection
             cnTEDEF.Open()
             trTEDEF = cnTEDEF.BeginTransaction()
@@ -120,7 +119,6 @@ Public Class InsertarDatos
     ''' </summary>
     Public Sub iniTrINSUNIX()
         Try
-            cnINSUNIX = New OracleConnection
             cnINSUNIX = db2.CreateConnection
             cnINSUNIX.Open()
             trINSUNIX = cnINSUNIX.BeginTransaction()
@@ -190,9 +188,9 @@ Public Class InsertarDatos
             ' is kept as soon as it succeeds. The same routing applies to every insert below
             ' except InsertaErrores.
             If bIniTrTEDEF Then
-                InsertaFactura = CInt(db.ExecuteNonQuery(cmd, trTEDEF))
+                InsertaFactura = db.ExecuteNonQuery(cmd, trTEDEF)
             Else
-                InsertaFactura = CInt(db.ExecuteNonQuery(cmd))
+                InsertaFactura = db.ExecuteNonQuery(cmd)
             End If
 
         Catch ex As Exception
@@ -287,9 +285,9 @@ Public Class InsertarDatos
             db.AddInParameter(cmd, "iNRO_CERTIFICADO", DbType.String, IIf(NRO_CERTIFICADO = "-1", DBNull.Value, NRO_CERTIFICADO))
 
             If bIniTrTEDEF Then
-                InsertaDetalleFActura = CInt(db.ExecuteNonQuery(cmd, trTEDEF))
+                InsertaDetalleFActura = db.ExecuteNonQuery(cmd, trTEDEF)
             Else
-                InsertaDetalleFActura = CInt(db.ExecuteNonQuery(cmd))
+                InsertaDetalleFActura = db.ExecuteNonQuery(cmd)
             End If
         Catch ex As Exception
             Dim falog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDatos.txt", True)
@@ -348,9 +346,9 @@ Public Class InsertarDatos
             db.AddInParameter(cmd, "c_nro_recep_eps", DbType.String, C_NRO_RECEP_EPS)
 
             If bIniTrTEDEF Then
-                InsertaServiciosProcedimientos = CInt(db.ExecuteNonQuery(cmd, trTEDEF))
+                InsertaServiciosProcedimientos = db.ExecuteNonQuery(cmd, trTEDEF)
             Else
-                InsertaServiciosProcedimientos = CInt(db.ExecuteNonQuery(cmd))
+                InsertaServiciosProcedimientos = db.ExecuteNonQuery(cmd)
             End If
 
         Catch ex As Exception
@@ -396,9 +394,9 @@ Public Class InsertarDatos
             db.AddInParameter(cmd, "c_nro_recep_eps", DbType.String, C_NRO_RECEP_EPS)
 
             If bIniTrTEDEF Then
-                InsertaDetalleProductos = CInt(db.ExecuteNonQuery(cmd, trTEDEF))
+                InsertaDetalleProductos = db.ExecuteNonQuery(cmd, trTEDEF)
             Else
-                InsertaDetalleProductos = CInt(db.ExecuteNonQuery(cmd))
+                InsertaDetalleProductos = db.ExecuteNonQuery(cmd)
             End If
 
         Catch ex As Exception
@@ -427,9 +425,9 @@ Public Class InsertarDatos
             db.AddInParameter(cmd, "ic_nro_recep_eps", DbType.String, c_nro_recep_eps)
 
             If bIniTrTEDEF Then
-                InsertaDetalleDiagnostico = CInt(db.ExecuteNonQuery(cmd, trTEDEF))
+                InsertaDetalleDiagnostico = db.ExecuteNonQuery(cmd, trTEDEF)
             Else
-                InsertaDetalleDiagnostico = CInt(db.ExecuteNonQuery(cmd))
+                InsertaDetalleDiagnostico = db.ExecuteNonQuery(cmd)
             End If
 
         Catch ex As Exception
@@ -461,9 +459,9 @@ Public Class InsertarDatos
             db.AddInParameter(cmd, "c_nro_recep_eps", DbType.String, c_nro_recep_eps)
 
             If bIniTrTEDEF Then
-                InsertaServiciosOdontologico = CInt(db.ExecuteNonQuery(cmd, trTEDEF))
+                InsertaServiciosOdontologico = db.ExecuteNonQuery(cmd, trTEDEF)
             Else
-                InsertaServiciosOdontologico = CInt(db.ExecuteNonQuery(cmd))
+                InsertaServiciosOdontologico = db.ExecuteNonQuery(cmd)
             End If
 
         Catch ex As Exception
@@ -500,7 +498,7 @@ Public Class InsertarDatos
             ' This call never uses trTEDEF. It runs on its own connection even while a batch
             ' transaction is open, so the error row is kept whether the caller later commits
             ' or rolls back the batch.
-            InsertaErrores = CInt(db.ExecuteNonQuery(cmd))
+            InsertaErrores = db.ExecuteNonQuery(cmd)
         Catch ex As Exception
             Dim falog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDatos.txt", True)
             falog.WriteLine("InsertaErrores - Errores: " & ex.Message)
@@ -557,7 +555,7 @@ Public Class InsertarDatos
             ' The function returns the affected-row count from ExecuteNonQuery.
             db.AddOutParameter(cmd, "xnum", DbType.Int32, xnum)
 
-            InsertaArchivosProcesados = CInt(db.ExecuteNonQuery(cmd))
+            InsertaArchivosProcesados = db.ExecuteNonQuery(cmd)
         Catch ex As Exception
             Dim falog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDatos.txt", True)
             falog.WriteLine("InsertaArchivosProcesados - Errores: " & ex.Message)
@@ -691,8 +689,7 @@ Public Class InsertarDatos
                 ssegundos = CStr(vsegundos)
             End If
 
-            Tiempo = shora & sminutos & ssegundos
-            Return Tiempo
+            Return shora & sminutos & ssegundos
         Catch ex As Exception
             Throw ex
         End Try
@@ -703,7 +700,6 @@ Public Class InsertarDatos
     ''' example, month 3 and day 9 add "0309" after the year.
     ''' </summary>
     Public Function CstrFecha(ByVal fecha As Date) As String
-        Dim lScrFecha As String
         Dim vaño As Integer
         Dim saño As String
         Dim vmes As Integer
@@ -741,9 +737,8 @@ Public Class InsertarDatos
             End If
 
             'ARMA LA FECHA EN FORMATO INTERNO
-            lScrFecha = CStr(saño) & CStr(smes) & CStr(sdia)
+            Return saño & smes & sdia
 
-            Return (lScrFecha)
         Catch ex As Exception
             Throw ex
         End Try
@@ -772,8 +767,7 @@ Public Class InsertarDatos
                 sCeros = iNum.ToString
             End If
 
-            LlenaCeros = sCeros
-            Return LlenaCeros
+            Return sCeros
         Catch ex As Exception
             Throw ex
         End Try
@@ -872,9 +866,9 @@ Public Class InsertarDatos
             db.AddInParameter(cmd, "pProveedor", DbType.Int64, cod_proveedor)
 
             If bIniTrTEDEF Then
-                InsertaINTRFAZ_COA_TEDEF = CInt(db.ExecuteNonQuery(cmd, trTEDEF))
+                InsertaINTRFAZ_COA_TEDEF = db.ExecuteNonQuery(cmd, trTEDEF)
             Else
-                InsertaINTRFAZ_COA_TEDEF = CInt(db.ExecuteNonQuery(cmd))
+                InsertaINTRFAZ_COA_TEDEF = db.ExecuteNonQuery(cmd)
             End If
 
         Catch ex As Exception
@@ -979,8 +973,6 @@ Public Class InsertarDatos
             Return respuesta
 
         Catch ex As Exception
-            Dim error_ As String = "1-ERROR AL EJECUTAR POS5I900:[" + ex.Message + "]"
-            error_ = RTrim(Mid(error_, 1, 257))
 
             Dim falog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDatos.txt", True)
             falog.WriteLine("execSP_POS5I900 - Error: " & ex.Message)
@@ -1054,7 +1046,7 @@ Public Class InsertarDatos
         Dim l_branch As String = ""
         Dim l_certif As String = ""
         Dim l_policy As String = ""
-        Dim lote_tedef As String = ""
+        Dim resultado As String = ""
 
         Dim flog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\sp_getDatosVTIME.txt", True)
         ' Timestamp parts are not zero-padded, so a minute or second below ten shows as one
@@ -1070,7 +1062,7 @@ Public Class InsertarDatos
             db3.AddOutParameter(cmd, "l_certif", DbType.Int32, 10)
             db3.AddOutParameter(cmd, "l_policy", DbType.Int32, 10)
 
-            Dim respuesta As Integer = db3.ExecuteNonQuery(cmd)
+            db3.ExecuteNonQuery(cmd)
 
             l_branch = Trim(db3.GetParameterValue(cmd, "l_branch").ToString)
             l_certif = Trim(db3.GetParameterValue(cmd, "l_certif").ToString)
@@ -1078,17 +1070,17 @@ Public Class InsertarDatos
             ' An empty branch, including a NULL output, keeps the same layout with underscore
             ' placeholders.
             If Len(Trim(l_branch)) = 0 Then
-                lote_tedef = "0|0|_[_]_"
+                resultado = "0|0|_[_]_"
             Else
-                lote_tedef = "0|0|" & l_branch & "[" & l_policy & "]" & l_certif
-                lote_tedef = Trim(lote_tedef)
+                resultado = "0|0|" & l_branch & "[" & l_policy & "]" & l_certif
+                resultado = Trim(resultado)
             End If
-            flog.WriteLine(" SE EJECUTO SP OK. Se uso N° de Autorizacion:|" & C_NRO_DOC_AUTORI_PRESTA & "| - RESULTADO:|" & lote_tedef & "|")
+            flog.WriteLine(" SE EJECUTO SP OK. Se uso N° de Autorizacion:|" & C_NRO_DOC_AUTORI_PRESTA & "| - RESULTADO:|" & resultado & "|")
             flog.Close()
             flog = Nothing
-            Return lote_tedef
+            Return resultado
         Catch ex As Exception
-            lote_tedef = "1|-1|ERROR AL EJECUTAR SP reaclaimclient"
+            resultado = "1|-1|ERROR AL EJECUTAR SP reaclaimclient"
             flog.WriteLine(" ERROR AL EJECUTAR SP reaclaimclient. Se Uso N° de Autorizacion:|" & C_NRO_DOC_AUTORI_PRESTA & "| - Error: " & ex.Message)
             flog.Close()
             flog = Nothing
@@ -1111,7 +1103,7 @@ Public Class InsertarDatos
         Dim statusE As String = ""
         ' Only a returned row assigns this variable. If the procedure returns no rows, the
         ' function returns Nothing instead of a status string.
-        Dim lote_tedef As String
+        Dim resultado As String
 
         Dim flog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\sp_tedef_stro.txt", True)
         flog.WriteLine(String.Concat(Microsoft.VisualBasic.Day(Now).ToString, "/", Month(Now).ToString, "/", Year(Now).ToString, " ", Hour(Now).ToString, ":", Minute(Now).ToString, ":", Second(Now).ToString))
@@ -1122,7 +1114,7 @@ Public Class InsertarDatos
             ' A missing "ConexionInformix" setting or a failed Open lands in the catch below.
             ' The failure is logged as a connection problem and rethrown before any query
             ' runs.
-            cn.ConnectionString = Configuracion.AppSettings.Settings("ConexionInformix").Value.ToString().Trim()
+            cn.ConnectionString = Configuracion.AppSettings.Settings("ConexionInformix").Value.Trim()
             cn.Open()
             flog.WriteLine(" Conexion OK")
         Catch ex As Exception
@@ -1152,7 +1144,7 @@ Public Class InsertarDatos
             Try
                 da.Fill(ds, "Resultados")
                 If ds.Tables(0).Rows.Count > 0 Then
-                    ' Every returned row overwrites lote_tedef, so when the procedure returns
+                    ' Every returned row overwrites resultado, so when the procedure returns
                     ' several rows only the last one is returned. The rows copied into dtres
                     ' are not what the function returns.
                     For i = 0 To ds.Tables(0).Rows.Count - 1
@@ -1168,14 +1160,14 @@ Public Class InsertarDatos
                         If statusE = "0" Then
                             ' For example, branch 12, certificate 7, policy 3456 and flag 0
                             ' give "0|0|12[3456]7". A blank part is written as "_".
-                            lote_tedef = "0|" & statusE & "|" & IIf(Trim(drt(0).ToString) = "", "_", drt(0).ToString)
-                            lote_tedef = Trim(lote_tedef) & "[" & IIf(Trim(drt(2).ToString) = "", "_", drt(2).ToString)
-                            lote_tedef = Trim(lote_tedef) & "]" & IIf(Trim(drt(1).ToString) = "", "_", drt(1).ToString)
-                            lote_tedef = Trim(lote_tedef)
+                            resultado = "0|" & statusE & "|" & IIf(Trim(drt(0).ToString) = "", "_", drt(0).ToString)
+                            resultado = Trim(resultado) & "[" & IIf(Trim(drt(2).ToString) = "", "_", drt(2).ToString)
+                            resultado = Trim(resultado) & "]" & IIf(Trim(drt(1).ToString) = "", "_", drt(1).ToString)
+                            resultado = Trim(resultado)
                         Else
                             ' Any flag other than "0" is passed through after "1|", with
                             ' placeholders for branch, policy and certificate.
-                            lote_tedef = "1|" & statusE & "|_[_]_"
+                            resultado = "1|" & statusE & "|_[_]_"
                         End If
                         dtres.Rows.Add(drt)
                     Next
@@ -1189,9 +1181,9 @@ Public Class InsertarDatos
                 flog.WriteLine(" TERMINO PROCESO OK. Se uso N° de Autorizacion:|" & Trim(C_NRO_DOC_AUTORI_PRESTA) & "|")
                 flog.Close()
                 flog = Nothing
-                Return lote_tedef
+                Return resultado
             Catch ex As Exception
-                lote_tedef = "1|-1|ERROR AL EJECUTAR SP sp_tedef_stro"
+                resultado = "1|-1|ERROR AL EJECUTAR SP sp_tedef_stro"
                 flog.WriteLine(" ERROR AL CARGAR DATOS DE SP. Se Uso N° de Autorizacion:|" & Trim(C_NRO_DOC_AUTORI_PRESTA) & "| - " & ex.Message)
                 flog.Close()
                 flog = Nothing
@@ -1213,7 +1205,7 @@ Public Class InsertarDatos
             ' This is reached for failures outside the Fill block and for rethrows from the
             ' inner handler. That handler has already closed and cleared flog and cn, which is
             ' why both are tested for Nothing here.
-            lote_tedef = "1|-1|ERROR AL EJECUTAR SP sp_tedef_stro"
+            resultado = "1|-1|ERROR AL EJECUTAR SP sp_tedef_stro"
             If Not flog Is Nothing Then
                 flog.WriteLine(" sp_tedef_stro (Al ejecutar SP) - Error: " & ex.Message)
                 flog.Close()
@@ -1236,11 +1228,11 @@ Public Class InsertarDatos
             Dim cmd As OracleClient.OracleCommand = db.GetStoredProcCommand("sp_Ramo_Seccion")
             db.AddInParameter(cmd, "pRAMO", DbType.Int32, Integer.Parse(RAMO))
             db.AddOutParameter(cmd, "pSECCION", DbType.Int32, 10)
-            Dim respuesta As Integer = db.ExecuteNonQuery(cmd)
+            db.ExecuteNonQuery(cmd)
             ' A NULL section gives "0|", since the value's text is empty.
-            Dim lote_tedef As String = "0|" + db.GetParameterValue(cmd, "pSECCION").ToString.Trim
-            lote_tedef = Trim(lote_tedef)
-            Return lote_tedef
+            Dim resultado As String = "0|" + db.GetParameterValue(cmd, "pSECCION").ToString.Trim
+            resultado = Trim(resultado)
+            Return resultado
         Catch ex As Exception
             Dim falog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDatos.txt", True)
             falog.WriteLine("sp_Ramo_Seccion - Error: " & ex.Message)
@@ -1262,10 +1254,10 @@ Public Class InsertarDatos
             db.AddInParameter(cmd, "iC_NRO_TIP_DOCPAGO", DbType.String, iC_NRO_TIP_DOCPAGO)
             db.AddInParameter(cmd, "iC_NRO_DOC_PAGO", DbType.String, iC_NRO_DOC_PAGO)
             db.AddOutParameter(cmd, "pSECCION", DbType.Int32, 10)
-            Dim respuesta As Integer = db.ExecuteNonQuery(cmd)
-            Dim lote_tedef As String = db.GetParameterValue(cmd, "pSECCION").ToString
-            lote_tedef = "0|" + Trim(lote_tedef)
-            Return lote_tedef
+            db.ExecuteNonQuery(cmd)
+            Dim resultado As String = db.GetParameterValue(cmd, "pSECCION").ToString
+            resultado = "0|" + Trim(resultado)
+            Return resultado
         Catch ex As Exception
             Dim falog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDatos.txt", True)
             falog.WriteLine("getSeccion - Error: " & ex.Message)
@@ -1287,7 +1279,7 @@ Public Class InsertarDatos
             db.AddInParameter(cmd, "p_vc_estado", DbType.String, p_vc_estado)
             db.AddOutParameter(cmd, "n_result", DbType.Int32, 0)
 
-            registra_archivo_procesado_int = CInt(db.ExecuteNonQuery(cmd))
+            registra_archivo_procesado_int = db.ExecuteNonQuery(cmd)
         Catch ex As Exception
             Dim falog As New IO.StreamWriter(My.Application.Info.DirectoryPath & "\InsertarDatos.txt", True)
             falog.WriteLine("registra_archivo_procesado_int - Errores: " & ex.Message)

@@ -32,13 +32,11 @@ Public Class Liquidaciones
     Public Function ListaClinica() As DataTable
         Try
             Dim Comando As OracleClient.OracleCommand
-            Dim DT As New DataTable
 
             Comando = db.GetSqlStringCommand("Select IdClinica, NombreClinica From Clinica Order By IdClinica")
             ' Rows come back ordered by IdClinica.
-            DT = db.ExecuteDataSet(Comando).Tables(0)
+            Return db.ExecuteDataSet(Comando).Tables(0)
 
-            Return DT
         Catch ex As Exception
             Throw ex
         End Try
@@ -48,12 +46,10 @@ Public Class Liquidaciones
     Public Function ListaTipoDocumento() As DataTable
         Try
             Dim Comando As OracleClient.OracleCommand
-            Dim DT As New DataTable
 
             Comando = db.GetSqlStringCommand("select idnrodoc, descripcion from tipodocumento")
-            DT = db.ExecuteDataSet(Comando).Tables(0)
+            Return db.ExecuteDataSet(Comando).Tables(0)
 
-            Return DT
         Catch ex As Exception
             Throw ex
         End Try
@@ -63,14 +59,12 @@ Public Class Liquidaciones
     Public Function ListaDatos(ByVal SQl As String) As DataTable
         Try
             Dim Comando As OracleClient.OracleCommand
-            Dim DT As New DataTable
 
             ' The SQL text is run exactly as the caller built it. Only the first result table is
             ' returned.
             Comando = db.GetSqlStringCommand(SQl)
-            DT = db.ExecuteDataSet(Comando).Tables(0)
+            Return db.ExecuteDataSet(Comando).Tables(0)
 
-            Return DT
         Catch ex As Exception
             Throw ex
         End Try
@@ -81,11 +75,9 @@ Public Class Liquidaciones
     Public Function ListaDetalles(ByVal sql As String) As DataTable
         Try
             Dim Comando As OracleClient.OracleCommand
-            Dim DT As New DataTable
 
             Comando = db.GetSqlStringCommand(sql)
-            DT = db.ExecuteDataSet(Comando).Tables(0)
-            Return DT
+            Return db.ExecuteDataSet(Comando).Tables(0)
         Catch ex As Exception
             Throw ex
         End Try
@@ -108,8 +100,7 @@ Public Class Liquidaciones
             db.AddInParameter(Comando, "v_c_nro_doc_pago", DbType.String, v_c_nro_doc_pago)
 
             ' The return value is whatever ExecuteNonQuery reports for the procedure call.
-            Dim iFilasAfectadas As Integer = db.ExecuteNonQuery(Comando)
-            Return iFilasAfectadas
+            Return db.ExecuteNonQuery(Comando)
         Catch ex As Exception
             Throw ex
         End Try
@@ -124,7 +115,7 @@ Public Class Liquidaciones
             ' The third argument is the output size; the procedure's v_salida is returned.
             db.AddOutParameter(Comando, "v_salida", DbType.Int32, 4)
 
-            Dim iFilasAfectadas As Integer = db.ExecuteNonQuery(Comando)
+            db.ExecuteNonQuery(Comando)
             Return CInt(db.GetParameterValue(Comando, "v_salida"))
         Catch ex As Exception
             Throw ex
@@ -144,7 +135,7 @@ Public Class Liquidaciones
             ' The last argument is the size of the output parameter, not an initial value.
             db.AddOutParameter(Comando, "pResultado", DbType.Int16, 1)
 
-            Dim iFilasAfectadas As Integer = db.ExecuteNonQuery(Comando)
+            db.ExecuteNonQuery(Comando)
             ' CInt throws if the procedure leaves pResultado null.
             Dim lRESULTADO As Integer = CInt(db.GetParameterValue(Comando, "pResultado"))
 
@@ -170,7 +161,7 @@ Public Class Liquidaciones
             db.AddInParameter(Comando, "pID", DbType.Int64, Int64.Parse(s_SEDE))
             db.AddOutParameter(Comando, "pResultado", DbType.Int16, 1)
 
-            Dim iFilasAfectadas As Integer = db.ExecuteNonQuery(Comando)
+            db.ExecuteNonQuery(Comando)
             Dim lRESULTADO As Integer = CInt(db.GetParameterValue(Comando, "pResultado"))
 
             ' True only when the procedure returns 1.

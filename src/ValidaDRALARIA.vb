@@ -11,22 +11,22 @@ Public Class ValidaDRALARIA
 
     Public Sub New()
         'Conexion a la Base de datos.
-        Dim appSettings As System.Configuration.Configuration = Nothing
+        Dim Configuracion As System.Configuration.Configuration = Nothing
 
         Try
             ' The "Oracle" connection string is read from the configuration file of the running
             ' executable.
-            appSettings = System.Configuration.ConfigurationManager.OpenExeConfiguration(System.Windows.Forms.Application.ExecutablePath)
+            Configuracion = System.Configuration.ConfigurationManager.OpenExeConfiguration(System.Windows.Forms.Application.ExecutablePath)
 
-            db = New OracleDatabase(appSettings.ConnectionStrings.ConnectionStrings("Oracle").ConnectionString)
+            db = New OracleDatabase(Configuracion.ConnectionStrings.ConnectionStrings("Oracle").ConnectionString)
 
         Catch ex As Exception
             ' If the connection fails, db stays Nothing. The constructor still completes, so every
             ' later call throws, and that exception reaches the caller.
             MsgBox("Surgieron errores al intentar conectarse a la Base de Datos <ValidaDRALARIA.Oracle>." & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Validador TEDEF")
         Finally
-            If appSettings IsNot Nothing Then
-                appSettings = Nothing
+            If Configuracion IsNot Nothing Then
+                Configuracion = Nothing
             End If
         End Try
     End Sub
@@ -40,8 +40,7 @@ Public Class ValidaDRALARIA
             ' characters.
             db.AddOutParameter(Comm, "xruc", DbType.String, 11)
             db.ExecuteNonQuery(Comm)
-            Dim Str As String = db.GetParameterValue(Comm, "xruc")
-            Return Str
+            Return db.GetParameterValue(Comm, "xruc")
 
         Catch ex As Exception
             Throw ex
@@ -62,8 +61,7 @@ Public Class ValidaDRALARIA
             db.AddInParameter(Comm, "xpcorrentista", DbType.String, xpcorrentista)
             db.AddOutParameter(Comm, "xpmensaje", DbType.Int32, xpmensaje)
             db.ExecuteNonQuery(Comm)
-            Dim Mensaje As Integer = db.GetParameterValue(Comm, "xpmensaje")
-            Return Mensaje
+            Return db.GetParameterValue(Comm, "xpmensaje")
 
         Catch ex As Exception
             Throw ex
@@ -86,8 +84,7 @@ Public Class ValidaDRALARIA
             db.ExecuteNonQuery(Comm)
             ' The output is declared as a string of up to 20 characters and converted to Integer
             ' here. The procedure must return numeric text, or this conversion throws.
-            Dim Mensaje As Integer = db.GetParameterValue(Comm, "xpmenaje")
-            Return Mensaje
+            Return db.GetParameterValue(Comm, "xpmenaje")
         Catch ex As Exception
             Throw ex
         End Try
@@ -107,8 +104,7 @@ Public Class ValidaDRALARIA
             db.ExecuteNonQuery(Comm)
             ' The same string-to-Integer conversion applies here. Non-numeric output text throws
             ' instead of returning a code.
-            Dim Mensaje As Integer = db.GetParameterValue(Comm, "xpmensaje")
-            Return Mensaje
+            Return db.GetParameterValue(Comm, "xpmensaje")
 
         Catch ex As Exception
             Throw ex
@@ -129,8 +125,7 @@ Public Class ValidaDRALARIA
             ' the procedure.
             db.AddOutParameter(Comm, "xpmensaje", DbType.Int32, xpmensaje)
             db.ExecuteNonQuery(Comm)
-            Dim Mensaje As Integer = db.GetParameterValue(Comm, "xpmensaje")
-            Return Mensaje
+            Return db.GetParameterValue(Comm, "xpmensaje")
         Catch ex As Exception
             Throw ex
         End Try
@@ -147,8 +142,7 @@ Public Class ValidaDRALARIA
             db.ExecuteNonQuery(Comm)
             ' The string output is converted to Integer here, so the procedure must return numeric
             ' text.
-            Dim Mensaje As Integer = db.GetParameterValue(Comm, "xpmensaje")
-            Return Mensaje
+            Return db.GetParameterValue(Comm, "xpmensaje")
         Catch ex As Exception
             Throw ex
         End Try
@@ -165,8 +159,7 @@ Public Class ValidaDRALARIA
             db.AddInParameter(Comm, "xpnumero", DbType.Int32, xpnumero)
             db.AddOutParameter(Comm, "xpmensaje", DbType.Int32, 1)
             db.ExecuteNonQuery(Comm)
-            Dim Mensaje As Integer = db.GetParameterValue(Comm, "xpmensaje")
-            Return Mensaje
+            Return db.GetParameterValue(Comm, "xpmensaje")
         Catch ex As Exception
             Throw ex
         End Try

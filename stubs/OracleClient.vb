@@ -13,16 +13,12 @@ Namespace System.Data.OracleClient
     Public Class OracleConnection
         Friend Inner As NpgsqlConnection
 
-        Public Sub New()
-        End Sub
-
         Friend Sub New(ByVal connectionString As String)
             Inner = New NpgsqlConnection(connectionString)
         End Sub
 
         Public ReadOnly Property State() As ConnectionState
             Get
-                If Inner Is Nothing Then Return ConnectionState.Closed
                 Return Inner.State
             End Get
         End Property

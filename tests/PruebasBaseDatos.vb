@@ -6,7 +6,7 @@ Public Class PruebasBaseDatos
     <Fact>
     Public Sub La_lista_muestra_el_lote_con_su_clinica_y_el_ramo_su_seccion()
         Limpiar()
-        Dim zip As String = Crear("0000301", "001-0000301")
+        Crear("0000301", "001-0000301")
         Dim g As New Guion
         Dim clinica As String = "", seccion As String = "", sinSeccion As String = Nothing
         g.Correr(Sub()
