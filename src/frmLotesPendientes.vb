@@ -29,7 +29,7 @@ Public Class frmLotesPendientes
         Dim objLiq As Liquidaciones = Nothing
         Dim dt As DataTable = Nothing, dt_estado As DataTable = Nothing, dt_clinica As DataTable = Nothing
         Dim aFiles() As FileInfo = Nothing, oFile As FileInfo = Nothing
-        Dim s_idclinica As String = "", s_lote As String = "", s_ruc As String = "", s_nombre As String = "", s_nombre_clinica As String = ""
+        Dim s_lote As String = "", s_sede As String = "", s_ruc As String = "", s_nombre As String = "", s_nombre_clinica As String = ""
         Dim dir As DirectoryInfo = Nothing
         ' Item index kept by hand, which assumes the list was empty on entry; btnActualizar_Click
         ' clears it first.
@@ -83,20 +83,20 @@ Public Class frmLotesPendientes
                         ' (5) and 23-29 (7). Characters 1-4, 16 and 22 are not read. A shorter
                         ' name gives short or empty fields, and CLng below then throws.
                         s_ruc = Mid(s_nombre, 5, 11)
-                        s_lote = Mid(s_nombre, 17, 5)
-                        s_idclinica = Mid(s_nombre, 23, 7)
+                        s_sede = Mid(s_nombre, 17, 5)
+                        s_lote = Mid(s_nombre, 23, 7)
 
                         ' The 5-character field is converted with CLng, so a non-numeric value
                         ' throws. A clinic with no match throws at Rows(0) on the next line.
-                        dt_clinica = objLiq.ListaDatos("select nombreclinica from clinica where ruc = '" & Replace(s_ruc, "'", "''") & "' and idclinica = " & Trim(CLng(s_lote)))
+                        dt_clinica = objLiq.ListaDatos("select nombreclinica from clinica where ruc = '" & Replace(s_ruc, "'", "''") & "' and idclinica = " & Trim(CLng(s_sede)))
 
                         s_nombre_clinica = dt_clinica.Rows(0).Item(0).ToString()
                         ' The column order set here is the order btnProcesar_Click reads back by
                         ' position.
                         Me.ListView1.Items.Add(s_ruc)
                         ListView1.Items.Item(idx).SubItems.Add(s_nombre_clinica)
+                        ListView1.Items.Item(idx).SubItems.Add(s_sede)
                         ListView1.Items.Item(idx).SubItems.Add(s_lote)
-                        ListView1.Items.Item(idx).SubItems.Add(s_idclinica)
                         ListView1.Items.Item(idx).SubItems.Add(s_nombre)
                         ListView1.Items.Item(idx).ForeColor = IIf(b_ya_se_proceso, Color.Red, IIf(b_puede_procesar, Color.Black, Color.Blue))
 
@@ -172,7 +172,7 @@ Public Class frmLotesPendientes
         Dim objValidacion As ValidaInserta = Nothing
         Dim objInsert As Inserta = Nothing
         Dim exito As Boolean = False
-        Dim s_nombre As String = "", s_lote As String = "", s_ruc As String = "", s_clinica As String = "", s_sede As String = ""
+        Dim s_nombre As String = "", s_lote As String = "", s_clinica As String = "", s_ruc As String = "", s_sede As String = ""
         Dim b_marcado As Boolean = False
         Dim controles_validos As Boolean = False
         Dim idx As Integer = 0, i_total As Integer
@@ -223,9 +223,8 @@ Public Class frmLotesPendientes
                             frmListaErrores.dtDatosCorregidos = Nothing
 
                             ' SubItems(0) is the item text, so SubItems(1) is the second column.
-                            ' These names follow the variables, not the column headers.
-                            s_clinica = oItem.Text
-                            s_ruc = oItem.SubItems(1).Text
+                            s_ruc = oItem.Text
+                            s_clinica = oItem.SubItems(1).Text
                             s_sede = oItem.SubItems(2).Text
                             s_lote = oItem.SubItems(3).Text
                             s_nombre = oItem.SubItems(4).Text
@@ -247,7 +246,7 @@ Public Class frmLotesPendientes
                                 ' tError is cleared before the first Insert so rows are not
                                 ' carried over from an earlier batch.
                                 If Not objValidacion.tError Is Nothing Then objValidacion.tError = Nothing
-                                exito = objValidacion.Insert(s_ruc, s_nombre, Nothing)
+                                exito = objValidacion.Insert(s_clinica, s_nombre, Nothing)
 
                                 If Not objValidacion.tError Is Nothing Then
                                     If objValidacion.tError.Rows.Count > 0 Then
@@ -318,7 +317,7 @@ Public Class frmLotesPendientes
 
                                                 End If
 
-                                                exito = objValidacion.Insert(s_ruc, s_nombre, frmListaErrores.dtDatosCorregidos)
+                                                exito = objValidacion.Insert(s_clinica, s_nombre, frmListaErrores.dtDatosCorregidos)
 
                                             End If
 
@@ -332,7 +331,7 @@ Public Class frmLotesPendientes
 
                                     If objValidacion.dt_facturas_pendientes.Rows.Count > 0 Then
 
-                                        frmDecidirPorLote.init(s_clinica, s_sede, s_lote, s_ruc)
+                                        frmDecidirPorLote.init(s_ruc, s_sede, s_lote, s_clinica)
                                         frmDecidirPorLote.DataGridView1.DataSource = objValidacion.dt_facturas_pendientes
                                         frmDecidirPorLote.ShowDialog()
 
@@ -394,7 +393,7 @@ Public Class frmLotesPendientes
 
                                     ' The decision and correction data come from the dialogs'
                                     ' default instances.
-                                    controles_validos = objInsert.Insert(s_ruc, _
+                                    controles_validos = objInsert.Insert(s_clinica, _
                                                                          s_nombre, _
                                                                          frmDecidirPorLote.DataGridView1, _
                                                                          frmDecidirPorLote.b_accion_todos, _
