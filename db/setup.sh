@@ -15,7 +15,7 @@ fi
 ver=$(ls /etc/postgresql | sort -n | tail -1)
 pg_lsclusters | grep -q "^$ver  *main" || pg_createcluster "$ver" main >/dev/null
 pg_ctlcluster "$ver" main start >/dev/null 2>&1 || true
-until pg_isready -q -h localhost; do sleep 0.5; done
+timeout 120 bash -c 'until pg_isready -q -h localhost; do sleep 0.5; done'
 
 psql_() { su postgres -c "PGOPTIONS='-c client_min_messages=warning' psql -v ON_ERROR_STOP=1 -q $*"; }
 mkdir -p "$ruta"/{Por_Procesar,Comprimidos,Descomprimidos,Errores}

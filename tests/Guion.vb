@@ -44,7 +44,7 @@ Public Class Guion
                                End Sub)
         hilo.SetApartmentState(ApartmentState.STA)
         hilo.Start()
-        If Not hilo.Join(TimeSpan.FromMinutes(3)) Then Throw New TimeoutException("La prueba no terminó: " & String.Join(" | ", Mensajes))
+        If Not hilo.Join(TimeSpan.FromMinutes(1)) Then Throw New TimeoutException("La prueba no terminó: " & String.Join(" | ", Mensajes))
         If fallo IsNot Nothing Then Throw New Exception(fallo.Message, fallo)
     End Sub
 

@@ -27,6 +27,9 @@ Module Programa
             End While
         End Using
         Console.WriteLine(pasados & " passed, " & fallidos & " failed")
-        Return If(fallidos > 0 OrElse pasados = 0, 1, 0)
+        Dim codigo As Integer = If(fallidos > 0 OrElse pasados = 0, 1, 0)
+        ' Exit, not only Return: a test body that never ended would keep the process alive.
+        Environment.Exit(codigo)
+        Return codigo
     End Function
 End Module

@@ -16,10 +16,12 @@ if [ -z "${DISPLAY:-}" ]; then
   export DISPLAY=:99
 fi
 rm -rf "$TEDEF_CORREOS"
+# A stand-in left over from an earlier run would hold the port.
+pkill -f "SmtpStandIn.exe 2525" || true
 mono stubs/SmtpStandIn/bin/Debug/net48/SmtpStandIn.exe 2525 "$TEDEF_CORREOS" stubs/SmtpStandIn/bin/localhost.pfx >/dev/null &
 pids="$pids $!"
 for i in $(seq 50); do
   [ -e "/tmp/.X11-unix/X${DISPLAY#*:}" ] && (echo > /dev/tcp/127.0.0.1/2525) 2>/dev/null && break
   sleep 0.2
 done
-mono tests/bin/Debug/net48/Tests.exe
+timeout 1200 mono tests/bin/Debug/net48/Tests.exe
